@@ -974,6 +974,16 @@ Public Class GeotrackerEDFHandler
         End Select
     End Function
     ''' <summary>
+    ''' True when the QC row holds a value in any of its qc_* columns.
+    ''' </summary>
+    Private Function HasQc(ByVal qcRow As DataRow) As Boolean
+        For Each column As DataColumn In qcRow.Table.Columns
+            If column.ColumnName.StartsWith("qc_") AndAlso Not qcRow.IsNull(column) Then Return True
+        Next
+        Return False
+    End Function
+
+    ''' <summary>
     ''' Fills a new dt_result_qc row from the result's QCCODE and PARVQ, sets the result value for
     ''' some codes, and attaches the EDFCL control limits. The QC row is added only when HasQc
     ''' accepts it.

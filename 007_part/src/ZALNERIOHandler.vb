@@ -926,6 +926,30 @@ Public Class ZALNERIOHandler
         eddRow = Nothing
     End Sub
     ''' <summary>
+    ''' The row's prep_date and prep_time as one Date, joined as GetMeasureDate joins a date and a
+    ''' time; Date.MinValue when prep_date is empty.
+    ''' </summary>
+    Public Function GetPrepDate(ByVal eddRow As DataRow) As Date
+        Return JoinDateAndTime(eddRow, "prep_date", "prep_time")
+    End Function
+
+    ''' <summary>
+    ''' The row's analysis_date and analysis_time as one Date, in the same way.
+    ''' </summary>
+    Public Function GetAnalysisDate(ByVal eddRow As DataRow) As Date
+        Return JoinDateAndTime(eddRow, "analysis_date", "analysis_time")
+    End Function
+
+    Private Function JoinDateAndTime(ByVal eddRow As DataRow, ByVal dateColumn As String, ByVal timeColumn As String) As Date
+        If eddRow.IsNull(dateColumn) Then
+            Return Date.MinValue
+        End If
+        Return Date.Parse(String.Format("{0} {1}", _
+                                        CDate(eddRow(dateColumn)).ToString("yyyy-MM-dd"), _
+                                        eddRow(timeColumn)))
+    End Function
+
+    ''' <summary>
     ''' Compares the values GetPrepDate and GetAnalysisDate return for the row, only when both
     ''' prep_date and prep_time are set. The error goes on both prep cells; any missing prep part
     ''' clears both.

@@ -205,7 +205,7 @@ Public Partial Class JALLABEX5Handler
 
         ' Only when a connection exists in user security mode, the package's dt_facility table is
         ' cleared and reloaded with every row from the database.
-        If Efd.package.Connection IsNot Nothing AndAlso Efd.package.Connection.SecurityMode = Common.Data.Connection.SecurityModes.user Then
+        If Efd.package.Connection IsNot Nothing AndAlso Efd.package.Connection.SecurityMode = EarthSoft.Common.Data.Connection.SecurityModes.user Then
             If Efd.package.Tables.Contains("dt_facility") Then
                 Efd.package.Tables("dt_facility").Clear()
 

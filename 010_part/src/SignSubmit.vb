@@ -1,6 +1,6 @@
 Imports Infragistics.Win.UltraWinGrid
-Imports SyreRa.EDP
-Imports SyreRa.Common
+Imports EarthSoft.EDP
+Imports EarthSoft.Common
 Imports System.IO
 
 ''' <summary>
@@ -12,24 +12,24 @@ Public Class SignSubmit
 
     ''' <summary>
     ''' Format definition passed to the constructor; its Schema.Id keys the remembered settings and
-    ''' names the output, and its package supplies the facility and location tables read in Load.
+    ''' names the output; its package supplies the facility table and its own tables the locations read in Load.
     ''' </summary>
     Public m_EFD As EddFormatDefinition
 
-    Public Sub New(ByVal efd As SyreRa.EDP.EddFormatDefinition)
+    Public Sub New(ByVal efd As EarthSoft.EDP.EddFormatDefinition)
         MyBase.New()
 
         'This call is required by the Windows Form Designer.
         InitializeComponent()
 
-        AddHandler Me.HelpRequested, AddressOf SyreRa.Common.Help.HelpRequested
+        AddHandler Me.HelpRequested, AddressOf EarthSoft.Common.Help.HelpRequested
         m_EFD = efd
 
         'Add any initialization after the InitializeComponent() call
 
     End Sub
 
-    Private resource As System.Resources.ResourceManager = SyreRa.Common.Resources.GetResourceManager()
+    Private resource As System.Resources.ResourceManager = EarthSoft.Common.Resources.GetResourceManager()
     ''' <summary>
     ''' UserName and Pwd hold the trimmed entries from the latest click; HashedPwd is the value that
     ''' is remembered and handed to SignAndSave.
@@ -111,7 +111,7 @@ Public Class SignSubmit
                     ' schema id with dots, so facility "F01" and schema "ABC" give
                     ' "<yyyyMMdd>.F01.ABC.zip".
                     Dim targetfile As String = String.Format("{0:yyyyMMdd}.{1}.{2}.zip", DateTime.Now, cbxFacility.Text, m_EFD.Schema.Id)
-                    Dim edpSubmit As SyreRa.enterprise.syrera.com.edpSubmit = m_EFD.CustomHandler.edpSubmit
+                    Dim edpSubmit As EarthSoft.enterprise.earthsoft.com.edpSubmit = m_EFD.CustomHandler.edpSubmit
 
                     statusText.Text = "Authenticating ..."
                     ' The work runs on the UI thread, so DoEvents lets the new status text paint
@@ -245,8 +245,8 @@ Public Class SignSubmit
         End If
 
         ' default the combobox to LOC_CODE from the jallabex5loc_v2 table, if it exists.
-        Dim loctable As EddTable = m_EFD.package.Tables("JALLABEX5LOC_v2")
-        Dim basiclocTable As EddTable = m_EFD.package.Tables("EVRATIA_BasicLOC_v2")
+        Dim loctable As EddTable = m_EFD.Tables("JALLABEX5LOC_v2")
+        Dim basiclocTable As EddTable = m_EFD.Tables("EVRATIA_BasicLOC_v2")
         Dim bLocFound As Boolean = False
         ' The text is cleared first, so it stays empty when neither table yields a usable row.
         cbxFacility.Text = String.Empty
