@@ -370,7 +370,7 @@ Public Class HZSTHandler
     Public Function hzGetDEPTH_TOP(ByVal eddRow As DataRow)
         ' A depth that does not pass IsNumeric becomes DBNull; a numeric value is returned in its
         ' original, unconverted form.
-        If Not IsNumeric(eddRow("DEPTH_TOP")) Then
+        If Not IsNumeric(eddRow("DEPTH_TOP").ToString) Then
             Return DBNull.Value
         End If
         Return eddRow("DEPTH_TOP")
@@ -378,7 +378,7 @@ Public Class HZSTHandler
 
     Public Function hzGetDEPTH_BOTM(ByVal eddRow As DataRow)
         ' Follows the same rule as hzGetDEPTH_TOP, applied to DEPTH_BOTM.
-        If Not IsNumeric(eddRow("DEPTH_BOTM")) Then
+        If Not IsNumeric(eddRow("DEPTH_BOTM").ToString) Then
             Return DBNull.Value
         End If
         Return eddRow("DEPTH_BOTM")

@@ -70,7 +70,7 @@ Namespace EarthSoft.EDP
         ERR66
         ERR69 = 69
         ERR74 = 74
-        _001 = 1
+        _001 = 101
         _002
         _003
         _004
@@ -92,7 +92,7 @@ Namespace EarthSoft.EDP
         _020
         _021
         _022
-        _065 = 65
+        _065 = 165
         _066
         ERR09_or_ERR10 = 1009
         ERR12_or_ERR13 = 1012

@@ -1,0 +1,12 @@
+-- Stand-in for the host's database: only the tables, columns, sequence and view that the
+-- handlers' SQL reads. Loaded in sql_mode ORACLE.
+CREATE OR REPLACE TABLE dt_facility (
+  facility_id INT PRIMARY KEY,
+  facility_code VARCHAR(40),
+  facility_name VARCHAR(100)
+);
+CREATE OR REPLACE TABLE dt_sample (
+  facility_id INT,
+  sample_id INT PRIMARY KEY,
+  sys_sample_code VARCHAR(40)
+);
