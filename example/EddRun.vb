@@ -59,7 +59,7 @@ Public Class Host
     ''' <summary>A grid edit: the cell's value is set, then the handler's Grid_AfterCellUpdate.</summary>
     Public Sub Edit(ByVal table As String, ByVal row As Integer, ByVal column As String, ByVal value As String)
         Dim target As UltraGridCell = Cell(table, row, column)
-        target.Value = value
+        target.Value = If(value.Length > 0, value, Nothing)
         Handler.Grid_AfterCellUpdate(New UltraGrid(Efd.Tables(table)), New CellEventArgs(target), Me)
     End Sub
 
@@ -70,7 +70,7 @@ Public Class Host
         Dim found As Integer = lookup.Find(value)
         If found < 0 Then Throw New ArgumentException(value & " is not in the list of " & column)
         target.Column.ValueList = New UltraDropDown With {.SelectedRow = New UltraGrid(lookup.Table).Row(lookup(found).Row)}
-        target.Value = value
+        target.Value = If(value.Length > 0, value, Nothing)
         Handler.Grid_AfterCellListCloseUp(New UltraGrid(Efd.Tables(table)), New CellEventArgs(target), Me)
         Handler.Grid_AfterCellUpdate(New UltraGrid(Efd.Tables(table)), New CellEventArgs(target), Me)
     End Sub

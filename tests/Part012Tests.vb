@@ -4,9 +4,7 @@ Imports Xunit
 ''' <summary>012 HZSTHandler: each job run through the example host on the example EDD of 012.</summary>
 Public Class Part012Tests
     Private Shared Function Loaded() As Host
-        Dim host As New Host(Repo.Path("012_part/src/HZST.xsd"), Repo.Path("012_part/example/package.xml"))
-        host.Load(Repo.Path("012_part/example"))
-        Return host
+        Return Repo.Loaded("012_part/src/HZST.xsd", "012_part/example/package.xml", "012_part/example")
     End Function
 
     <Fact>
@@ -19,8 +17,7 @@ Public Class Part012Tests
 
     <Fact>
     Public Sub NoResultsLoadedRaisesNoMissingResult()
-        Dim host As New Host(Repo.Path("012_part/src/HZST.xsd"))
-        host.Load(Repo.Path("012_part/example/HZSAMPLE.txt"))
+        Dim host As Host = Repo.Loaded("012_part/src/HZST.xsd", "", "012_part/example/HZSAMPLE.txt")
         Assert.DoesNotContain(host.Errors, Function(e) e.Contains("ERR01"))
     End Sub
 

@@ -181,11 +181,11 @@ Public Class MIMEVEXHandler : Inherits EarthSoft.EDP.EddCustomHandler
 
     ''' <summary>
     ''' Loads the row's cached strings only when the event row differs from _Row, so several columns
-    ''' of one row can be checked without re-reading it. Within the same row the cache is not
-    ''' refreshed. A caller that changes a cached column must first set _Row to Nothing, as
-    ''' Grid_AfterCellUpdate does for result_type_code.
+    ''' of one row can be checked without re-reading it. A change to one of the cached columns
+    ''' reloads them, so a fix on the same row is seen.
     ''' </summary>
     Private Sub Check_MIMEVEX(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
+        If {MIMEVEX.result_value, MIMEVEX.result_type_code, MIMEVEX.reportable_result, MIMEVEX.detect_yn, MIMEVEX.validate_yn}.Contains(CType(e.Column.Ordinal, MIMEVEX)) Then _Row = Nothing
         If Not (_Row Is e.Row) Then
             ' Each cached value is upper-cased, with DBNull read as an empty string, so the later
             ' ordinal comparisons with the upper-case constants match regardless of how the data
