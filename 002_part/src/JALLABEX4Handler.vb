@@ -286,6 +286,7 @@ Public Class JALLABEX4Handler
                 ERR21(e)
                 ERR24(e)
                 DQM01(e, Sample_Tst)
+                ERR33(e)
             Case "sample_matrix_code"
                 DQM01(e, Sample_Tst)
             Case "parent_sample_code"
@@ -476,7 +477,7 @@ Public Class JALLABEX4Handler
 
         If (dr.Item("detect_flag") IsNot System.DBNull.Value) AndAlso ([String].ToUpper(dr.Item("detect_flag")) = "Y") Then
             If ([String].ToUpper(dr.Item("result_type_code")) = "TRG") OrElse ([String].ToUpper(dr.Item("result_type_code")) = "TIC") Then
-                If ([String].ToUpper(dr.Item("cas_rn") <> "R4-6500")) AndAlso (dr.Item("result_value") Is System.DBNull.Value) Then
+                If ([String].ToUpper(dr.Item("cas_rn")) <> "R4-6500") AndAlso (dr.Item("result_value") Is System.DBNull.Value) Then
                     AddError(e.Row, e.Row.Table.Columns("detect_flag"), EddErrors._006)
                     Exit Sub
                 End If
@@ -892,11 +893,11 @@ Public Class JALLABEX4Handler
                     edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("parent_sample_code"))
                     edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("sys_loc_code"))
 
-                    If e.Cell.Row.Band.Key.ToUpper = "FSample" Then
+                    If e.Cell.Row.Band.Key.ToUpper = "VELBEVIK_FSAMPLE_V1" Then
                         edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("sys_loc_code"))
 
                     End If
-                    If e.Cell.Row.Band.Key.ToUpper = "EFW2LABTST" Then
+                    If e.Cell.Row.Band.Key.ToUpper = "VELBEVIK_TST_V1" Then
                         edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("subsample_amount"))
                     End If
 
@@ -932,11 +933,11 @@ Public Class JALLABEX4Handler
                     edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("lab_sample_id"))
 
                 Case "sample_matrix_code"
-                    If e.Cell.Row.Band.Key.ToUpper = "FSample" Then
+                    If e.Cell.Row.Band.Key.ToUpper = "VELBEVIK_FSAMPLE_V1" Then
                         edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("start_depth"))
                     End If
 
-                    If e.Cell.Row.Band.Key.ToUpper = "EFW2LABTST" Then
+                    If e.Cell.Row.Band.Key.ToUpper = "VELBEVIK_TST_V1" Then
                         edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("percent_moisture"))
                     End If
                 Case "subsample_amount"
