@@ -1,3 +1,5 @@
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>Paths in the checkout, found from the test assembly's folder, and hosts loaded from them.</summary>
 Public Class Repo
     Public Shared Function Path(ByVal relative As String) As String
