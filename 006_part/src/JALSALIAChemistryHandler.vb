@@ -493,7 +493,7 @@ Public Class JALSALIAChemistryHandler
         ' ERR40 to ERR44 share one pattern: a Field sample needs the named column, and the flag
         ' sits on that same column.
         Dim row As DataRow = e.Row
-        If row("sample_source") = "Field" AndAlso row("sample_delivery_group") Is DBNull.Value Then
+        If row("sample_source").ToString = "Field" AndAlso row("sample_delivery_group") Is DBNull.Value Then
             AddError(e.Row, e.Row.Table.Columns("sample_delivery_group"), EddErrors.ERR40)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("sample_delivery_group"), EddErrors.ERR40)
@@ -504,7 +504,7 @@ Public Class JALSALIAChemistryHandler
     ' ERR41: If sample_source = 'Field', sample_date is required
     Public Sub ERR41(ByVal e As DataColumnChangeEventArgs)
         Dim row As DataRow = e.Row
-        If row("sample_source") = "Field" AndAlso row("sample_date") Is DBNull.Value Then
+        If row("sample_source").ToString = "Field" AndAlso row("sample_date") Is DBNull.Value Then
             AddError(e.Row, e.Row.Table.Columns("sample_date"), EddErrors.ERR41)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("sample_date"), EddErrors.ERR41)
@@ -515,7 +515,7 @@ Public Class JALSALIAChemistryHandler
     ' ERR42: If sample_source = 'Field', sample_time is required
     Public Sub ERR42(ByVal e As DataColumnChangeEventArgs)
         Dim row As DataRow = e.Row
-        If row("sample_source") = "Field" AndAlso row("sample_time") Is DBNull.Value Then
+        If row("sample_source").ToString = "Field" AndAlso row("sample_time") Is DBNull.Value Then
             AddError(e.Row, e.Row.Table.Columns("sample_time"), EddErrors.ERR42)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("sample_time"), EddErrors.ERR42)
@@ -526,7 +526,7 @@ Public Class JALSALIAChemistryHandler
     ' ERR43: If sample_source = 'Field', sent_to_lab_date is required
     Public Sub ERR43(ByVal e As DataColumnChangeEventArgs)
         Dim row As DataRow = e.Row
-        If row("sample_source") = "Field" AndAlso row("sent_to_lab_date") Is DBNull.Value Then
+        If row("sample_source").ToString = "Field" AndAlso row("sent_to_lab_date") Is DBNull.Value Then
             AddError(e.Row, e.Row.Table.Columns("sent_to_lab_date"), EddErrors.ERR43)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("sent_to_lab_date"), EddErrors.ERR43)
@@ -537,7 +537,7 @@ Public Class JALSALIAChemistryHandler
     ' ERR44: If sample_source = 'Field', sample_receipt_date is required
     Public Sub ERR44(ByVal e As DataColumnChangeEventArgs)
         Dim row As DataRow = e.Row
-        If row("sample_source") = "Field" AndAlso row("sample_receipt_date") Is DBNull.Value Then
+        If row("sample_source").ToString = "Field" AndAlso row("sample_receipt_date") Is DBNull.Value Then
             AddError(e.Row, e.Row.Table.Columns("sample_receipt_date"), EddErrors.ERR44)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("sample_receipt_date"), EddErrors.ERR44)
@@ -706,12 +706,12 @@ Public Class JALSALIAChemistryHandler
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("organic_yn"))
 
             Case "lab_qualifiers"
-                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("reportable_results"))
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("reportable_result"))
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("organic_yn"))
 
             Case "organic_yn"
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("lab_qualifiers"))
-                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("reportable_results"))
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("reportable_result"))
 
             Case "sys_loc_code"
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("sample_type_code"))
