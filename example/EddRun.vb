@@ -59,6 +59,7 @@ Public Class Host
     ''' <summary>A grid edit: the cell's value is set, then the handler's Grid_AfterCellUpdate.</summary>
     Public Sub Edit(ByVal table As String, ByVal row As Integer, ByVal column As String, ByVal value As String)
         Dim target As UltraGridCell = Cell(table, row, column)
+        Rechecked.Clear()
         target.Value = If(value.Length > 0, value, Nothing)
         Handler.Grid_AfterCellUpdate(New UltraGrid(Efd.Tables(table)), New CellEventArgs(target), Me)
     End Sub
@@ -69,6 +70,7 @@ Public Class Host
         Dim lookup As EddLookup = CType(Efd.Tables(table).Columns(column), EddColumn).Lookup
         Dim found As Integer = lookup.Find(value)
         If found < 0 Then Throw New ArgumentException(value & " is not in the list of " & column)
+        Rechecked.Clear()
         target.Column.ValueList = New UltraDropDown With {.SelectedRow = New UltraGrid(lookup.Table).Row(lookup(found).Row)}
         target.Value = If(value.Length > 0, value, Nothing)
         Handler.Grid_AfterCellListCloseUp(New UltraGrid(Efd.Tables(table)), New CellEventArgs(target), Me)
@@ -77,11 +79,16 @@ Public Class Host
 
     ''' <summary>A click on the cell's button.</summary>
     Public Sub Button(ByVal table As String, ByVal row As Integer, ByVal column As String)
+        Rechecked.Clear()
         Handler.Grid_ClickCellButton(New UltraGrid(Efd.Tables(table)), New CellEventArgs(Cell(table, row, column)), Me)
     End Sub
 
+    ''' <summary>The cells that the handler had re-checked since the last grid action.</summary>
+    Public ReadOnly Rechecked As New List(Of String)
+
     ''' <summary>The grid's re-check of a cell: its value is committed again, which raises ColumnChanged.</summary>
     Public Sub AfterCellUpdate(ByVal sender As Object, ByVal cell As UltraGridCell, ByVal ParamArray more As Object())
+        Rechecked.Add(cell.Column.Key)
         cell.Value = cell.Value
     End Sub
 
@@ -169,6 +176,7 @@ Module EddRun
             End Select
             If {"--edit", "--pick", "--button"}.Contains(o(0)) Then
                 Console.WriteLine("{0} row {1}: {2}", o(1), o(2), Host.Filled(host.Efd.Tables(o(1)).Rows(CInt(o(2)) - 1)))
+                Console.WriteLine("re-checked: " & String.Join(", ", host.Rechecked))
                 host.Errors.ForEach(AddressOf Console.WriteLine)
             End If
         Next

@@ -745,15 +745,15 @@ Public Class SolrevelHandler
 
                     edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("reportable_result"))
                     edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("organic_yn"))
-                    edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("validated_qualifiers"))
+                    edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("validator_qualifiers"))
                     edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("interpreted_qualifiers"))
-                Case "validated_qualifiers"
+                Case "validator_qualifiers"
 
                     edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("lab_qualifiers"))
                     edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("interpreted_qualifiers"))
                 Case "interpreted_qualifiers"
                     edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("lab_qualifiers"))
-                    edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("validate_qualifiers"))
+                    edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("validator_qualifiers"))
                 Case "organic_yn"
                     edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("lab_qualifiers"))
                     edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("reportable_result"))

@@ -189,6 +189,7 @@ Namespace Infragistics.Win.UltraWinGrid
 
         Default Public ReadOnly Property Item(ByVal key As String) As UltraGridCell
             Get
+                If _Row.Band.Columns(key) Is Nothing Then Throw New ArgumentException("The band has no column " & key)
                 Return New UltraGridCell(_Row, _DataRow, _Row.Band.Columns(key))
             End Get
         End Property
