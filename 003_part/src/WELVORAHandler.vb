@@ -171,6 +171,8 @@ Public Class WELVORAHandler
         AddHandler Well_v1.ColumnChanged, AddressOf CheckWell_v1
         AddHandler WellConstruction_v1.ColumnChanged, AddressOf CheckWellConstruction_v1
         AddHandler FieldSample_v1.RowChanged, AddressOf ERR20
+        AddHandler HistoricalChemistry_v1.ColumnChanged, AddressOf CheckHistoricalChemistry_v1
+        AddHandler Efd.Tables("HistoricalLocation_v1").ColumnChanged, AddressOf CheckHistoricalLocation_v1
 
         ' Parent relations are fetched by constraint name. ERR08_09_10 and ERR20 move between
         ' sample and result rows through them.
@@ -475,6 +477,9 @@ Public Class WELVORAHandler
             If rows.Length = 0 Then
                 AddError(e.Row, e.Row.Table.Columns("segment_type"), EddErrors.ERR69)
                 AddError(e.Row, e.Row.Table.Columns("material_type_code"), EddErrors.ERR69)
+            Else
+                RemoveError(e.Row, e.Row.Table.Columns("segment_type"), EddErrors.ERR69)
+                RemoveError(e.Row, e.Row.Table.Columns("material_type_code"), EddErrors.ERR69)
             End If
         End If
 

@@ -514,8 +514,11 @@ Namespace EarthSoft.EDP
             Return If(rows.Length > 0, CInt(rows(0)("sample_id")), -1)
         End Function
 
+        ''' <summary>Keeps the code on the cell (on the row where column is Nothing), unless the code is disabled or the row is a comment.</summary>
         Public Sub AddError(ByVal row As DataRow, ByVal column As DataColumn, ByVal code As EddErrors)
             If _Err IsNot Nothing AndAlso _Err.GetStatus(code) = EddError.ErrorStatus.Disabled Then Return
+            Dim efd As EddFormatDefinition = TryCast(row.Table.DataSet, EddFormatDefinition)
+            If efd IsNot Nothing AndAlso efd.CommentIndicator.Any(Function(c) row(0).ToString.StartsWith(c)) Then Return
             Dim errors As Dictionary(Of DataRow, List(Of KeyValuePair(Of DataColumn, EddErrors))) = CType(row.Table, EddTable).Errors
             If Not errors.ContainsKey(row) Then errors(row) = New List(Of KeyValuePair(Of DataColumn, EddErrors))
             Dim item As New KeyValuePair(Of DataColumn, EddErrors)(column, code)
