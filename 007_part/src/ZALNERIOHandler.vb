@@ -1131,7 +1131,7 @@ Public Class ZALNERIOHandler
                 If e.Cell.Row.Band.Key.ToUpper = "AECOMFSAMPLE" Then
                     edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("sys_loc_code"))
                 End If
-                If e.Cell.Row.Band.Key.ToUpper = "AECOMLABTST" Then
+                If e.Cell.Row.Band.Key.ToUpper = "ZALNERIOLABTST" Then
                     edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("subsample_amount"))
                 End If
             Case "sample_date"
@@ -1150,11 +1150,11 @@ Public Class ZALNERIOHandler
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("lab_sample_id"))
             Case "sample_matrix_code"
                 ' Refreshes start_depth for ERR25 in the field sample band, and percent_moisture
-                ' for DQM01 in the band keyed AECOMLABTST.
+                ' for DQM01 in the band keyed ZALNERIOLABTST.
                 If e.Cell.Row.Band.Key.ToUpper = "AECOMFSAMPLE" Then
                     edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("start_depth"))
                 End If
-                If e.Cell.Row.Band.Key.ToUpper = "AECOMLABTST" Then
+                If e.Cell.Row.Band.Key.ToUpper = "ZALNERIOLABTST" Then
                     edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("percent_moisture"))
                 End If
             Case "subsample_amount"
