@@ -97,9 +97,15 @@ Public Class Host
         Return String.Join(" ", row.Table.Columns.Cast(Of DataColumn).Where(Function(c) Not row.IsNull(c)).Select(Function(c) c.ColumnName & "=" & row(c).ToString))
     End Function
 
-    ''' <summary>Calls the handler's public function on each row of the table, with a new row of the target table when it takes two.</summary>
+    ''' <summary>
+    ''' Calls the handler's public function on each row of the table, with a new row of the target
+    ''' table when it takes two. A target given as TABLE.COLUMN is mapped as the host maps: the
+    ''' result goes into that column and the row is added to its table.
+    ''' </summary>
     Public Function Map(ByVal table As String, ByVal functionName As String, Optional ByVal target As String = "") As List(Of String)
         Dim method As MethodInfo = Handler.GetType.GetMethod(functionName)
+        Dim targetColumn As String = If(target.Contains("."), target.Substring(target.IndexOf(".") + 1), "")
+        If targetColumn.Length > 0 Then target = target.Substring(0, target.IndexOf("."))
         Dim lines As New List(Of String)
         For Each row As DataRow In Efd.Tables(table).Rows
             Dim targetRow As DataRow = If(target.Length > 0, Efd.package.Tables(target).NewRow, Nothing)
@@ -107,6 +113,10 @@ Public Class Host
             Dim result As Object
             Try
                 result = method.Invoke(Handler, args)
+                If targetColumn.Length > 0 Then
+                    targetRow(targetColumn) = If(result, DBNull.Value)
+                    targetRow.Table.Rows.Add(targetRow)
+                End If
             Catch ex As TargetInvocationException
                 result = "threw " & ex.InnerException.Message
             End Try

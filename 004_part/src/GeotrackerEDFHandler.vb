@@ -732,7 +732,7 @@ Public Class GeotrackerEDFHandler
     ''' </summary>
     Public Function ScreenEndDepth(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As [Object]
         targetRow("depth_unit") = DBNull.Value
-        If eddRow.IsNull("SCRE_DEPTH") OrElse eddRow.IsNull("SCREEN_DEPTH") Then Return System.DBNull.Value
+        If eddRow.IsNull("SCRE_DEPTH") OrElse eddRow.IsNull("SCREEN_LENGTH") Then Return System.DBNull.Value
         targetRow("depth_unit") = "FT"
         Return CDbl(eddRow("SCRE_DEPTH")) + CDbl(eddRow("SCREEN_LENGTH"))
     End Function
