@@ -25,10 +25,14 @@ Public Class Host
         Handler.AddDataHandlers(Efd)
     End Sub
 
-    ''' <summary>Loads each file (every file of a folder) through the handler's Open, then refreshes each table once.</summary>
+    ''' <summary>
+    ''' Loads each file through the handler's Open (the files of a folder in the order of the format's
+    ''' tables that their names hold), then refreshes each table once.
+    ''' </summary>
     Public Sub Load(ByVal ParamArray paths As String())
+        Dim order As Func(Of String, Integer) = Function(file) Efd.Tables.Cast(Of DataTable).TakeWhile(Function(t) Not Path.GetFileName(file).ToUpper.Contains(t.TableName.ToUpper)).Count
         For Each item As String In paths
-            For Each file As String In If(Directory.Exists(item), Directory.GetFiles(item), {item})
+            For Each file As String In If(Directory.Exists(item), Directory.GetFiles(item).OrderBy(order).ThenBy(Function(f) f), {item})
                 Handler.Open(file, Efd)
             Next
         Next

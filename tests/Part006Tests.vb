@@ -19,7 +19,7 @@ Public Class Part006Tests
         Assert.Equal({"sys_loc_code ERR19", "start_depth ERR25", "sample_delivery_group ERR40", "sample_receipt_date ERR46", "sample_delivery_group ERR37_or_ERR38"}, Codes(host, Sample, 1))
         Assert.Equal({"parent_sample_code ERR21", "sample_date ERR24", "depth_unit ERR34", "end_depth ERR12_or_ERR13"}, Codes(host, Sample, 2))
         Assert.Equal({"end_depth ERR12_or_ERR13", "(row) ERR20"}, Codes(host, Sample, 3))
-        Assert.Equal({"result_value ERR48", "qc_spike_measured EDDInvalidRangeError", "lab_name_code ERR27", "lab_sample_id ERR28", "analysis_date ERR09_or_ERR10", "detect_flag ERR22"}, Codes(host, Result, 1))
+        Assert.Equal({"analysis_date ERR09_or_ERR10", "result_value ERR48", "qc_spike_measured EDDInvalidRangeError", "lab_name_code ERR27", "lab_sample_id ERR28", "detect_flag ERR22"}, Codes(host, Result, 1))
         Assert.Equal({"result_unit ERR29", "detection_limit_unit ERR30"}, Codes(host, Result, 2))
         Assert.Equal({"sys_sample_code ERR47"}, Codes(host, "JALSALIA_Bat_v1", 2))
         Assert.Contains("JALSALIA_SMP_v1 row 3 (row) ERR20: Check ERR20 failed.", host.Errors)
@@ -41,7 +41,7 @@ Public Class Part006Tests
         host.Edit(Result, 1, "organic_yn", "Y")
         host.Edit(Result, 1, "qc_original_conc", "7")
         host.Edit(Result, 1, "analysis_location", "XX")
-        Assert.Equal({"result_value ERR48", "analysis_date ERR09_or_ERR10", "detect_flag ERR22"}, Codes(host, Result, 1))
+        Assert.Equal({"analysis_date ERR09_or_ERR10", "result_value ERR48", "detect_flag ERR22"}, Codes(host, Result, 1))
         host.Edit(Result, 1, "result_value", "2")
         Assert.Equal({"analysis_date ERR09_or_ERR10", "result_unit ERR29"}, Codes(host, Result, 1))
     End Sub

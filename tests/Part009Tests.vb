@@ -21,7 +21,7 @@ Public Class Part009Tests
         Assert.Equal({"parent_sample_code ERR10", "depth_unit ERR38"}, Codes(host, "DeltaFSMP_v1", 1))
         Assert.Equal({"sample_type_code ERR30", "fs_qualifier ERR30"}, Codes(host, "DeltaFSMP_v1", 2))
         Assert.Equal({"sample_type_code ERR30", "fs_qualifier ERR30"}, Codes(host, "DeltaFSMP_v1", 3))
-        Assert.Equal({"detect_flag ERR06", "reportable_result ERR02", "dilution_factor ERR66", "analysis_date ERR9"}, Codes(host, Result, 1))
+        Assert.Equal({"analysis_date ERR9", "detect_flag ERR06", "reportable_result ERR02", "dilution_factor ERR66"}, Codes(host, Result, 1))
         Assert.Equal({"result_unit ERR39", "detect_flag ERR05"}, Codes(host, Result, 2))
         Assert.Equal({"detect_flag ERR33", "lab_qualifiers ERR33"}, Codes(host, Result, 3))
         Assert.Equal({"analysis_date ERR9", "detect_flag ERR40", "result_value ERR40"}, Codes(host, "DeltaFieldResults_v1", 1))

@@ -302,7 +302,7 @@ Public Class PELBETRAHandler
     Public Function conditional_dt_sample_parameter_ISPT_MAIN(ByVal eddRow As DataRow) As Boolean
         '[RC] N, INC1/PEN1 ... N [=] N calculation, does not apply to RC
         Dim x As Boolean = False
-        If Not eddRow("N").length = 0 Then
+        If Not eddRow("N").ToString.length = 0 Then
             x = True
         End If
         Return x
@@ -310,7 +310,7 @@ Public Class PELBETRAHandler
     Public Function conditional_dt_sample_parameter_ISPT_REP(ByVal eddRow As DataRow) As Boolean
         '[RC] N, INC1/PEN1...  N [=] N calculation, does not apply to RC
         Dim x As Boolean = False
-        If Not eddRow("N").length = 0 Then
+        If Not eddRow("N").ToString.length = 0 Then
             x = True
         End If
         Return x
@@ -318,7 +318,7 @@ Public Class PELBETRAHandler
     Public Function conditional_dt_sample_parameter_ISPT_INC1(ByVal eddRow As DataRow) As Boolean
         '[SPT] INC1
         Dim x As Boolean = False
-        If Not eddRow("INC1").length = 0 Then
+        If Not eddRow("INC1").ToString.length = 0 Then
             x = True
         End If
         Return x
@@ -326,7 +326,7 @@ Public Class PELBETRAHandler
     Public Function conditional_dt_sample_parameter_ISPT_PEN1(ByVal eddRow As DataRow) As Boolean
         '[SPT] PEN1
         Dim x As Boolean = False
-        If Not eddRow("PEN1").length = 0 Then
+        If Not eddRow("PEN1").ToString.length = 0 Then
             x = True
         End If
         Return x
@@ -334,7 +334,7 @@ Public Class PELBETRAHandler
     Public Function conditional_dt_sample_parameter_ISPT_INC3(ByVal eddRow As DataRow) As Boolean
         '[SPT] INC3 
         Dim x As Boolean = False
-        If Not eddRow("INC3").length = 0 Then
+        If Not eddRow("INC3").ToString.length = 0 Then
             x = True
         End If
         Return x
@@ -342,7 +342,7 @@ Public Class PELBETRAHandler
     Public Function conditional_dt_sample_parameter_ISPT_PEN3(ByVal eddRow As DataRow) As Boolean
         '[SPT] PEN3
         Dim x As Boolean = False
-        If Not eddRow("PEN3").length = 0 Then
+        If Not eddRow("PEN3").ToString.length = 0 Then
             x = True
         End If
         Return x
@@ -350,7 +350,7 @@ Public Class PELBETRAHandler
     Public Function conditional_dt_sample_parameter_ISPT_INC4(ByVal eddRow As DataRow) As Boolean
         '[SPT] INC4
         Dim x As Boolean = False
-        If Not eddRow("INC4").length = 0 Then
+        If Not eddRow("INC4").ToString.length = 0 Then
             x = True
         End If
         Return x
@@ -358,7 +358,7 @@ Public Class PELBETRAHandler
     Public Function conditional_dt_sample_parameter_ISPT_PEN4(ByVal eddRow As DataRow) As Boolean
         '[SPT] PEN4
         Dim x As Boolean = False
-        If Not eddRow("PEN4").length = 0 Then
+        If Not eddRow("PEN4").ToString.length = 0 Then
             x = True
         End If
         Return x
@@ -1151,7 +1151,7 @@ Public Class PELBETRAHandler
         largestLithoEndDepth = lithoEndDepth_dblary(lithoList.Length)
 
         'build array and sort for correct startEndDepth
-        ReDim lithoStartDepth_dblary(0 To lithoList.Length)
+        ReDim lithoStartDepth_dblary(0 To Math.Max(lithoList.Length - 1, 0))
         Dim j As Integer
         For j = 0 To lithoList.Length - 1
             Double.TryParse(lithoList(j)("start_depth"), lithoStartDepth_dblary(j))
@@ -1415,8 +1415,8 @@ Public Class PELBETRAHandler
         Dim start_depch_dbl As Double
         Dim end_depch_dbl As Double
         Dim eddrow As DataRow = e.Row
-        Double.TryParse(eddrow("start_depth"), start_depch_dbl)
-        Double.TryParse(eddrow("end_depth"), end_depch_dbl)
+        Double.TryParse(eddrow("start_depth").ToString, start_depch_dbl)
+        Double.TryParse(eddrow("end_depth").ToString, end_depch_dbl)
         If eddrow("start_depth") IsNot DBNull.Value AndAlso eddrow("end_depth") IsNot DBNull.Value AndAlso start_depch_dbl > end_depch_dbl Then
             AddError(e.Row, e.Row.Table.Columns("end_depth"), EarthSoft.EDP.EddErrors.CustomError2)
         Else
@@ -1445,7 +1445,7 @@ Public Class PELBETRAHandler
         Dim largestlithoenddepth_dbl As Double
         Dim rownumlithostartdepth_int As Integer
         For rownumlithostartdepth_int = 0 To eddrow_ary.Length - 1
-            Double.TryParse(eddrow_ary(rownumlithostartdepth_int).Item("end_depth"), lithostartdepth_dblary(rownumlithostartdepth_int))
+            Double.TryParse(eddrow_ary(rownumlithostartdepth_int).Item("end_depth").ToString, lithostartdepth_dblary(rownumlithostartdepth_int))
         Next
         Array.Sort(lithostartdepth_dblary)
         largestlithoenddepth_dbl = lithostartdepth_dblary(eddrow_ary.Length)
@@ -1453,7 +1453,7 @@ Public Class PELBETRAHandler
         'Add or clear the Error.
         Dim start_depch_dbl As Double
         With e.Row
-            If largestlithoenddepth_dbl > 0 AndAlso Double.TryParse(.Item("start_depth"), start_depch_dbl) AndAlso start_depch_dbl > largestlithoenddepth_dbl Then
+            If largestlithoenddepth_dbl > 0 AndAlso Double.TryParse(.Item("start_depth").ToString, start_depch_dbl) AndAlso start_depch_dbl > largestlithoenddepth_dbl Then
                 AddError(e.Row, .Table.Columns("start_depth"), EarthSoft.EDP.EddErrors.CustomError3)
             Else
                 RemoveError(e.Row, e.Row.Table.Columns("start_depth"), EarthSoft.EDP.EddErrors.CustomError3)
@@ -1463,11 +1463,11 @@ Public Class PELBETRAHandler
 
     ''' <summary>
     ''' Flags PEN4 when PEN3 plus PEN4 is over 300, so a sum of exactly 300 passes; the two column
-    ''' values are added late-bound.
+    ''' values are converted to numbers before they are added.
     ''' </summary>
     Friend Sub ERR4(ByVal e As DataColumnChangeEventArgs)
         Dim eddrow As DataRow = e.Row
-        If eddrow("PEN3") IsNot DBNull.Value AndAlso eddrow("PEN4") IsNot DBNull.Value AndAlso (eddrow("PEN3") + eddrow("PEN4")) > 300 Then
+        If eddrow("PEN3") IsNot DBNull.Value AndAlso eddrow("PEN4") IsNot DBNull.Value AndAlso (CDbl(eddrow("PEN3")) + CDbl(eddrow("PEN4"))) > 300 Then
             AddError(e.Row, e.Row.Table.Columns("PEN4"), EarthSoft.EDP.EddErrors.CustomError4)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("PEN4"), EarthSoft.EDP.EddErrors.CustomError4)
@@ -1513,7 +1513,7 @@ Public Class PELBETRAHandler
         Dim largestlithoenddepth_dbl As Double
         Dim rownumlithoenddepth_int As Integer
         For rownumlithoenddepth_int = 0 To eddrow_ary.Length - 1
-            Double.TryParse(eddrow_ary(rownumlithoenddepth_int).Item("end_depth"), lithoenddepth_dblary(rownumlithoenddepth_int))
+            Double.TryParse(eddrow_ary(rownumlithoenddepth_int).Item("end_depth").ToString, lithoenddepth_dblary(rownumlithoenddepth_int))
         Next
         Array.Sort(lithoenddepth_dblary)
         largestlithoenddepth_dbl = lithoenddepth_dblary(eddrow_ary.Length)
@@ -1521,7 +1521,7 @@ Public Class PELBETRAHandler
         'Add or clear the Error.
         Dim end_depch_dbl As Double
         With e.Row
-            If largestlithoenddepth_dbl > 0 AndAlso Double.TryParse(.Item("end_depth"), end_depch_dbl) AndAlso end_depch_dbl > largestlithoenddepth_dbl Then
+            If largestlithoenddepth_dbl > 0 AndAlso Double.TryParse(.Item("end_depth").ToString, end_depch_dbl) AndAlso end_depch_dbl > largestlithoenddepth_dbl Then
                 AddError(e.Row, .Table.Columns("end_depth"), EarthSoft.EDP.EddErrors.CustomError6)
             Else
                 RemoveError(e.Row, .Table.Columns("end_depth"), EarthSoft.EDP.EddErrors.CustomError6)
@@ -1537,8 +1537,8 @@ Public Class PELBETRAHandler
         Dim eddrow As DataRow = e.Row
         Dim rqd_dbl As Double
         Dim tcr_dbl As Double
-        Double.TryParse(eddrow("RQD"), rqd_dbl)
-        Double.TryParse(eddrow("TCR"), tcr_dbl)
+        Double.TryParse(eddrow("RQD").ToString, rqd_dbl)
+        Double.TryParse(eddrow("TCR").ToString, tcr_dbl)
         If eddrow("RQD") IsNot DBNull.Value AndAlso eddrow("TCR") IsNot DBNull.Value AndAlso rqd_dbl > tcr_dbl Then
             AddError(e.Row, e.Row.Table.Columns("RQD"), EarthSoft.EDP.EddErrors.CustomError7)
         Else
@@ -1555,8 +1555,8 @@ Public Class PELBETRAHandler
     Friend Sub ERR8(ByVal e As DataColumnChangeEventArgs)
         Dim value As Double
         Dim eddrow As DataRow = e.Row
-        Double.TryParse(eddrow("result_value"), value)
-        If eddrow("result_value") IsNot DBNull.Value AndAlso eddrow("result_unit") Is DBNull.Value AndAlso eddrow("CAS_RN") = "pH" AndAlso eddrow("sample_method") = "D" AndAlso (value < 6 Or value > 10) Then
+        Double.TryParse(eddrow("result_value").ToString, value)
+        If eddrow("result_value") IsNot DBNull.Value AndAlso eddrow("result_unit") Is DBNull.Value AndAlso eddrow("CAS_RN").ToString = "pH" AndAlso eddrow("sample_method").ToString = "D" AndAlso (value < 6 Or value > 10) Then
             AddError(e.Row, e.Row.Table.Columns("result_value"), EarthSoft.EDP.EddErrors.CustomError8)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("result_value"), EarthSoft.EDP.EddErrors.CustomError8)
@@ -1570,8 +1570,8 @@ Public Class PELBETRAHandler
     Friend Sub ERR9(ByVal e As DataColumnChangeEventArgs)
         Dim value As Double
         Dim eddrow As DataRow = e.Row
-        Double.TryParse(eddrow("result_value"), value)
-        If eddrow("result_value") IsNot DBNull.Value AndAlso eddrow("analytic_method") = "SOLID21WAT" AndAlso eddrow("CAS_RN") = "14808-79-8" AndAlso (value < 0.01 Or value > 100) Then
+        Double.TryParse(eddrow("result_value").ToString, value)
+        If eddrow("result_value") IsNot DBNull.Value AndAlso eddrow("analytic_method").ToString = "SOLID21WAT" AndAlso eddrow("CAS_RN").ToString = "14808-79-8" AndAlso (value < 0.01 Or value > 100) Then
             AddError(e.Row, e.Row.Table.Columns("result_value"), EarthSoft.EDP.EddErrors.CustomError9)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("result_value"), EarthSoft.EDP.EddErrors.CustomError9)
@@ -1585,8 +1585,8 @@ Public Class PELBETRAHandler
     Friend Sub ERR10(ByVal e As DataColumnChangeEventArgs)
         Dim value As Double
         Dim eddrow As DataRow = e.Row
-        Double.TryParse(eddrow("result_value"), value)
-        If eddrow("result_value") IsNot DBNull.Value AndAlso eddrow("analytic_method") = "SOLIDWAT" AndAlso eddrow("CAS_RN") = "16887-00-6" AndAlso (value < 0.01 Or value > 10) Then
+        Double.TryParse(eddrow("result_value").ToString, value)
+        If eddrow("result_value") IsNot DBNull.Value AndAlso eddrow("analytic_method").ToString = "SOLIDWAT" AndAlso eddrow("CAS_RN").ToString = "16887-00-6" AndAlso (value < 0.01 Or value > 10) Then
             AddError(e.Row, e.Row.Table.Columns("result_value"), EarthSoft.EDP.EddErrors.CustomError10)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("result_value"), EarthSoft.EDP.EddErrors.CustomError10)
@@ -1601,8 +1601,8 @@ Public Class PELBETRAHandler
     Friend Sub ERR11(ByVal e As DataColumnChangeEventArgs)
         Dim value As Double
         Dim eddrow As DataRow = e.Row
-        Double.TryParse(eddrow("result_value"), value)
-        If eddrow("result_value") IsNot DBNull.Value AndAlso eddrow("CAS_RN") = "pH" AndAlso eddrow("sample_method") = "W" AndAlso (value < 6 Or value > 10.5) Then
+        Double.TryParse(eddrow("result_value").ToString, value)
+        If eddrow("result_value") IsNot DBNull.Value AndAlso eddrow("CAS_RN").ToString = "pH" AndAlso eddrow("sample_method").ToString = "W" AndAlso (value < 6 Or value > 10.5) Then
             AddError(e.Row, e.Row.Table.Columns("result_value"), EarthSoft.EDP.EddErrors.CustomError11)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("result_value"), EarthSoft.EDP.EddErrors.CustomError11)
@@ -1616,8 +1616,8 @@ Public Class PELBETRAHandler
     Friend Sub ERR12(ByVal e As DataColumnChangeEventArgs)
         Dim value As Double
         Dim eddrow As DataRow = e.Row
-        Double.TryParse(eddrow("result_value"), value)
-        If eddrow("result_value") IsNot DBNull.Value AndAlso eddrow("analytic_method") = "WATER" AndAlso eddrow("CAS_RN") = "14808-79-8" AndAlso (value < 0.1 Or value > 50) Then
+        Double.TryParse(eddrow("result_value").ToString, value)
+        If eddrow("result_value") IsNot DBNull.Value AndAlso eddrow("analytic_method").ToString = "WATER" AndAlso eddrow("CAS_RN").ToString = "14808-79-8" AndAlso (value < 0.1 Or value > 50) Then
             AddError(e.Row, e.Row.Table.Columns("result_value"), EarthSoft.EDP.EddErrors.CustomError12)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("result_value"), EarthSoft.EDP.EddErrors.CustomError12)
@@ -1631,8 +1631,8 @@ Public Class PELBETRAHandler
     Friend Sub ERR13(ByVal e As DataColumnChangeEventArgs)
         Dim value As Double
         Dim eddrow As DataRow = e.Row
-        Double.TryParse(eddrow("result_value"), value)
-        If eddrow("result_value") IsNot DBNull.Value AndAlso eddrow("analytic_method") = "WATER" AndAlso eddrow("CAS_RN") = "16887-00-6" AndAlso (value < 0.1 Or value > 1000) Then
+        Double.TryParse(eddrow("result_value").ToString, value)
+        If eddrow("result_value") IsNot DBNull.Value AndAlso eddrow("analytic_method").ToString = "WATER" AndAlso eddrow("CAS_RN").ToString = "16887-00-6" AndAlso (value < 0.1 Or value > 1000) Then
             AddError(e.Row, e.Row.Table.Columns("result_value"), EarthSoft.EDP.EddErrors.CustomError13)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("result_value"), EarthSoft.EDP.EddErrors.CustomError13)

@@ -311,11 +311,11 @@ Namespace EarthSoft.EDP
             Next
         End Sub
 
-        ''' <summary>Adds a row cell by cell, so each cell raises ColumnChanged and the row RowChanged.</summary>
+        ''' <summary>Adds a row cell by cell in the format's column order, so each cell raises ColumnChanged and the row RowChanged.</summary>
         Public Function AddRow(ByVal values As IList(Of String), ByVal columns As IList(Of DataColumn)) As DataRow
             Dim row As DataRow = NewRow()
-            For i As Integer = 0 To Math.Min(values.Count, columns.Count) - 1
-                If columns(i) IsNot Nothing AndAlso values(i).Trim.Length > 0 Then row(columns(i)) = values(i).Trim
+            For Each i As Integer In Enumerable.Range(0, Math.Min(values.Count, columns.Count)).Where(Function(n) columns(n) IsNot Nothing).OrderBy(Function(n) columns(n).Ordinal)
+                If values(i).Trim.Length > 0 Then row(columns(i)) = values(i).Trim
             Next
             Rows.Add(row)
             Return row

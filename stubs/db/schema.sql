@@ -10,3 +10,10 @@ CREATE OR REPLACE TABLE dt_sample (
   sample_id INT PRIMARY KEY,
   sys_sample_code VARCHAR(40)
 );
+CREATE OR REPLACE TABLE dt_location (
+  facility_id INT,
+  sys_loc_code VARCHAR(40),
+  si_report_no VARCHAR(40),
+  si_report_bh_no VARCHAR(40)
+);
+CREATE OR REPLACE SEQUENCE BOREHOLE_SEQUENCE START WITH 1000;
