@@ -968,8 +968,8 @@ Public Class UK_EQEDDHandler
 
             t.analytic_method = eddRow.Item("lab_anl_method_name").ToString
             t.analysis_date = eddRow.Item("analysis_date")
-            t.fraction = eddRow.Item("total_or_dissolved")
-            t.test_type = eddRow.Item("test_type")
+            t.fraction = eddRow.Item("total_or_dissolved").ToString
+            t.test_type = eddRow.Item("test_type").ToString
 
         End If
 
