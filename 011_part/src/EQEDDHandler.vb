@@ -1195,14 +1195,14 @@ Public Class EQEDDHandler
         If eddRow.Table.TableName = "FieldResults_v1" Then
 
             currentKey.analytic_method = GetAnalyticMethod(eddRow)
-            currentKey.analysis_date = eddRow.Item("result_date").ToString()
+            currentKey.analysis_date = If(eddRow.IsNull("result_date"), DateTime.MinValue, eddRow.Item("result_date"))
 
             currentKey.fraction = "N"
             currentKey.test_type = "INITIAL"
 
         Else
             currentKey.analytic_method = eddRow.Item("lab_anl_method_name").ToString()
-            currentKey.analysis_date = eddRow.Item("analysis_date").ToString()
+            currentKey.analysis_date = If(eddRow.IsNull("analysis_date"), DateTime.MinValue, eddRow.Item("analysis_date"))
 
             currentKey.fraction = eddRow.Item("total_or_dissolved").ToString()
             currentKey.test_type = eddRow.Item("test_type").ToString()
