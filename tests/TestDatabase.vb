@@ -9,13 +9,14 @@ Public Class TestDatabase
     Private ReadOnly _Server As String = Environment.GetEnvironmentVariable("EDD_CONNECTION")
     Public ReadOnly ConnectionString As String
 
-    Public Sub New(ByVal facilityCode As String)
+    ''' <summary>Makes the database with the one facility it selects; more of its columns may follow in pairs.</summary>
+    Public Sub New(ByVal facilityCode As String, ByVal ParamArray facilityColumns As Object())
         If String.IsNullOrEmpty(_Server) Then Throw New InvalidOperationException("EDD_CONNECTION is not set: start stubs/db/start")
         Dim builder As New MySqlConnector.MySqlConnectionStringBuilder(_Server) With {.Database = "edd_test"}
         ConnectionString = builder.ConnectionString
         Execute("DROP DATABASE IF EXISTS edd_test; CREATE DATABASE edd_test", _Server)
         Execute("SET SESSION sql_mode = 'ORACLE'; " & IO.File.ReadAllText(Repo.Path("stubs/db/schema.sql")))
-        Insert("dt_facility", "facility_id", 1, "facility_code", facilityCode, "facility_name", "Test facility " & facilityCode)
+        Insert("dt_facility", New Object() {"facility_id", 1, "facility_code", facilityCode, "facility_name", "Test facility " & facilityCode}.Concat(facilityColumns).ToArray)
         Environment.SetEnvironmentVariable("EDD_CONNECTION", ConnectionString)
         Environment.SetEnvironmentVariable("EDD_FACILITY", facilityCode)
     End Sub

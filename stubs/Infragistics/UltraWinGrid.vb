@@ -298,6 +298,7 @@ Namespace Infragistics.Win.UltraWinGrid
             Set(ByVal value As Object)
                 DisplayLayout.Bands.Clear()
                 DisplayLayout.Bands.Add(New UltraGridBand(CType(value, DataTable)))
+                If BindingContext Is Nothing Then BindingContext = New BindingContext
                 MyBase.DataSource = value
                 RaiseEvent InitializeLayout(Me, New InitializeLayoutEventArgs)
             End Set
