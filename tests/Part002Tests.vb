@@ -9,23 +9,19 @@ Public Class Part002Tests
         Return Repo.Loaded("002_part/src/JALLABEX4.xsd", "002_part/example/package.xml", "002_part/example")
     End Function
 
-    Private Shared Function Codes(ByVal host As Host, ByVal table As String, ByVal row As Integer) As String()
-        Return host.Errors.Where(Function(e) e.StartsWith(table & " row " & row & " ")).Select(Function(e) e.Split(" "c)(3) & " " & e.Split(" "c)(4).TrimEnd(":"c)).ToArray
-    End Function
-
     <Fact>
     Public Sub ValidatesEverySectionAsTheEddLoads()
         Dim host As Host = Loaded()
-        Assert.Equal({"elev_datum_code _022", "elev_collect_method_code _022"}, Codes(host, "VELBEVIK_Location_v1", 1))
-        Assert.Equal({"site_code _065"}, Codes(host, "VELBEVIK_SiteLoc_v1", 2))
-        Assert.Equal({"sample_date _011", "sys_loc_code _021", "start_depth _012"}, Codes(host, Sample, 1))
-        Assert.Equal({"parent_sample_code _010", "end_depth _013"}, Codes(host, Sample, 2))
-        Assert.Equal({"lab_sample_id _015", "percent_moisture _001"}, Codes(host, "VELBEVIK_TST_v1", 1))
-        Assert.Equal({"detection_limit_unit _017", "lab_qualifiers EDDLookupViolationError", "test_batch_id _066", "detect_flag _006"}, Codes(host, Result, 1))
-        Assert.Equal({"test_batch_type _066", "detect_flag _006"}, Codes(host, Result, 2))
-        Assert.Equal({"depth_unit _066"}, Codes(host, "VELBEVIK_FieldResults_v1", 1))
-        Assert.Equal({"K_unit _066", "density_unit _066", "organic_carbon_unit _066"}, Codes(host, "VELBEVIK_StaticProps_v1", 1))
-        Assert.Equal({"capped_pressure_unit _066", "temperature_unit _066"}, Codes(host, "VELBEVIK_WaterTable_v1", 1))
+        Assert.Equal({"elev_datum_code _022", "elev_collect_method_code _022"}, Repo.Codes(host, "VELBEVIK_Location_v1", 1))
+        Assert.Equal({"site_code _065"}, Repo.Codes(host, "VELBEVIK_SiteLoc_v1", 2))
+        Assert.Equal({"sample_date _011", "sys_loc_code _021", "start_depth _012"}, Repo.Codes(host, Sample, 1))
+        Assert.Equal({"parent_sample_code _010", "end_depth _013"}, Repo.Codes(host, Sample, 2))
+        Assert.Equal({"lab_sample_id _015", "percent_moisture _001"}, Repo.Codes(host, "VELBEVIK_TST_v1", 1))
+        Assert.Equal({"detection_limit_unit _017", "lab_qualifiers EDDLookupViolationError", "test_batch_id _066", "detect_flag _006"}, Repo.Codes(host, Result, 1))
+        Assert.Equal({"test_batch_type _066", "detect_flag _006"}, Repo.Codes(host, Result, 2))
+        Assert.Equal({"depth_unit _066"}, Repo.Codes(host, "VELBEVIK_FieldResults_v1", 1))
+        Assert.Equal({"K_unit _066", "density_unit _066", "organic_carbon_unit _066"}, Repo.Codes(host, "VELBEVIK_StaticProps_v1", 1))
+        Assert.Equal({"capped_pressure_unit _066", "temperature_unit _066"}, Repo.Codes(host, "VELBEVIK_WaterTable_v1", 1))
         Assert.Contains("VELBEVIK_FSample_v1 row 2 parent_sample_code _010: Parent_sample_code is required where sample_type_code= FD,MS (10)", host.Errors)
     End Sub
 
@@ -37,19 +33,19 @@ Public Class Part002Tests
         host.Edit(Result, 1, "detection_limit_unit", "ug/l")
         host.Edit(Result, 1, "lab_qualifiers", "J")
         host.Edit(Result, 2, "detect_flag", "N")
-        Assert.Equal({"test_batch_id _066"}, Codes(host, Result, 1))
-        Assert.Equal({"test_batch_type _066", "detect_flag _005"}, Codes(host, Result, 2))
+        Assert.Equal({"test_batch_id _066"}, Repo.Codes(host, Result, 1))
+        Assert.Equal({"test_batch_type _066", "detect_flag _005"}, Repo.Codes(host, Result, 2))
     End Sub
 
     <Fact>
     Public Sub GridEditsRecheckDependentSampleCells()
         Dim host As Host = Loaded()
         host.Edit(Sample, 1, "sample_matrix_code", "WG")
-        Assert.Equal({"sample_date _011", "sys_loc_code _021"}, Codes(host, Sample, 1))
+        Assert.Equal({"sample_date _011", "sys_loc_code _021"}, Repo.Codes(host, Sample, 1))
         host.Edit(Sample, 1, "sample_type_code", "MS")
-        Assert.Equal({"parent_sample_code _010"}, Codes(host, Sample, 1))
+        Assert.Equal({"parent_sample_code _010"}, Repo.Codes(host, Sample, 1))
         host.Edit(Sample, 2, "start_depth", "")
-        Assert.Equal({"parent_sample_code _010"}, Codes(host, Sample, 2))
+        Assert.Equal({"parent_sample_code _010"}, Repo.Codes(host, Sample, 2))
     End Sub
 
     <Fact>
@@ -88,10 +84,6 @@ Public Class Part002Tests
 
     <Fact>
     Public Sub SetsUpTheOpenDialog()
-        Using dialog As New Windows.Forms.OpenFileDialog With {.Multiselect = True}
-            Loaded.Handler.SetupOpenFileDialog(dialog, "JALLABEX4")
-            Assert.Equal("Select JALLABEX4 Data File", dialog.Title)
-            Assert.False(dialog.Multiselect)
-        End Using
+        Assert.Equal("Select JALLABEX4 Data File|False", Repo.DialogSetup(Loaded, "JALLABEX4"))
     End Sub
 End Class

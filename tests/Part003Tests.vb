@@ -8,36 +8,32 @@ Public Class Part003Tests
         Return Repo.Loaded("003_part/src/WELVORA.xsd", "003_part/example/package.xml", "003_part/example")
     End Function
 
-    Private Shared Function Codes(ByVal host As Host, ByVal table As String, ByVal row As Integer) As String()
-        Return host.Errors.Where(Function(e) e.StartsWith(table & " row " & row & " ")).Select(Function(e) e.Split(" "c)(3) & " " & e.Split(" "c)(4).TrimEnd(":"c)).ToArray
-    End Function
-
     <Fact>
     Public Sub ValidatesEverySectionAsTheEddLoads()
         Dim host As Host = Loaded()
-        Assert.Empty(Codes(host, "FieldSample_v1", 1))
-        Assert.Equal({"sys_loc_code ERR08"}, Codes(host, "FieldSample_v1", 2))
-        Assert.Equal({"parent_sample_code ERR10"}, Codes(host, "FieldSample_v1", 3))
-        Assert.Equal({"(row) ERR04"}, Codes(host, "FieldSample_v1", 4))
-        Assert.Equal({"analysis_date ERR9", "detect_flag ERR06", "reportable_result ERR02", "qc_level ERR66", "interpreted_qualifiers ERR66"}, Codes(host, Result, 1))
-        Assert.Equal({"detect_flag ERR05"}, Codes(host, Result, 2))
-        Assert.Empty(Codes(host, "TestResultsQC_v1", 1))
-        Assert.Empty(Codes(host, "TestBatch_v1", 1))
-        Assert.Equal({"(row) ERR65"}, Codes(host, "TestBatch_v1", 2))
-        Assert.Equal({"datum_start_date ERR66", "depth_to_top_of_screen ERR66"}, Codes(host, "Location_v1", 1))
-        Assert.Equal({"datum_start_date ERR66"}, Codes(host, "Well_v1", 1))
-        Assert.Equal({"screen_result ERR66"}, Codes(host, "WELVORAResults_v1", 1))
-        Assert.Equal({"result_value ERR74"}, Codes(host, "WELVORAResults_v1", 2))
-        Assert.Equal({"segment_type ERR69", "material_type_code ERR69"}, Codes(host, "WellConstruction_v1", 1))
+        Assert.Empty(Repo.Codes(host, "FieldSample_v1", 1))
+        Assert.Equal({"sys_loc_code ERR08"}, Repo.Codes(host, "FieldSample_v1", 2))
+        Assert.Equal({"parent_sample_code ERR10"}, Repo.Codes(host, "FieldSample_v1", 3))
+        Assert.Equal({"(row) ERR04"}, Repo.Codes(host, "FieldSample_v1", 4))
+        Assert.Equal({"analysis_date ERR9", "detect_flag ERR06", "reportable_result ERR02", "qc_level ERR66", "interpreted_qualifiers ERR66"}, Repo.Codes(host, Result, 1))
+        Assert.Equal({"detect_flag ERR05"}, Repo.Codes(host, Result, 2))
+        Assert.Empty(Repo.Codes(host, "TestResultsQC_v1", 1))
+        Assert.Empty(Repo.Codes(host, "TestBatch_v1", 1))
+        Assert.Equal({"(row) ERR65"}, Repo.Codes(host, "TestBatch_v1", 2))
+        Assert.Equal({"datum_start_date ERR66", "depth_to_top_of_screen ERR66"}, Repo.Codes(host, "Location_v1", 1))
+        Assert.Equal({"datum_start_date ERR66"}, Repo.Codes(host, "Well_v1", 1))
+        Assert.Equal({"screen_result ERR66"}, Repo.Codes(host, "WELVORAResults_v1", 1))
+        Assert.Equal({"result_value ERR74"}, Repo.Codes(host, "WELVORAResults_v1", 2))
+        Assert.Equal({"segment_type ERR69", "material_type_code ERR69"}, Repo.Codes(host, "WellConstruction_v1", 1))
         Assert.Contains("TestResults_v1 row 1 analysis_date ERR9: Date cannot precede sample_date. (9)", host.Errors)
     End Sub
 
     <Fact>
     Public Sub ChecksHistoricalChemistryAndLocation()
         Dim host As Host = Loaded()
-        Assert.Equal({"sys_loc_code ERR08", "analysis_date ERR9", "qc_level ERR66"}, Codes(host, "HistoricalChemistry_v1", 1))
-        Assert.Equal({"parent_sample_code ERR65", "detect_flag ERR06", "reportable_result ERR02", "interpreted_qualifiers ERR66"}, Codes(host, "HistoricalChemistry_v1", 2))
-        Assert.Equal({"depth_to_top_of_screen ERR66"}, Codes(host, "HistoricalLocation_v1", 1))
+        Assert.Equal({"sys_loc_code ERR08", "analysis_date ERR9", "qc_level ERR66"}, Repo.Codes(host, "HistoricalChemistry_v1", 1))
+        Assert.Equal({"parent_sample_code ERR65", "detect_flag ERR06", "reportable_result ERR02", "interpreted_qualifiers ERR66"}, Repo.Codes(host, "HistoricalChemistry_v1", 2))
+        Assert.Equal({"depth_to_top_of_screen ERR66"}, Repo.Codes(host, "HistoricalLocation_v1", 1))
     End Sub
 
     <Fact>
@@ -45,13 +41,13 @@ Public Class Part003Tests
         Dim host As Host = Loaded()
         host.Edit("WellConstruction_v1", 1, "material_type_code", "PVC")
         Assert.Equal({"segment_type", "material_type_code"}, host.Rechecked)
-        Assert.Empty(Codes(host, "WellConstruction_v1", 1))
+        Assert.Empty(Repo.Codes(host, "WellConstruction_v1", 1))
         host.Edit("WELVORAResults_v1", 2, "result_value", "7")
-        Assert.Empty(Codes(host, "WELVORAResults_v1", 2))
+        Assert.Empty(Repo.Codes(host, "WELVORAResults_v1", 2))
         host.Edit("WELVORAResults_v1", 1, "screen_result", "POS")
-        Assert.Empty(Codes(host, "WELVORAResults_v1", 1))
+        Assert.Empty(Repo.Codes(host, "WELVORAResults_v1", 1))
         host.Edit(Result, 1, "analysis_location", "FI")
-        Assert.Equal({"analysis_date ERR9", "detect_flag ERR06", "reportable_result ERR02", "interpreted_qualifiers ERR66"}, Codes(host, Result, 1))
+        Assert.Equal({"analysis_date ERR9", "detect_flag ERR06", "reportable_result ERR02", "interpreted_qualifiers ERR66"}, Repo.Codes(host, Result, 1))
     End Sub
 
     <Fact>

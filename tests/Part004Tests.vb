@@ -106,10 +106,6 @@ Public Class Part004Tests
 
     <Fact>
     Public Sub LeavesTheOpenDialogAsItIs()
-        Using dialog As New Windows.Forms.OpenFileDialog With {.Multiselect = True, .Title = "EDF"}
-            Loaded.Handler.SetupOpenFileDialog(dialog, "GeotrackerEDF")
-            Assert.Equal("EDF", dialog.Title)
-            Assert.True(dialog.Multiselect)
-        End Using
+        Assert.Equal("EDD|True", Repo.DialogSetup(Loaded, "GeotrackerEDF"))
     End Sub
 End Class

@@ -9,19 +9,15 @@ Public Class Part006Tests
         Return Repo.Loaded("006_part/src/JALSALIAChemistry.xsd", "006_part/example/package.xml", "006_part/example")
     End Function
 
-    Private Shared Function Codes(ByVal host As Host, ByVal table As String, ByVal row As Integer) As String()
-        Return host.Errors.Where(Function(e) e.StartsWith(table & " row " & row & " ")).Select(Function(e) e.Split(" "c)(3) & " " & e.Split(" "c)(4).TrimEnd(":"c)).ToArray
-    End Function
-
     <Fact>
     Public Sub ValidatesSamplesResultsAndBatchesAsTheEddLoads()
         Dim host As Host = Chemistry()
-        Assert.Equal({"sys_loc_code ERR19", "start_depth ERR25", "sample_delivery_group ERR40", "sample_receipt_date ERR46", "sample_delivery_group ERR37_or_ERR38"}, Codes(host, Sample, 1))
-        Assert.Equal({"parent_sample_code ERR21", "sample_date ERR24", "depth_unit ERR34", "end_depth ERR12_or_ERR13"}, Codes(host, Sample, 2))
-        Assert.Equal({"end_depth ERR12_or_ERR13", "(row) ERR20"}, Codes(host, Sample, 3))
-        Assert.Equal({"analysis_date ERR09_or_ERR10", "result_value ERR48", "qc_spike_measured EDDInvalidRangeError", "lab_name_code ERR27", "lab_sample_id ERR28", "detect_flag ERR22"}, Codes(host, Result, 1))
-        Assert.Equal({"result_unit ERR29", "detection_limit_unit ERR30"}, Codes(host, Result, 2))
-        Assert.Equal({"sys_sample_code ERR47"}, Codes(host, "JALSALIA_Bat_v1", 2))
+        Assert.Equal({"sys_loc_code ERR19", "start_depth ERR25", "sample_delivery_group ERR40", "sample_receipt_date ERR46", "sample_delivery_group ERR37_or_ERR38"}, Repo.Codes(host, Sample, 1))
+        Assert.Equal({"parent_sample_code ERR21", "sample_date ERR24", "depth_unit ERR34", "end_depth ERR12_or_ERR13"}, Repo.Codes(host, Sample, 2))
+        Assert.Equal({"end_depth ERR12_or_ERR13", "(row) ERR20"}, Repo.Codes(host, Sample, 3))
+        Assert.Equal({"analysis_date ERR09_or_ERR10", "result_value ERR48", "qc_spike_measured EDDInvalidRangeError", "lab_name_code ERR27", "lab_sample_id ERR28", "detect_flag ERR22"}, Repo.Codes(host, Result, 1))
+        Assert.Equal({"result_unit ERR29", "detection_limit_unit ERR30"}, Repo.Codes(host, Result, 2))
+        Assert.Equal({"sys_sample_code ERR47"}, Repo.Codes(host, "JALSALIA_Bat_v1", 2))
         Assert.Contains("JALSALIA_SMP_v1 row 3 (row) ERR20: Check ERR20 failed.", host.Errors)
     End Sub
 
@@ -29,9 +25,9 @@ Public Class Part006Tests
     Public Sub SampleSourceRulesFollowTheSource()
         Dim host As Host = Chemistry()
         host.Edit(Sample, 1, "sample_source", "Lab")
-        Assert.DoesNotContain("sample_delivery_group ERR40", Codes(host, Sample, 1))
+        Assert.DoesNotContain("sample_delivery_group ERR40", Repo.Codes(host, Sample, 1))
         host.Edit(Sample, 2, "sample_source", "Field")
-        Assert.Equal({"sample_delivery_group ERR40", "sample_date ERR41", "sample_time ERR42", "sent_to_lab_date ERR43", "sample_receipt_date ERR44"}, Codes(host, Sample, 2).Where(Function(c) c.Contains("ERR4")))
+        Assert.Equal({"sample_delivery_group ERR40", "sample_date ERR41", "sample_time ERR42", "sent_to_lab_date ERR43", "sample_receipt_date ERR44"}, Repo.Codes(host, Sample, 2).Where(Function(c) c.Contains("ERR4")))
     End Sub
 
     <Fact>
@@ -41,9 +37,9 @@ Public Class Part006Tests
         host.Edit(Result, 1, "organic_yn", "Y")
         host.Edit(Result, 1, "qc_original_conc", "7")
         host.Edit(Result, 1, "analysis_location", "XX")
-        Assert.Equal({"analysis_date ERR09_or_ERR10", "result_value ERR48", "detect_flag ERR22"}, Codes(host, Result, 1))
+        Assert.Equal({"analysis_date ERR09_or_ERR10", "result_value ERR48", "detect_flag ERR22"}, Repo.Codes(host, Result, 1))
         host.Edit(Result, 1, "result_value", "2")
-        Assert.Equal({"analysis_date ERR09_or_ERR10", "result_unit ERR29"}, Codes(host, Result, 1))
+        Assert.Equal({"analysis_date ERR09_or_ERR10", "result_unit ERR29"}, Repo.Codes(host, Result, 1))
     End Sub
 
     <Fact>

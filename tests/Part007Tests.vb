@@ -9,19 +9,15 @@ Public Class Part007Tests
         Return Repo.Loaded("007_part/src/ZALNERIO.xsd", "007_part/example/package.xml", If(files.Length > 0, files, {"007_part/example"}))
     End Function
 
-    Private Shared Function Codes(ByVal host As Host, ByVal table As String, ByVal row As Integer) As String()
-        Return host.Errors.Where(Function(e) e.StartsWith(table & " row " & row & " ")).Select(Function(e) e.Split(" "c)(3) & " " & e.Split(" "c)(4).TrimEnd(":"c)).ToArray
-    End Function
-
     <Fact>
     Public Sub ValidatesLabSamplesResultsAndTestsAsTheEddLoads()
         Dim host As Host = Loaded()
-        Assert.Equal({"sample_delivery_group QC_VXX_DataRequired"}, Codes(host, "ZALNERIOLabSMP", 1))
-        Assert.Equal({"parent_sample_code QC_V10_ParentSampleCodeRequired", "sample_date QC_V11_SampleDateRequired", "(row) QA_V20_ResultReqd"}, Codes(host, "ZALNERIOLabSMP", 2))
-        Assert.Equal({"analysis_date QA_V09_CollectDtGte", "detect_flag QC_V06_SampleResultType", "detection_limit_unit QC_V17_DetectLimitUnitRequired"}, Codes(host, Result, 1))
-        Assert.Equal({"qc_spike_lcl QL_V21_SpikeVerify", "qc_spike_ucl QL_V21_SpikeVerify", "detect_flag QC_V05_ReportDetecLimitValueRequired"}, Codes(host, Result, 2))
-        Assert.Equal({"lab_sample_id QC_V15_LabSampleIdRequired", "percent_moisture QC_V01_PercentMoisRequired", "subsample_amount QV_V08_SubsampleAmountExists"}, Codes(host, Test, 1))
-        Assert.Equal({"subsample_amount_unit QV_V08_SubsampleAmountExists"}, Codes(host, Test, 2))
+        Assert.Equal({"sample_delivery_group QC_VXX_DataRequired"}, Repo.Codes(host, "ZALNERIOLabSMP", 1))
+        Assert.Equal({"parent_sample_code QC_V10_ParentSampleCodeRequired", "sample_date QC_V11_SampleDateRequired", "(row) QA_V20_ResultReqd"}, Repo.Codes(host, "ZALNERIOLabSMP", 2))
+        Assert.Equal({"analysis_date QA_V09_CollectDtGte", "detect_flag QC_V06_SampleResultType", "detection_limit_unit QC_V17_DetectLimitUnitRequired"}, Repo.Codes(host, Result, 1))
+        Assert.Equal({"qc_spike_lcl QL_V21_SpikeVerify", "qc_spike_ucl QL_V21_SpikeVerify", "detect_flag QC_V05_ReportDetecLimitValueRequired"}, Repo.Codes(host, Result, 2))
+        Assert.Equal({"lab_sample_id QC_V15_LabSampleIdRequired", "percent_moisture QC_V01_PercentMoisRequired", "subsample_amount QV_V08_SubsampleAmountExists"}, Repo.Codes(host, Test, 1))
+        Assert.Equal({"subsample_amount_unit QV_V08_SubsampleAmountExists"}, Repo.Codes(host, Test, 2))
         Assert.Contains("ZALNERIOLabSMP row 2 parent_sample_code QC_V10_ParentSampleCodeRequired: Parent_sample_code is required where sample_type_code= FD,SD (10)", host.Errors)
     End Sub
 
@@ -41,8 +37,8 @@ Public Class Part007Tests
     <Fact>
     Public Sub ValidatesFieldSamples()
         Dim host As Host = Loaded("007_part/example/field")
-        Assert.Equal({"sample_delivery_group QC_VXX_DataRequired", "start_depth QC_V12_StartDepthRequired"}, Codes(host, "AECOMFSample", 1))
-        Assert.Equal({"parent_sample_code QC_V10_ParentSampleCodeRequired", "sample_date QC_V11_SampleDateRequired", "end_depth QC_V13_EndDepthGtStartDepth"}, Codes(host, "AECOMFSample", 2))
+        Assert.Equal({"sample_delivery_group QC_VXX_DataRequired", "start_depth QC_V12_StartDepthRequired"}, Repo.Codes(host, "AECOMFSample", 1))
+        Assert.Equal({"parent_sample_code QC_V10_ParentSampleCodeRequired", "sample_date QC_V11_SampleDateRequired", "end_depth QC_V13_EndDepthGtStartDepth"}, Repo.Codes(host, "AECOMFSample", 2))
     End Sub
 
     <Fact>
@@ -93,10 +89,6 @@ Public Class Part007Tests
 
     <Fact>
     Public Sub SetsUpTheOpenDialog()
-        Using dialog As New Windows.Forms.OpenFileDialog With {.Multiselect = True}
-            Loaded.Handler.SetupOpenFileDialog(dialog, "ZALNERIO")
-            Assert.Equal("Select ZALNERIO EDD File", dialog.Title)
-            Assert.False(dialog.Multiselect)
-        End Using
+        Assert.Equal("Select ZALNERIO EDD File|False", Repo.DialogSetup(Loaded, "ZALNERIO"))
     End Sub
 End Class

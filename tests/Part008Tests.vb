@@ -8,25 +8,21 @@ Public Class Part008Tests
         Return Repo.Loaded("008_part/src/Solrevel.xsd", "008_part/example/package.xml", "008_part/example")
     End Function
 
-    Private Shared Function Codes(ByVal host As Host, ByVal table As String, ByVal row As Integer) As String()
-        Return host.Errors.Where(Function(e) e.StartsWith(table & " row " & row & " ")).Select(Function(e) e.Split(" "c)(3) & " " & e.Split(" "c)(4).TrimEnd(":"c)).ToArray
-    End Function
-
     <Fact>
     Public Sub ValidatesEverySectionAsTheEddLoads()
         Dim host As Host = Loaded()
-        Assert.Equal({"sys_loc_code ERR08", "parent_sample_code ERR10"}, Codes(host, "GeologicSample_v1", 2))
-        Assert.Equal({"sys_loc_code ERR08"}, Codes(host, "Sample_v1", 1))
-        Assert.Equal({"parent_sample_code ERR10"}, Codes(host, "Sample_v1", 2))
-        Assert.Equal({"(row) ERR04"}, Codes(host, "Sample_v1", 3))
-        Assert.Equal({"analysis_date ERR9", "detect_flag ERR06", "reportable_result ERR02", "interpreted_qualifiers ERR01"}, Codes(host, Result, 1))
-        Assert.Equal({"cas_rn ERR11", "result_value ERR11", "detect_flag ERR05", "reporting_detection_limit ERR05", "interpreted_qualifiers ERR01", "result_unit ERR07"}, Codes(host, Result, 2))
-        Assert.Empty(Codes(host, Result, 3))
-        Assert.Equal({"datum_start_date ERR66", "depth_to_top_of_screen ERR66"}, Codes(host, "Location_v1", 1))
-        Assert.Equal({"datum_start_date ERR66"}, Codes(host, "Well_v1", 1))
-        Assert.Equal({"analysis_date ERR9"}, Codes(host, "HistoricalChemistry_v1", 1))
-        Assert.Equal({"parent_sample_code ERR65", "detect_flag ERR05", "reporting_detection_limit ERR05", "reportable_result ERR02", "interpreted_qualifiers ERR01"}, Codes(host, "HistoricalChemistry_v1", 2))
-        Assert.Equal({"depth_to_top_of_screen ERR66"}, Codes(host, "HistoricalLocation_v1", 1))
+        Assert.Equal({"sys_loc_code ERR08", "parent_sample_code ERR10"}, Repo.Codes(host, "GeologicSample_v1", 2))
+        Assert.Equal({"sys_loc_code ERR08"}, Repo.Codes(host, "Sample_v1", 1))
+        Assert.Equal({"parent_sample_code ERR10"}, Repo.Codes(host, "Sample_v1", 2))
+        Assert.Equal({"(row) ERR04"}, Repo.Codes(host, "Sample_v1", 3))
+        Assert.Equal({"analysis_date ERR9", "detect_flag ERR06", "reportable_result ERR02", "interpreted_qualifiers ERR01"}, Repo.Codes(host, Result, 1))
+        Assert.Equal({"cas_rn ERR11", "result_value ERR11", "detect_flag ERR05", "reporting_detection_limit ERR05", "interpreted_qualifiers ERR01", "result_unit ERR07"}, Repo.Codes(host, Result, 2))
+        Assert.Empty(Repo.Codes(host, Result, 3))
+        Assert.Equal({"datum_start_date ERR66", "depth_to_top_of_screen ERR66"}, Repo.Codes(host, "Location_v1", 1))
+        Assert.Equal({"datum_start_date ERR66"}, Repo.Codes(host, "Well_v1", 1))
+        Assert.Equal({"analysis_date ERR9"}, Repo.Codes(host, "HistoricalChemistry_v1", 1))
+        Assert.Equal({"parent_sample_code ERR65", "detect_flag ERR05", "reporting_detection_limit ERR05", "reportable_result ERR02", "interpreted_qualifiers ERR01"}, Repo.Codes(host, "HistoricalChemistry_v1", 2))
+        Assert.Equal({"depth_to_top_of_screen ERR66"}, Repo.Codes(host, "HistoricalLocation_v1", 1))
         Assert.Contains("TestResults_v1 row 2 cas_rn ERR11: Result value must be >= 0 unless the Cas_rn is in ORP|TEMP (11)", host.Errors)
     End Sub
 
@@ -37,7 +33,7 @@ Public Class Part008Tests
         Assert.Equal({"reportable_result", "organic_yn", "validator_qualifiers", "interpreted_qualifiers"}, host.Rechecked)
         host.Edit(Result, 1, "interpreted_qualifiers", "J")
         Assert.Equal({"lab_qualifiers", "validator_qualifiers"}, host.Rechecked)
-        Assert.Equal({"analysis_date ERR9", "detect_flag ERR06"}, Codes(host, Result, 1))
+        Assert.Equal({"analysis_date ERR9", "detect_flag ERR06"}, Repo.Codes(host, Result, 1))
     End Sub
 
     <Fact>

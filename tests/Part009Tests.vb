@@ -8,42 +8,38 @@ Public Class Part009Tests
         Return Repo.Loaded("009_part/src/Delta.xsd", "", "009_part/example")
     End Function
 
-    Private Shared Function Codes(ByVal host As Host, ByVal table As String, ByVal row As Integer) As String()
-        Return host.Errors.Where(Function(e) e.StartsWith(table & " row " & row & " ")).Select(Function(e) e.Split(" "c)(3) & " " & e.Split(" "c)(4).TrimEnd(":"c)).ToArray
-    End Function
-
     <Fact>
     Public Sub ValidatesSamplesAndResultsAsTheEddLoads()
         Dim host As Host = Loaded()
-        Assert.Equal({"sys_loc_code ERR08"}, Codes(host, "DeltaLSMP_v1", 1))
-        Assert.Equal({"parent_sample_code ERR42"}, Codes(host, "DeltaLSMP_v1", 2))
-        Assert.Equal({"(row) ERR04"}, Codes(host, "DeltaLSMP_v1", 3))
-        Assert.Equal({"parent_sample_code ERR10", "depth_unit ERR38"}, Codes(host, "DeltaFSMP_v1", 1))
-        Assert.Equal({"sample_type_code ERR30", "fs_qualifier ERR30"}, Codes(host, "DeltaFSMP_v1", 2))
-        Assert.Equal({"sample_type_code ERR30", "fs_qualifier ERR30"}, Codes(host, "DeltaFSMP_v1", 3))
-        Assert.Equal({"analysis_date ERR9", "detect_flag ERR06", "reportable_result ERR02", "dilution_factor ERR66"}, Codes(host, Result, 1))
-        Assert.Equal({"result_unit ERR39", "detect_flag ERR05"}, Codes(host, Result, 2))
-        Assert.Equal({"detect_flag ERR33", "lab_qualifiers ERR33"}, Codes(host, Result, 3))
-        Assert.Equal({"analysis_date ERR9", "detect_flag ERR40", "result_value ERR40"}, Codes(host, "DeltaFieldResults_v1", 1))
-        Assert.Equal({"result_unit ERR39"}, Codes(host, "DeltaFieldResults_v1", 2))
-        Assert.Equal({"(row) ERR65"}, Codes(host, "DeltaBAT_v1", 2))
+        Assert.Equal({"sys_loc_code ERR08"}, Repo.Codes(host, "DeltaLSMP_v1", 1))
+        Assert.Equal({"parent_sample_code ERR42"}, Repo.Codes(host, "DeltaLSMP_v1", 2))
+        Assert.Equal({"(row) ERR04"}, Repo.Codes(host, "DeltaLSMP_v1", 3))
+        Assert.Equal({"parent_sample_code ERR10", "depth_unit ERR38"}, Repo.Codes(host, "DeltaFSMP_v1", 1))
+        Assert.Equal({"sample_type_code ERR30", "fs_qualifier ERR30"}, Repo.Codes(host, "DeltaFSMP_v1", 2))
+        Assert.Equal({"sample_type_code ERR30", "fs_qualifier ERR30"}, Repo.Codes(host, "DeltaFSMP_v1", 3))
+        Assert.Equal({"analysis_date ERR9", "detect_flag ERR06", "reportable_result ERR02", "dilution_factor ERR66"}, Repo.Codes(host, Result, 1))
+        Assert.Equal({"result_unit ERR39", "detect_flag ERR05"}, Repo.Codes(host, Result, 2))
+        Assert.Equal({"detect_flag ERR33", "lab_qualifiers ERR33"}, Repo.Codes(host, Result, 3))
+        Assert.Equal({"analysis_date ERR9", "detect_flag ERR40", "result_value ERR40"}, Repo.Codes(host, "DeltaFieldResults_v1", 1))
+        Assert.Equal({"result_unit ERR39"}, Repo.Codes(host, "DeltaFieldResults_v1", 2))
+        Assert.Equal({"(row) ERR65"}, Repo.Codes(host, "DeltaBAT_v1", 2))
         Assert.Contains("DeltaTRS_v1 row 3 detect_flag ERR33: Detect_flag cannot = 'Y' when lab_qualifiers = 'U' or '<'.", host.Errors)
     End Sub
 
     <Fact>
     Public Sub ValidatesWaterLevelsPurgesAndLocations()
         Dim host As Host = Loaded()
-        Assert.Equal({"water_level_depth ERR29", "wl_qualifier ERR29", "dry_indicator_yn ERR29", "product_present ERR31", "product_depth ERR31"}, Codes(host, "DeltaGWTR_v1", 1))
-        Assert.Equal({"depth_unit ERR34", "water_level_depth ERR29", "wl_qualifier ERR29", "dry_indicator_yn ERR29", "product_present ERR31", "product_depth ERR31"}, Codes(host, "DeltaGWTR_v1", 2))
-        Assert.Equal({"casing_volume_unit ERR35", "purge_volume_unit ERR36", "depth_unit ERR37"}, Codes(host, "DeltaPurgeEvent_v1", 1))
-        Assert.Equal({"datum_start_date ERR66"}, Codes(host, "DeltaLOC_v1", 1))
+        Assert.Equal({"water_level_depth ERR29", "wl_qualifier ERR29", "dry_indicator_yn ERR29", "product_present ERR31", "product_depth ERR31"}, Repo.Codes(host, "DeltaGWTR_v1", 1))
+        Assert.Equal({"depth_unit ERR34", "water_level_depth ERR29", "wl_qualifier ERR29", "dry_indicator_yn ERR29", "product_present ERR31", "product_depth ERR31"}, Repo.Codes(host, "DeltaGWTR_v1", 2))
+        Assert.Equal({"casing_volume_unit ERR35", "purge_volume_unit ERR36", "depth_unit ERR37"}, Repo.Codes(host, "DeltaPurgeEvent_v1", 1))
+        Assert.Equal({"datum_start_date ERR66"}, Repo.Codes(host, "DeltaLOC_v1", 1))
     End Sub
 
     <Fact>
     Public Sub MissingQualifierOnANonDetectIsFlagged()
         Dim host As Host = Loaded()
         host.Edit(Result, 2, "lab_qualifiers", "")
-        Assert.Equal({"result_unit ERR39", "detect_flag ERR05", "detect_flag ERR32", "lab_qualifiers ERR32"}, Codes(host, Result, 2))
+        Assert.Equal({"result_unit ERR39", "detect_flag ERR05", "detect_flag ERR32", "lab_qualifiers ERR32"}, Repo.Codes(host, Result, 2))
     End Sub
 
     <Fact>
@@ -51,12 +47,12 @@ Public Class Part009Tests
         Dim host As Host = Loaded()
         host.Edit("DeltaGWTR_v1", 2, "water_level_depth", "")
         Assert.Equal({"wl_qualifier", "dry_indicator_yn", "depth_unit"}, host.Rechecked)
-        Assert.Equal({"depth_unit ERR34", "product_present ERR31", "product_depth ERR31"}, Codes(host, "DeltaGWTR_v1", 2))
+        Assert.Equal({"depth_unit ERR34", "product_present ERR31", "product_depth ERR31"}, Repo.Codes(host, "DeltaGWTR_v1", 2))
         host.Edit(Result, 3, "lab_qualifiers", "")
-        Assert.Empty(Codes(host, Result, 3))
+        Assert.Empty(Repo.Codes(host, Result, 3))
         host.Edit("DeltaFSMP_v1", 2, "sample_type_code", "N")
         Assert.Equal({"sys_loc_code", "parent_sample_code", "fs_qualifier", "sample_matrix_code"}, host.Rechecked)
-        Assert.Empty(Codes(host, "DeltaFSMP_v1", 2))
+        Assert.Empty(Repo.Codes(host, "DeltaFSMP_v1", 2))
     End Sub
 
     <Fact>

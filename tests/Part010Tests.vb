@@ -13,10 +13,6 @@ Public Class Part010Tests
         End Using
     End Function
 
-    Private Shared Function Codes(ByVal host As Host, ByVal table As String, ByVal row As Integer) As String()
-        Return host.Errors.Where(Function(e) e.StartsWith(table & " row " & row & " ")).Select(Function(e) e.Split(" "c)(3) & " " & e.Split(" "c)(4).TrimEnd(":"c)).ToArray
-    End Function
-
     Private Shared Function Find(Of T As Windows.Forms.Control)(ByVal parent As Windows.Forms.Control, ByVal predicate As Func(Of T, Boolean)) As T
         For Each child As Windows.Forms.Control In parent.Controls
             If TypeOf child Is T AndAlso predicate(CType(child, T)) Then Return CType(child, T)
@@ -43,19 +39,19 @@ Public Class Part010Tests
     <Fact>
     Public Sub ValidatesEverySectionAsTheEddLoads()
         Dim host As Host = WithDatabase()
-        Assert.Equal({"sys_loc_code ERR19"}, Codes(host, "JALLABEX5SMP_v2", 1))
-        Assert.Equal({"parent_sample_code ERR21"}, Codes(host, "JALLABEX5SMP_v2", 2))
-        Assert.Equal({"(row) ERR20"}, Codes(host, "JALLABEX5SMP_v2", 3))
-        Assert.Equal({"analysis_date ERR06", "detect_flag EDDReviewerWarning", "reportable_result ERR02", "interpreted_qualifiers EDDLookupViolationError", "qc_level EDDLookupViolationError"}, Codes(host, "JALLABEX5TRS_v2", 1))
-        Assert.Equal({"result_value ERR34", "reporting_detection_limit EDDError"}, Codes(host, "JALLABEX5TRS_v2", 2))
-        Assert.Empty(Codes(host, "JALLABEX5TRSQC_v2", 1))
-        Assert.Equal({"(row) ERR65"}, Codes(host, "JALLABEX5BAT_v2", 2))
-        Assert.Equal({"datum_start_date EDDLookupViolationError", "depth_to_top_of_screen EDDLookupViolationError", "facility_code ERR03"}, Codes(host, "JALLABEX5LOC_v2", 1))
-        Assert.Equal({"x_coord ERR33", "facility_code ERR03"}, Codes(host, "JALLABEX5LOC_v2", 2))
-        Assert.Equal({"end_measure_date EDDInvalidRangeError"}, Codes(host, "JALLABEX5EIW_v2", 1))
-        Assert.Equal({"sys_loc_code ERR19", "analysis_date ERR06", "reportable_result ERR02", "interpreted_qualifiers EDDLookupViolationError", "qc_level EDDLookupViolationError"}, Codes(host, "EVRATIA_BasicCHEM_v2", 1))
-        Assert.Equal({"parent_sample_code EDDValueNotDefined", "reporting_detection_limit EDDError"}, Codes(host, "EVRATIA_BasicCHEM_v2", 2))
-        Assert.Equal({"depth_to_top_of_screen EDDLookupViolationError", "y_coord ERR33"}, Codes(host, "EVRATIA_BasicLOC_v2", 1))
+        Assert.Equal({"sys_loc_code ERR19"}, Repo.Codes(host, "JALLABEX5SMP_v2", 1))
+        Assert.Equal({"parent_sample_code ERR21"}, Repo.Codes(host, "JALLABEX5SMP_v2", 2))
+        Assert.Equal({"(row) ERR20"}, Repo.Codes(host, "JALLABEX5SMP_v2", 3))
+        Assert.Equal({"analysis_date ERR06", "detect_flag EDDReviewerWarning", "reportable_result ERR02", "interpreted_qualifiers EDDLookupViolationError", "qc_level EDDLookupViolationError"}, Repo.Codes(host, "JALLABEX5TRS_v2", 1))
+        Assert.Equal({"result_value ERR34", "reporting_detection_limit EDDError"}, Repo.Codes(host, "JALLABEX5TRS_v2", 2))
+        Assert.Empty(Repo.Codes(host, "JALLABEX5TRSQC_v2", 1))
+        Assert.Equal({"(row) ERR65"}, Repo.Codes(host, "JALLABEX5BAT_v2", 2))
+        Assert.Equal({"datum_start_date EDDLookupViolationError", "depth_to_top_of_screen EDDLookupViolationError", "facility_code ERR03"}, Repo.Codes(host, "JALLABEX5LOC_v2", 1))
+        Assert.Equal({"x_coord ERR33", "facility_code ERR03"}, Repo.Codes(host, "JALLABEX5LOC_v2", 2))
+        Assert.Equal({"end_measure_date EDDInvalidRangeError"}, Repo.Codes(host, "JALLABEX5EIW_v2", 1))
+        Assert.Equal({"sys_loc_code ERR19", "analysis_date ERR06", "reportable_result ERR02", "interpreted_qualifiers EDDLookupViolationError", "qc_level EDDLookupViolationError"}, Repo.Codes(host, "EVRATIA_BasicCHEM_v2", 1))
+        Assert.Equal({"parent_sample_code EDDValueNotDefined", "reporting_detection_limit EDDError"}, Repo.Codes(host, "EVRATIA_BasicCHEM_v2", 2))
+        Assert.Equal({"depth_to_top_of_screen EDDLookupViolationError", "y_coord ERR33"}, Repo.Codes(host, "EVRATIA_BasicLOC_v2", 1))
         Assert.Contains("JALLABEX5LOC_v2 row 2 x_coord ERR33: x_coord and y_coord must be within bounds for facility", host.Errors)
     End Sub
 
@@ -95,8 +91,8 @@ Public Class Part010Tests
             host.Edit(edit(0), CInt(edit(1)), edit(2), edit(3))
             Assert.Equal(edit(4), String.Join(",", host.Rechecked))
         Next
-        Assert.Empty(Codes(host, "JALLABEX5EIW_v2", 1))
-        Assert.Equal({"result_value ERR34"}, Codes(host, "JALLABEX5TRSQC_v2", 1))
+        Assert.Empty(Repo.Codes(host, "JALLABEX5EIW_v2", 1))
+        Assert.Equal({"result_value ERR34"}, Repo.Codes(host, "JALLABEX5TRSQC_v2", 1))
     End Sub
 
     <Fact>

@@ -6,22 +6,18 @@ Public Class Part011Tests
         Return Repo.Loaded("011_part/src/EQEDD.xsd", "011_part/example/package.xml", "011_part/example")
     End Function
 
-    Private Shared Function Codes(ByVal host As Host, ByVal table As String, ByVal row As Integer) As String()
-        Return host.Errors.Where(Function(e) e.StartsWith(table & " row " & row & " ")).Select(Function(e) e.Split(" "c)(3) & " " & e.Split(" "c)(4).TrimEnd(":"c)).ToArray
-    End Function
-
     <Fact>
     Public Sub ValidatesAsTheEddLoads()
         Dim host As Host = Loaded()
-        Assert.Equal({"parent_sample_code ERR10"}, Codes(host, "LabSample_v1", 2))
-        Assert.Equal({"(row) ERR04"}, Codes(host, "LabSample_v1", 3))
-        Assert.Equal({"sys_loc_code ERR08"}, Codes(host, "FieldSample_v1", 2))
-        Assert.Equal({"analysis_date ERR9", "detect_flag ERR06", "reportable_result ERR02", "qc_level ERR11"}, Codes(host, "TestResults_v1", 1))
-        Assert.Equal({"detect_flag ERR05"}, Codes(host, "TestResults_v1", 2))
-        Assert.Equal({"(row) ERR65"}, Codes(host, "TestBatch_v1", 2))
-        Assert.Equal({"datum_start_date ERR66", "y_coord MissingValue"}, Codes(host, "Location_v1", 1))
-        Assert.Equal({"datum_start_date ERR66"}, Codes(host, "Well_v1", 1))
-        Assert.Empty(Codes(host, "FieldResults_v1", 1))
+        Assert.Equal({"parent_sample_code ERR10"}, Repo.Codes(host, "LabSample_v1", 2))
+        Assert.Equal({"(row) ERR04"}, Repo.Codes(host, "LabSample_v1", 3))
+        Assert.Equal({"sys_loc_code ERR08"}, Repo.Codes(host, "FieldSample_v1", 2))
+        Assert.Equal({"analysis_date ERR9", "detect_flag ERR06", "reportable_result ERR02", "qc_level ERR11"}, Repo.Codes(host, "TestResults_v1", 1))
+        Assert.Equal({"detect_flag ERR05"}, Repo.Codes(host, "TestResults_v1", 2))
+        Assert.Equal({"(row) ERR65"}, Repo.Codes(host, "TestBatch_v1", 2))
+        Assert.Equal({"datum_start_date ERR66", "y_coord MissingValue"}, Repo.Codes(host, "Location_v1", 1))
+        Assert.Equal({"datum_start_date ERR66"}, Repo.Codes(host, "Well_v1", 1))
+        Assert.Empty(Repo.Codes(host, "FieldResults_v1", 1))
         Assert.Contains("Location_v1 row 1 y_coord MissingValue: Warning: field should be populated.", host.Errors)
     End Sub
 
@@ -64,10 +60,10 @@ Public Class Part011Tests
         Dim host As Host = Loaded()
         host.Edit("TestResults_v1", 1, "analysis_location", "FI")
         Assert.Equal({"lab_name_code", "qc_level", "lab_sample_id", "lab_matrix_code", "dilution_factor"}, host.Rechecked)
-        Assert.Equal({"analysis_date ERR9", "detect_flag ERR06", "reportable_result ERR02"}, Codes(host, "TestResults_v1", 1))
+        Assert.Equal({"analysis_date ERR9", "detect_flag ERR06", "reportable_result ERR02"}, Repo.Codes(host, "TestResults_v1", 1))
         host.Edit("FieldSample_v1", 2, "sys_loc_code", "MW2")
         Assert.Equal({"sys_sample_code"}, host.Rechecked)
-        Assert.Empty(Codes(host, "FieldSample_v1", 2))
+        Assert.Empty(Repo.Codes(host, "FieldSample_v1", 2))
     End Sub
 
     <Fact>

@@ -73,10 +73,6 @@ Public Class Part012Tests
 
     <Fact>
     Public Sub SetsUpTheOpenDialog()
-        Using dialog As New Windows.Forms.OpenFileDialog With {.Multiselect = True}
-            Loaded.Handler.SetupOpenFileDialog(dialog, "HZST")
-            Assert.Equal("Select HZST Data File", dialog.Title)
-            Assert.False(dialog.Multiselect)
-        End Using
+        Assert.Equal("Select HZST Data File|False", Repo.DialogSetup(Loaded, "HZST"))
     End Sub
 End Class

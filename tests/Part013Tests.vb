@@ -18,22 +18,18 @@ Public Class Part013Tests
         Return Repo.Loaded("013_part/src/UK_EQEDD.xsd", "013_part/example/package.xml", "013_part/example")
     End Function
 
-    Private Shared Function Codes(ByVal host As Host, ByVal table As String, ByVal row As Integer) As String()
-        Return host.Errors.Where(Function(e) e.StartsWith(table & " row " & row & " ")).Select(Function(e) e.Split(" "c)(3) & " " & e.Split(" "c)(4).TrimEnd(":"c)).ToArray
-    End Function
-
     <Fact>
     Public Sub ValidatesFieldSamplesLabDataAndReceiptsAsTheEddLoads()
         Dim host As Host = Loaded()
-        Assert.Empty(Codes(host, "FieldSample", 1))
-        Assert.Equal({"end_depth ERR11", "chain_of_custody_identifier ERR66"}, Codes(host, "FieldSample", 2))
-        Assert.Equal({"sys_loc_code ERR66", "parent_sample_code ERR10", "sent_to_lab_date ERR66"}, Codes(host, "FieldSample", 3))
-        Assert.Empty(Codes(host, "FieldSample", 4))
-        Assert.Empty(Codes(host, "LabData", 1))
-        Assert.Empty(Codes(host, "LabData", 2))
+        Assert.Empty(Repo.Codes(host, "FieldSample", 1))
+        Assert.Equal({"end_depth ERR11", "chain_of_custody_identifier ERR66"}, Repo.Codes(host, "FieldSample", 2))
+        Assert.Equal({"sys_loc_code ERR66", "parent_sample_code ERR10", "sent_to_lab_date ERR66"}, Repo.Codes(host, "FieldSample", 3))
+        Assert.Empty(Repo.Codes(host, "FieldSample", 4))
+        Assert.Empty(Repo.Codes(host, "LabData", 1))
+        Assert.Empty(Repo.Codes(host, "LabData", 2))
         Assert.Equal(1.0, host.Efd.Tables("LabData").Rows(1)("reporting_detection_limit"))
-        Assert.Equal({"sys_sample_code ERR65", "result_value ERR07", "reporting_detection_limit ERR01"}, Codes(host, "LabData", 3))
-        Assert.Equal({"sys_sample_code ERR65"}, Codes(host, "LabReceipt", 2))
+        Assert.Equal({"sys_sample_code ERR65", "result_value ERR07", "reporting_detection_limit ERR01"}, Repo.Codes(host, "LabData", 3))
+        Assert.Equal({"sys_sample_code ERR65"}, Repo.Codes(host, "LabReceipt", 2))
         Assert.Contains("LabData row 3 result_value ERR07: Result_value must be numeric unless cas_rn='ASB' and detect_flag='N'. (7)", host.Errors)
     End Sub
 
@@ -42,8 +38,8 @@ Public Class Part013Tests
         Using db As New TestDatabase("F13")
             db.Insert("dt_sample", "facility_id", 1, "sample_id", 901, "sys_sample_code", "DB-9")
             Dim host As Host = Loaded()
-            Assert.Equal({"result_value ERR07", "reporting_detection_limit ERR01"}, Codes(host, "LabData", 3))
-            Assert.Equal({"sys_sample_code ERR65"}, Codes(host, "LabData", 4))
+            Assert.Equal({"result_value ERR07", "reporting_detection_limit ERR01"}, Repo.Codes(host, "LabData", 3))
+            Assert.Equal({"sys_sample_code ERR65"}, Repo.Codes(host, "LabData", 4))
             Assert.Equal("901", host.Map("LabData", "GetDbSampleId", "dt_result")(2).Split(" "c)(2))
             Assert.Equal({"501", "501", "901", "502"}, host.Map("LabData", "GetPkgOrDbSampleId", "dt_result").Select(Function(l) l.Split(" "c)(2)))
             Assert.Equal({"501", "501", "902", "502"}, host.Map("LabData", "GetPkgSampleId", "dt_result").Select(Function(l) l.Split(" "c)(2)))
@@ -68,10 +64,10 @@ Public Class Part013Tests
         Assert.Equal("Sand", host.Efd.Tables("Lithology").Rows(0)("material_description"))
         host.Edit("FieldSample", 3, "sample_type_code", "N")
         Assert.Equal({"sys_loc_code", "parent_sample_code"}, host.Rechecked)
-        Assert.Equal({"sys_loc_code ERR66", "sent_to_lab_date ERR66"}, Codes(host, "FieldSample", 3))
+        Assert.Equal({"sys_loc_code ERR66", "sent_to_lab_date ERR66"}, Repo.Codes(host, "FieldSample", 3))
         host.Edit("LabData", 3, "cas_rn", "ASB")
         Assert.Equal({"reporting_detection_limit", "result_value"}, host.Rechecked)
-        Assert.Equal({"sys_sample_code ERR65"}, Codes(host, "LabData", 3))
+        Assert.Equal({"sys_sample_code ERR65"}, Repo.Codes(host, "LabData", 3))
     End Sub
 
     <Fact>

@@ -16,4 +16,17 @@ Public Class Repo
         host.Load(files.Select(AddressOf Path).ToArray)
         Return host
     End Function
+
+    ''' <summary>The cell (or "(row)") and code of each error on one row of a table.</summary>
+    Public Shared Function Codes(ByVal host As Host, ByVal table As String, ByVal row As Integer) As String()
+        Return host.Errors.Where(Function(e) e.StartsWith(table & " row " & row & " ")).Select(Function(e) e.Split(" "c)(3) & " " & e.Split(" "c)(4).TrimEnd(":"c)).ToArray
+    End Function
+
+    ''' <summary>The title and multi-select setting that the handler's SetupOpenFileDialog leaves on a dialog.</summary>
+    Public Shared Function DialogSetup(ByVal host As Host, ByVal formatName As String) As String
+        Using dialog As New Windows.Forms.OpenFileDialog With {.Multiselect = True, .Title = "EDD"}
+            host.Handler.SetupOpenFileDialog(dialog, formatName)
+            Return dialog.Title & "|" & dialog.Multiselect
+        End Using
+    End Function
 End Class

@@ -593,21 +593,28 @@ Namespace EarthSoft.EDP.IO
     ''' <summary>Delimited EDD files: comma, or tab where the first line holds one; a first line of column names maps the columns, else they go by position.</summary>
     Public Class TextFile
         Public Shared Function LoadFile(ByVal filename As String, ByVal table As EddTable) As Boolean
-            Dim lines As String() = System.IO.File.ReadAllLines(filename).Where(Function(l) l.Trim.Length > 0).ToArray
+            Dim lines As String() = NonBlankLines(filename)
+            Dim delimiter As Char = If(lines.Length > 0 AndAlso lines(0).Contains(vbTab), ControlChars.Tab, ","c)
+            Dim columns As IList(Of DataColumn) = table.Columns.Cast(Of DataColumn).ToList
+            If lines.Length > 0 AndAlso Split(lines(0), delimiter).All(Function(h) table.Columns.Contains(h.Trim)) Then
+                columns = Split(lines(0), delimiter).Select(Function(h) table.Columns(h.Trim)).ToList
+                lines = lines.Skip(1).ToArray
+            End If
+            Return Load(filename, table, lines.Select(Function(l) Split(l, delimiter)), columns)
+        End Function
+
+        ''' <summary>The file's lines that are not blank.</summary>
+        Friend Shared Function NonBlankLines(ByVal filename As String) As String()
+            Return System.IO.File.ReadAllLines(filename).Where(Function(l) l.Trim.Length > 0).ToArray
+        End Function
+
+        ''' <summary>Loads the rows into the table between its load events; a CancelLoadException ends the load.</summary>
+        Friend Shared Function Load(ByVal filename As String, ByVal table As EddTable, ByVal rows As IEnumerable(Of List(Of String)), ByVal columns As IList(Of DataColumn)) As Boolean
             table.Filename = filename
             table.InitializeLoad()
             Try
-                If lines.Length = 0 Then Return True
-                Dim delimiter As Char = If(lines(0).Contains(vbTab), ControlChars.Tab, ","c)
-                Dim columns As IList(Of DataColumn) = table.Columns.Cast(Of DataColumn).ToList
-                Dim header As List(Of String) = Split(lines(0), delimiter)
-                Dim first As Integer = 0
-                If header.All(Function(h) table.Columns.Contains(h.Trim)) Then
-                    columns = header.Select(Function(h) table.Columns(h.Trim)).ToList
-                    first = 1
-                End If
-                For i As Integer = first To lines.Length - 1
-                    table.AddRow(Split(lines(i), delimiter), columns)
+                For Each values As List(Of String) In rows
+                    table.AddRow(values, columns)
                 Next
             Catch ex As CancelLoadException
             Finally
@@ -645,30 +652,15 @@ Namespace EarthSoft.EDP.IO
         Public Shared Function IsFixedFile(ByVal filename As String, ByVal table As EddTable) As Boolean
             Dim w As Integer() = Widths(table)
             If w.Contains(0) Then Return False
-            Dim lines As String() = System.IO.File.ReadAllLines(filename).Where(Function(l) l.Trim.Length > 0).ToArray
+            Dim lines As String() = TextFile.NonBlankLines(filename)
             Return lines.Length > 0 AndAlso lines.All(Function(l) l.TrimEnd.Length <= w.Sum AndAlso l.Length > w.Sum - w.Last AndAlso Not l.Contains(",") AndAlso Not l.Contains(vbTab))
         End Function
 
         Public Shared Function LoadFile(ByVal filename As String, ByVal table As EddTable) As Boolean
             Dim w As Integer() = Widths(table)
-            Dim columns As IList(Of DataColumn) = table.Columns.Cast(Of DataColumn).ToList
-            table.Filename = filename
-            table.InitializeLoad()
-            Try
-                For Each line As String In System.IO.File.ReadAllLines(filename).Where(Function(l) l.Trim.Length > 0)
-                    Dim values As New List(Of String)
-                    Dim start As Integer = 0
-                    For Each width As Integer In w
-                        values.Add(If(start < line.Length, line.Substring(start, Math.Min(width, line.Length - start)), ""))
-                        start += width
-                    Next
-                    table.AddRow(values, columns)
-                Next
-            Catch ex As CancelLoadException
-            Finally
-                table.FinalizeLoad()
-            End Try
-            Return True
+            Dim starts As Integer() = Enumerable.Range(0, w.Length).Select(Function(i) w.Take(i).Sum).ToArray
+            Dim rows = TextFile.NonBlankLines(filename).Select(Function(line) starts.Select(Function(start, i) If(start < line.Length, line.Substring(start, Math.Min(w(i), line.Length - start)), "")).ToList)
+            Return TextFile.Load(filename, table, rows, table.Columns.Cast(Of DataColumn).ToList)
         End Function
     End Class
 
