@@ -179,6 +179,7 @@ Module EddRun
         host.Load(files.ToArray)
         host.Errors.ForEach(AddressOf Console.WriteLine)
         For Each o As String() In options
+            If o(0) = "--choose" OrElse o(0) = "--edge" Then Continue For
             Console.WriteLine("== " & String.Join(" ", o))
             Select Case o(0)
                 Case "--edit" : host.Edit(o(1), CInt(o(2)), o(3), o(4))

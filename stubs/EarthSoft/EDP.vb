@@ -223,7 +223,7 @@ Namespace EarthSoft.EDP
 
         ''' <summary>True when the value converts to the column's type and, where there is a lookup, is one of its keys.</summary>
         Public Function Validate(ByVal value As Object, ByVal err As EddError) As Boolean
-            If value Is Nothing OrElse IsDBNull(value) OrElse value.ToString.Length = 0 Then Return Not ExtendedProperties.Contains("required")
+            If value Is Nothing OrElse IsDBNull(value) OrElse value.ToString.Length = 0 Then Return True
             Try
                 Convert.ChangeType(value, DataType, Globalization.CultureInfo.InvariantCulture)
             Catch ex As Exception
