@@ -56,35 +56,38 @@ Public Class Host
         Return lines
     End Function
 
-    Private Function Cell(ByVal table As String, ByVal row As Integer, ByVal column As String) As UltraGridCell
-        Return New UltraGrid(Efd.Tables(table)).Row(Efd.Tables(table).Rows(row - 1)).Cells(column)
+    Private Function Cell(ByVal grid As UltraGrid, ByVal row As Integer, ByVal column As String) As UltraGridCell
+        Return grid.Row(Efd.Tables(grid.Name).Rows(row - 1)).Cells(column)
     End Function
 
     ''' <summary>A grid edit: the cell's value is set, then the handler's Grid_AfterCellUpdate.</summary>
     Public Sub Edit(ByVal table As String, ByVal row As Integer, ByVal column As String, ByVal value As String)
-        Dim target As UltraGridCell = Cell(table, row, column)
+        Dim grid As New UltraGrid(Efd.Tables(table))
+        Dim target As UltraGridCell = Cell(grid, row, column)
         Rechecked.Clear()
         target.Value = If(value.Length > 0, value, Nothing)
-        Handler.Grid_AfterCellUpdate(New UltraGrid(Efd.Tables(table)), New CellEventArgs(target), Me)
+        Handler.Grid_AfterCellUpdate(grid, New CellEventArgs(target), Me)
     End Sub
 
     ''' <summary>A pick from the column's drop-down list: the lookup row whose key is value.</summary>
     Public Sub Pick(ByVal table As String, ByVal row As Integer, ByVal column As String, ByVal value As String)
-        Dim target As UltraGridCell = Cell(table, row, column)
+        Dim grid As New UltraGrid(Efd.Tables(table))
+        Dim target As UltraGridCell = Cell(grid, row, column)
         Dim lookup As EddLookup = CType(Efd.Tables(table).Columns(column), EddColumn).Lookup
         Dim found As Integer = lookup.Find(value)
         If found < 0 Then Throw New ArgumentException(value & " is not in the list of " & column)
         Rechecked.Clear()
         target.Column.ValueList = New UltraDropDown With {.SelectedRow = New UltraGrid(lookup.Table).Row(lookup(found).Row)}
-        target.Value = If(value.Length > 0, value, Nothing)
-        Handler.Grid_AfterCellListCloseUp(New UltraGrid(Efd.Tables(table)), New CellEventArgs(target), Me)
-        Handler.Grid_AfterCellUpdate(New UltraGrid(Efd.Tables(table)), New CellEventArgs(target), Me)
+        target.Value = value
+        Handler.Grid_AfterCellListCloseUp(grid, New CellEventArgs(target), Me)
+        Handler.Grid_AfterCellUpdate(grid, New CellEventArgs(target), Me)
     End Sub
 
     ''' <summary>A click on the cell's button.</summary>
     Public Sub Button(ByVal table As String, ByVal row As Integer, ByVal column As String)
+        Dim grid As New UltraGrid(Efd.Tables(table))
         Rechecked.Clear()
-        Handler.Grid_ClickCellButton(New UltraGrid(Efd.Tables(table)), New CellEventArgs(Cell(table, row, column)), Me)
+        Handler.Grid_ClickCellButton(grid, New CellEventArgs(Cell(grid, row, column)), Me)
     End Sub
 
     ''' <summary>The cells that the handler had re-checked since the last grid action.</summary>

@@ -208,12 +208,22 @@ Namespace EarthSoft.Common.Data
             End Get
         End Property
 
-        Private Function Open() As MySqlConnector.MySqlConnection
+        ''' <summary>A connection that sets its session to sql_mode ORACLE whenever it opens.</summary>
+        Private Function NewConnection() As MySqlConnector.MySqlConnection
             Dim cn As New MySqlConnector.MySqlConnection(_ConnectionString)
+            AddHandler cn.StateChange, Sub(sender, e)
+                                           If e.CurrentState = ConnectionState.Open Then
+                                               Using mode As New MySqlConnector.MySqlCommand("SET SESSION sql_mode = 'ORACLE'", cn)
+                                                   mode.ExecuteNonQuery()
+                                               End Using
+                                           End If
+                                       End Sub
+            Return cn
+        End Function
+
+        Private Function Open() As MySqlConnector.MySqlConnection
+            Dim cn As MySqlConnector.MySqlConnection = NewConnection()
             cn.Open()
-            Using mode As New MySqlConnector.MySqlCommand("SET SESSION sql_mode = 'ORACLE'", cn)
-                mode.ExecuteNonQuery()
-            End Using
             Return cn
         End Function
 
@@ -233,15 +243,7 @@ Namespace EarthSoft.Common.Data
 
         ''' <summary>A command on a connection of its own, opened in sql_mode ORACLE.</summary>
         Public Function CreateCommand(ByVal sql As String) As IDbCommand
-            Dim cn As New MySqlConnector.MySqlConnection(_ConnectionString)
-            AddHandler cn.StateChange, Sub(sender, e)
-                                           If e.CurrentState = ConnectionState.Open Then
-                                               Using mode As New MySqlConnector.MySqlCommand("SET SESSION sql_mode = 'ORACLE'", cn)
-                                                   mode.ExecuteNonQuery()
-                                               End Using
-                                           End If
-                                       End Sub
-            Return New MySqlConnector.MySqlCommand(sql, cn)
+            Return New MySqlConnector.MySqlCommand(sql, NewConnection())
         End Function
 
         Public Function CreateDataParameter(ByVal name As String, ByVal value As Object, ByVal type As DbType) As IDbDataParameter
