@@ -67,6 +67,12 @@ Public Class Part003Tests
         Assert.Equal({"True", "False"}, host.Map("Location_v1", "Populate_dt_coordinate").Select(Function(l) l.Split(" "c).Last))
         Assert.Equal({"True", "False"}, host.Map("Location_v1", "PopulatedLatLong").Select(Function(l) l.Split(" "c).Last))
         Assert.Equal({"True"}, host.Map("Well_v1", "Populate_construct_contractor").Select(Function(l) l.Split(" "c).Last))
+        Dim location As DataRow = host.Efd.Tables("Location_v1").Rows(1)
+        location("datum_value") = DBNull.Value
+        Dim well As DataRow = host.Efd.Tables("Well_v1").Rows(0)
+        well("datum_unit") = DBNull.Value
+        well("start_date") = #1/5/2012#
+        Assert.True(CType(host.Handler, WELVORAHandler).Populate_dt_measure_datum(location) AndAlso CType(host.Handler, WELVORAHandler).Populate_dt_measure_datum(well))
     End Sub
 
     <Fact>

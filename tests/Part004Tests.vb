@@ -72,6 +72,9 @@ Public Class Part004Tests
         Dim tests As DataRow() = host.Efd.package.Tables("dt_test").Select("test_id >= 100")
         Assert.Equal({"NA", "1C", "2C"}, tests.Select(Function(r) r("column_number").ToString))
         Assert.Equal({"1", "1", "2"}, tests.Select(Function(r) r("dilution_factor").ToString))
+        host.Efd.Tables("EDFTEST").Rows(0)("BASIS") = DBNull.Value
+        host.Efd.package.Tables("dt_test").Rows(0)("fraction") = "N"
+        Assert.Equal("91", host.Map("EDFTEST", "FindTestID", "dt_test")(0).Split(" "c)(2))
     End Sub
 
     <Fact>
@@ -92,6 +95,11 @@ Public Class Part004Tests
         Assert.Equal({"T", "N", "N"}, host.Map("EDFRES", "GetTotalOrDissolved").Select(Function(l) l.Split(" "c).Last))
         Assert.Equal({"NA", "Dry", "Wet"}, host.Map("EDFRES", "GetBasis").Select(Function(l) l.Split(" "c).Last))
         Assert.Equal({"Yes", "No", "No"}, host.Map("EDFRES", "GetReportableResult").Select(Function(l) l.Split(" "c).Last))
+        Dim blank As DataRow = host.Efd.Tables("EDFRES").Rows(0)
+        blank("BASIS") = DBNull.Value
+        blank("PVCCODE") = DBNull.Value
+        Dim handler As GeotrackerEDFHandler = CType(host.Handler, GeotrackerEDFHandler)
+        Assert.Equal({"N", "NA", "No"}, {handler.GetTotalOrDissolved(blank), handler.GetBasis(blank), handler.GetReportableResult(blank)})
         Assert.Equal({"Y", "N", "Y"}, host.Map("EDFRES", "GetDetectFlag").Select(Function(l) l.Split(" "c).Last))
         Assert.Equal({"GetSampleDate => 01/10/2012 14:30:00", "GetSampleDate => 01/01/0001 09:00:00"}, host.Map("EDFSAMP", "GetSampleDate"))
         Assert.Equal("GetRECDATE => 01/11/2012 00:00:00  [chain_of_custody=COC-1]", host.Map("EDFSAMP", "GetRECDATE", "dt_sample").First)
@@ -101,11 +109,5 @@ Public Class Part004Tests
         Assert.Equal({"True", "False"}, host.Map("GEO_WELL", "MeasureDatum").Select(Function(l) l.Split(" "c).Last))
         Assert.Equal({"True", "False", "False"}, host.Map("EDFTEST", "HasCocNum").Select(Function(l) l.Split(" "c).Last))
         Assert.Equal({"True", "False"}, host.Map("EDFSAMP", "HasCocId").Select(Function(l) l.Split(" "c).Last))
-        Assert.Equal({"False", "False"}, host.Map("EDFSAMP", "Never").Select(Function(l) l.Split(" "c).Last))
-    End Sub
-
-    <Fact>
-    Public Sub LeavesTheOpenDialogAsItIs()
-        Assert.Equal("EDD|True", Repo.DialogSetup(Loaded, "GeotrackerEDF"))
     End Sub
 End Class

@@ -66,6 +66,10 @@ Public Class Part007Tests
         Assert.Equal({"percent_moisture"}, host.Rechecked)
         host.Pick(Result, 2, "cas_rn", "108-88-3")
         Assert.Equal("Toluene", host.Efd.Tables(Result).Rows(1)("chemical_name"))
+        host.Edit(Test, 1, "analysis_date", "2012-03-20")
+        Assert.Equal({"prep_date"}, host.Rechecked)
+        host.Edit(Result, 1, "analysis_date", "2012-03-20")
+        Assert.Empty(host.Rechecked)
     End Sub
 
     <Fact>

@@ -48,6 +48,12 @@ Public Class Part008Tests
     Public Sub MapsConditions()
         Dim host As Host = Loaded()
         Assert.Equal({"True", "True"}, host.Map("Location_v1", "Populate_dt_measure_datum").Select(Function(l) l.Split(" "c).Last))
+        Dim location As DataRow = host.Efd.Tables("Location_v1").Rows(1)
+        location("datum_value") = DBNull.Value
+        Dim well As DataRow = host.Efd.Tables("Well_v1").Rows(0)
+        well("datum_unit") = DBNull.Value
+        well("start_date") = #1/5/2012#
+        Assert.True(CType(host.Handler, SolrevelHandler).Populate_dt_measure_datum(location) AndAlso CType(host.Handler, SolrevelHandler).Populate_dt_measure_datum(well))
         Assert.Equal({"True", "False"}, host.Map("Location_v1", "Populate_dt_coordinate").Select(Function(l) l.Split(" "c).Last))
         Assert.Equal({"False", "True"}, host.Map("Location_v1", "Populate_dt_well_segment").Select(Function(l) l.Split(" "c).Last))
         Assert.Equal({"True", "True", "False"}, host.Map("GeologicSample_v1", "Populate_dt_static_props").Select(Function(l) l.Split(" "c).Last))

@@ -71,8 +71,13 @@ Public Class Part010Tests
 
     <Fact>
     Public Sub CoordinateConversionStopsAtTheLicence()
-        Dim location As DataRow = Loaded.Efd.Tables("JALLABEX5LOC_v2").Rows(0)
-        Assert.Equal(500000.0, location("x_coord"))
+        Dim host As Host = Loaded()
+        Dim location As DataRow = host.Efd.Tables("JALLABEX5LOC_v2").Rows(0)
+        location("latitude") = 36.1
+        location("longitude") = -97.5
+        host.Edit("JALLABEX5LOC_v2", 1, "x_coord", "500100")
+        Assert.Equal(36.1, location("latitude"))
+        host.Edit("JALLABEX5LOC_v2", 1, "coord_type_code", "STATE PLANE")
         Assert.True(location.IsNull("latitude") AndAlso location.IsNull("longitude"))
     End Sub
 
@@ -119,6 +124,8 @@ Public Class Part010Tests
         Assert.Equal({"True", "False", "False"}, host.Map("JALLABEX5SMP_v2", "HasSampleDeliveryGroup").Select(Function(l) l.Split(" "c).Last))
         Assert.Equal({"True", "False", "False"}, host.Map("JALLABEX5SMP_v2", "Populate_dt_static_props").Select(Function(l) l.Split(" "c).Last))
         Assert.Equal("HandleSubcontractorLongNames => A very long laborato", host.Map("JALLABEX5TRS_v2", "HandleSubcontractorLongNames")(1))
+        Assert.Equal({"HandleSubcontractorLongNames => Well Construction Co"}, host.Map("JALLABEX5WEL_v2", "HandleSubcontractorLongNames"))
+        Assert.Equal({"Populate_construct_contractor => True"}, host.Map("JALLABEX5WEL_v2", "Populate_construct_contractor"))
         Assert.Equal({"GetFileName => lab report.pdf"}, host.Map("Files_v2", "GetFileName"))
         Assert.Equal({"GetFileDate => 01/15/2012 10:31:00"}, host.Map("Files_v2", "GetFileDate"))
         Assert.Equal({"GetGroupCode => Files_v2  [ebatch=42]"}, host.Map("Files_v2", "GetGroupCode", "dt_result"))

@@ -62,6 +62,15 @@ Public Class Part012Tests
         Assert.Equal({"hzGetQUANTLEVEL => 0.5", "hzGetQUANTLEVEL => "}, host.Map("HZRESULT", "hzGetQUANTLEVEL"))
         Assert.Equal({"hzGetSampleId => 11", "hzGetSampleId => 11"}, host.Map("HZRESULT", "hzGetSampleId", "dt_test"))
         Assert.Equal({"GetTestID => -1", "GetTestID => 21"}, host.Map("HZRESULT", "GetTestID", "dt_result"))
+        Dim messages As New System.IO.StringWriter
+        Dim standardError As System.IO.TextWriter = Console.Error
+        Console.SetError(messages)
+        Try
+            Assert.Equal("GetTestID => ", host.Map("HZRESULT", "GetTestID").First)
+        Finally
+            Console.SetError(standardError)
+        End Try
+        Assert.StartsWith("ERROR HZSTHandler: Object reference not set", messages.ToString)
     End Sub
 
     <Fact>

@@ -55,6 +55,8 @@ Public Class Part013Tests
         Assert.True(rows(0).IsNull("latitude"))
         Assert.True(rows(1).IsNull("x_coord"))
         Assert.Equal(51.6, rows(1)("latitude"))
+        host.Edit("Location", 2, "y_coord", "180000")
+        Assert.True(rows(1).IsNull("latitude") AndAlso rows(1).IsNull("longitude"))
     End Sub
 
     <Fact>
@@ -76,6 +78,10 @@ Public Class Part013Tests
         Assert.Equal({"601", "601", "threw", "-1"}, host.Map("LabData", "GetTestID", "dt_result").Select(Function(l) l.Split(" "c)(2)))
         Assert.Equal({"GetResultValue => 1.5  [facility_id=1 ebatch=7 result_numeric=1.5]", "GetResultValue =>   [facility_id=1 ebatch=7]", "GetResultValue => <0.1  [facility_id=1 ebatch=7]"}, host.Map("LabData", "GetResultValue", "dt_result").Take(3))
         Assert.Equal({"1.5", "Nothing", "Nothing", "2"}, host.Map("LabData", "IsResultNumeric").Select(Function(l) l.Split(" "c).Last))
+        host.Efd.Tables("LabData").Rows(0)("analysis_date") = DBNull.Value
+        host.Efd.Tables("FieldResult").Rows.Add().Item("sys_sample_code") = "BH1-1"
+        Assert.Equal("601", host.Map("LabData", "GetTestID", "dt_result")(0).Split(" "c)(2))
+        Assert.Equal("GetTestID => -1", host.Map("FieldResult", "GetTestID", "dt_result")(0).Substring(0, 15))
     End Sub
 
     <Fact>
@@ -91,6 +97,13 @@ Public Class Part013Tests
         Assert.Equal({"False", "True"}, host.Map("Lithology", "PopulateStaticProp").Select(Function(l) l.Split(" "c).Last))
         Assert.Equal({"True", "False"}, host.Map("Location", "Populate_dt_coordinate_WGS84").Select(Function(l) l.Split(" "c).Last))
         Assert.Equal({"True", "False"}, host.Map("Location", "Populate_dt_measure_datum").Select(Function(l) l.Split(" "c).Last))
+        host.Efd.Tables("Location").Rows(1)("datum_start_date") = #1/5/2012#
+        Assert.Equal({"True", "True"}, host.Map("Location", "Populate_dt_measure_datum").Select(Function(l) l.Split(" "c).Last))
+        Assert.Equal({"False"}, host.Map("Well", "Populate_dt_measure_datum").Select(Function(l) l.Split(" "c).Last))
+        host.Efd.Tables("Well").Rows(0)("start_date") = #1/5/2012#
+        Assert.Equal({"True"}, host.Map("Well", "Populate_dt_measure_datum").Select(Function(l) l.Split(" "c).Last))
+        Assert.Equal({"False", "True"}, host.Map("Lithology", "Populate_dt_static_props").Select(Function(l) l.Split(" "c).Last))
+        Assert.Equal({"True", "False"}, host.Map("Lithology", "Populate_dt_atterberg").Select(Function(l) l.Split(" "c).Last))
         Assert.Equal({"True", "False"}, host.Map("Location", "IsDrilling_SubcontractorPopulated").Select(Function(l) l.Split(" "c).Last))
         Assert.Equal("CreateRtCoordType => LAT LONG  [status_flag=R]", host.Map("Location", "CreateRtCoordType", "rt_coord_type").First)
         Assert.Equal({"dt_equipment_size => Steel cover  [EQUIP_SIZE=50mm]"}, host.Map("Well", "dt_equipment_size", "dt_equipment"))

@@ -795,12 +795,12 @@ Public Class WELVORAHandler
     ''' <summary>
     ''' True when a table name contains "LOC" and datum_start_date is filled, when it contains "WEL"
     ''' and start_date is filled, or when any of the five datum detail columns is filled. The name
-    ''' match is case-sensitive.
+    ''' is matched upper-cased.
     ''' </summary>
     Public Function Populate_dt_measure_datum(ByVal eddRow As DataRow) As Boolean
-        If eddRow.Table.TableName.IndexOf("LOC") >= 0 AndAlso Not eddRow.IsNull("datum_start_date") Then
+        If eddRow.Table.TableName.ToUpper.IndexOf("LOC") >= 0 AndAlso Not eddRow.IsNull("datum_start_date") Then
             Return True
-        ElseIf eddRow.Table.TableName.IndexOf("WEL") >= 0 AndAlso Not eddRow.IsNull("start_date") Then
+        ElseIf eddRow.Table.TableName.ToUpper.IndexOf("WEL") >= 0 AndAlso Not eddRow.IsNull("start_date") Then
             Return True
         ElseIf Not eddRow.IsNull("datum_value") OrElse _
         Not eddRow.IsNull("datum_unit") OrElse _

@@ -858,7 +858,7 @@ Public Class GeotrackerEDFHandler
     ''' including null, gives "N". The result also feeds the test key in FindTestID.
     ''' </summary>
     Public Function GetTotalOrDissolved(ByVal eddrow As DataRow) As String
-        Select Case eddrow("BASIS")
+        Select Case eddrow("BASIS").ToString
             Case "N" : Return "T"
             Case "F", "L" : Return "D"
             Case Else : Return "N"
@@ -870,7 +870,7 @@ Public Class GeotrackerEDFHandler
     ''' gives "NA".
     ''' </summary>
     Public Function GetBasis(ByVal eddrow As DataRow) As String
-        Select Case eddrow("BASIS")
+        Select Case eddrow("BASIS").ToString
             Case "D" : Return "Dry"
             Case "G", "W" : Return "Wet"
             Case Else : Return "NA"
@@ -946,7 +946,7 @@ Public Class GeotrackerEDFHandler
     Public Function GetReportableResult(ByVal eddrow As DataRow) As String
         Dim ReportableResult As String = "No"
         '(PVCCODE) PR = yes
-        If eddrow("PVCCODE") = "PR" Then ReportableResult = "Yes"
+        If eddrow("PVCCODE").ToString = "PR" Then ReportableResult = "Yes"
         Return ReportableResult
     End Function
 

@@ -1173,11 +1173,15 @@ Public Class ZALNERIOHandler
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("qc_rpd"))
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("qc_rpd_cl"))
             ' DVA02 places its error on the prep cells, so changing either analysis part refreshes
-            ' prep_date.
+            ' prep_date in the band keyed ZALNERIOLABTST, the one that holds it.
             Case "analysis_date"
-                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("prep_date"))
+                If e.Cell.Row.Band.Key.ToUpper = "ZALNERIOLABTST" Then
+                    edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("prep_date"))
+                End If
             Case "analysis_time"
-                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("prep_date"))
+                If e.Cell.Row.Band.Key.ToUpper = "ZALNERIOLABTST" Then
+                    edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("prep_date"))
+                End If
         End Select
     End Sub
 

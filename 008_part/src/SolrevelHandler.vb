@@ -826,9 +826,9 @@ Public Class SolrevelHandler
     ''' any of the five datum fields is populated. It returns False only when none of these holds.
     ''' </summary>
     Public Function Populate_dt_measure_datum(ByVal eddRow As System.Data.DataRow) As Boolean
-        If eddRow.Table.TableName.IndexOf("LOC") >= 0 AndAlso Not eddRow.IsNull("datum_start_date") Then
+        If eddRow.Table.TableName.ToUpper.IndexOf("LOC") >= 0 AndAlso Not eddRow.IsNull("datum_start_date") Then
             Return True
-        ElseIf eddRow.Table.TableName.IndexOf("WEL") >= 0 AndAlso Not eddRow.IsNull("start_date") Then
+        ElseIf eddRow.Table.TableName.ToUpper.IndexOf("WEL") >= 0 AndAlso Not eddRow.IsNull("start_date") Then
             Return True
         End If
 

@@ -658,7 +658,7 @@ Public Class UK_EQEDDHandler
                 Me._DoConversion = True
             End If
         Catch ex As Exception
-
+            Me._DoConversion = True
         End Try
 
     End Sub
@@ -699,7 +699,7 @@ Public Class UK_EQEDDHandler
 
             End If
         Catch ex As Exception
-
+            Me._DoConversion = True
         End Try
     End Sub
 
@@ -956,7 +956,7 @@ Public Class UK_EQEDDHandler
             t.analytic_method = "FIELD MEASURE"
 
             'Use result_date in place of analysis date
-            t.analysis_date = eddRow.Item("result_date")
+            t.analysis_date = If(eddRow.IsNull("result_date"), Date.MinValue, eddRow.Item("result_date"))
 
             'FieldResult table donot have fraction column so...
             t.fraction = "N"
@@ -967,7 +967,7 @@ Public Class UK_EQEDDHandler
         Else
 
             t.analytic_method = eddRow.Item("lab_anl_method_name").ToString
-            t.analysis_date = eddRow.Item("analysis_date")
+            t.analysis_date = If(eddRow.IsNull("analysis_date"), Date.MinValue, eddRow.Item("analysis_date"))
             t.fraction = eddRow.Item("total_or_dissolved").ToString
             t.test_type = eddRow.Item("test_type").ToString
 
@@ -1028,14 +1028,14 @@ Public Class UK_EQEDDHandler
     End Function
 
     ''' <summary>
-    ''' The table name is matched case-sensitively. A name containing LOC qualifies on
+    ''' The table name is matched upper-cased. A name containing LOC qualifies on
     ''' datum_start_date alone, and one containing WEL on start_date alone. Any other row qualifies
     ''' when at least one of the five datum columns is filled.
     ''' </summary>
     Public Function Populate_dt_measure_datum(ByVal eddRow As System.Data.DataRow) As Boolean
-        If eddRow.Table.TableName.IndexOf("LOC") >= 0 AndAlso eddRow.IsNull("datum_start_date") = False Then
+        If eddRow.Table.TableName.ToUpper.IndexOf("LOC") >= 0 AndAlso eddRow.IsNull("datum_start_date") = False Then
             Return True
-        ElseIf eddRow.Table.TableName.IndexOf("WEL") >= 0 AndAlso eddRow.IsNull("start_date") = False Then
+        ElseIf eddRow.Table.TableName.ToUpper.IndexOf("WEL") >= 0 AndAlso eddRow.IsNull("start_date") = False Then
             Return True
         ElseIf eddRow.IsNull("datum_value") = False OrElse _
          eddRow.IsNull("datum_unit") = False OrElse _

@@ -1,6 +1,6 @@
 ' Stand-in for the EDD processor's common library (namespace EarthSoft.Common), which cannot be had
-' here: only the members that the handlers and the sign dialog call. Message writes to standard
-' error (the host's message line); CustomMsgBox asks in a WinForms box; Data.Connection runs the
+' here: only the members that the handlers and the sign dialog call. Message and the log4net loggers
+' write to standard error (the host's message line); CustomMsgBox asks in a WinForms box; Data.Connection runs the
 ' code's SQL unchanged on the stand-in database (MariaDB in sql_mode ORACLE) through MySqlConnector.
 Imports System.IO
 Imports System.Windows.Forms
@@ -27,7 +27,14 @@ Namespace EarthSoft.Common
         End Sub
     End Class
 
+    ''' <summary>The host's loggers, configured once to write to standard error as Message does.</summary>
     Public Class log4net
+        Shared Sub New()
+            Dim appender As New Global.log4net.Appender.ConsoleAppender With {.Target = "Console.Error", .Layout = New Global.log4net.Layout.PatternLayout("%level %logger: %message%newline")}
+            appender.ActivateOptions()
+            Global.log4net.Config.BasicConfigurator.Configure(appender)
+        End Sub
+
         Public Shared Function GetLogger(ByVal type As System.Type) As Global.log4net.ILog
             Return Global.log4net.LogManager.GetLogger(type)
         End Function
