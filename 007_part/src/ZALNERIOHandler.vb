@@ -1174,11 +1174,7 @@ Public Class ZALNERIOHandler
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("qc_rpd_cl"))
             ' DVA02 places its error on the prep cells, so changing either analysis part refreshes
             ' prep_date in the band keyed ZALNERIOLABTST, the one that holds it.
-            Case "analysis_date"
-                If e.Cell.Row.Band.Key.ToUpper = "ZALNERIOLABTST" Then
-                    edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("prep_date"))
-                End If
-            Case "analysis_time"
+            Case "analysis_date", "analysis_time"
                 If e.Cell.Row.Band.Key.ToUpper = "ZALNERIOLABTST" Then
                     edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("prep_date"))
                 End If

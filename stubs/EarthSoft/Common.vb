@@ -1,7 +1,8 @@
 ' Stand-in for the EDD processor's common library (namespace EarthSoft.Common), which cannot be had
-' here: only the members that the handlers and the sign dialog call. Message and the log4net loggers
-' write to standard error (the host's message line); CustomMsgBox asks in a WinForms box; Data.Connection runs the
-' code's SQL unchanged on the stand-in database (MariaDB in sql_mode ORACLE) through MySqlConnector.
+' here: only the members that the handlers and the sign dialog call. Message and the log4net
+' loggers write to standard error (the host's message line); CustomMsgBox asks in a WinForms box;
+' Data.Connection runs the code's SQL unchanged on the stand-in database (MariaDB in sql_mode
+' ORACLE) through MySqlConnector.
 Imports System.IO
 Imports System.Windows.Forms
 
