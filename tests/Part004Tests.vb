@@ -68,6 +68,7 @@ Public Class Part004Tests
         Assert.Equal({"91", "-1", "-1"}, host.Map("EDFTEST", "FindTestID", "dt_test").Select(Function(l) l.Split(" "c)(2)))
         Assert.Equal({"100", "101", "102"}, host.Map("EDFTEST", "CreateTestSurrogateKey", "dt_test.test_id").Select(Function(l) l.Split(" "c)(2)))
         Assert.Equal({"102", "102", "102"}, host.Map("EDFTEST", "CreateTestSurrogateKey", "dt_test_batch_assign").Select(Function(l) l.Split(" "c)(2)))
+        host.Efd.Tables("EDFRES").Rows(0)("PVCCODE") = DBNull.Value
         Assert.Equal({"100", "101", "102"}, host.Map("EDFRES", "GetTestSurrogateKey", "dt_result.test_id").Select(Function(l) l.Split(" "c)(2)))
         Dim tests As DataRow() = host.Efd.package.Tables("dt_test").Select("test_id >= 100")
         Assert.Equal({"NA", "1C", "2C"}, tests.Select(Function(r) r("column_number").ToString))
@@ -97,10 +98,11 @@ Public Class Part004Tests
         Assert.Equal({"Yes", "No", "No"}, host.Map("EDFRES", "GetReportableResult").Select(Function(l) l.Split(" "c).Last))
         Dim blank As DataRow = host.Efd.Tables("EDFRES").Rows(0)
         blank("BASIS") = DBNull.Value
-        blank("PVCCODE") = DBNull.Value
-        Dim handler As GeotrackerEDFHandler = CType(host.Handler, GeotrackerEDFHandler)
-        Assert.Equal({"N", "NA", "No"}, {handler.GetTotalOrDissolved(blank), handler.GetBasis(blank), handler.GetReportableResult(blank)})
         Assert.Equal({"Y", "N", "Y"}, host.Map("EDFRES", "GetDetectFlag").Select(Function(l) l.Split(" "c).Last))
+        blank("PVCCODE") = DBNull.Value
+        blank("PARVQ") = DBNull.Value
+        Dim handler As GeotrackerEDFHandler = CType(host.Handler, GeotrackerEDFHandler)
+        Assert.Equal({"N", "NA", "No", "TRG", "N"}, {handler.GetTotalOrDissolved(blank), handler.GetBasis(blank), handler.GetReportableResult(blank), handler.GetResultType(blank), handler.GetDetectFlag(blank)})
         Assert.Equal({"GetSampleDate => 01/10/2012 14:30:00", "GetSampleDate => 01/01/0001 09:00:00"}, host.Map("EDFSAMP", "GetSampleDate"))
         Assert.Equal("GetRECDATE => 01/11/2012 00:00:00  [chain_of_custody=COC-1]", host.Map("EDFSAMP", "GetRECDATE", "dt_sample").First)
         Assert.Equal({"DepthUnit => FT", "DepthUnit => "}, host.Map("GEO_WELL", "DepthUnit"))

@@ -929,7 +929,7 @@ Public Class GeotrackerEDFHandler
         If rows.Length = 0 Then Return -1
 
         ' Only "1C" and "2C" are kept as column numbers; any other PVCCODE is stored as "NA".
-        Select Case eddRow("PVCCODE")
+        Select Case eddRow("PVCCODE").ToString
             Case "1C" : rows(0)("column_number") = "1C"
             Case "2C" : rows(0)("column_number") = "2C"
             Case Else : rows(0)("column_number") = "NA"
@@ -954,7 +954,7 @@ Public Class GeotrackerEDFHandler
     ''' Maps PARVQ to a result type, with "TRG" for anything that is not IN, SU or TI.
     ''' </summary>
     Public Function GetResultType(ByVal eddrow As DataRow) As String
-        Select Case eddrow("PARVQ")
+        Select Case eddrow("PARVQ").ToString
             Case "IN" : Return "IS"
             Case "SU" : Return "SUR"
             Case "TI" : Return "TIC"
@@ -967,7 +967,7 @@ Public Class GeotrackerEDFHandler
     ''' 0 gives "N".
     ''' </summary>
     Public Function GetDetectFlag(ByVal eddrow As DataRow) As String
-        Select Case eddrow("PARVQ")
+        Select Case eddrow("PARVQ").ToString
             Case "=", ">", "IN", "SU", "TI" : Return "Y"
             Case "ND" : If CDbl(eddrow("PARVAL")) > 0 Then Return "Y" Else Return "N"
             Case Else : Return "N"
