@@ -22,9 +22,18 @@ Public Class Part004Tests
 
     <Fact>
     Public Sub OpensAZipThroughSharpZipLib()
-        Dim host As Host = Loaded("004_part/example/zip/site_EDFCL.zip")
-        Assert.Equal({2, 2, 3, 3, 2}, {"EDFCL", "EDFSAMP", "EDFTEST", "EDFRES", "EDFQC"}.Select(Function(t) host.Efd.Tables(t).Rows.Count))
-        Assert.Equal(Expected, host.Errors)
+        Dim folderZip As String = IO.Path.Combine(IO.Path.GetTempPath, "folder_EDFCL.zip")
+        IO.File.Delete(folderZip)
+        Using zip As IO.Compression.ZipArchive = IO.Compression.ZipFile.Open(folderZip, IO.Compression.ZipArchiveMode.Create)
+            For Each table As String In {"EDFCL", "EDFSAMP", "EDFTEST", "EDFRES", "EDFQC"}
+                IO.Compression.ZipFileExtensions.CreateEntryFromFile(zip, Repo.Path("004_part/example/" & table & ".txt"), "site/" & table & ".txt")
+            Next
+        End Using
+        For Each file As String In {"004_part/example/zip/site_EDFCL.zip", folderZip}
+            Dim host As Host = Loaded(file)
+            Assert.Equal({2, 2, 3, 3, 2}, {"EDFCL", "EDFSAMP", "EDFTEST", "EDFRES", "EDFQC"}.Select(Function(t) host.Efd.Tables(t).Rows.Count))
+            Assert.Equal(Expected, host.Errors)
+        Next
     End Sub
 
     <Fact>
@@ -60,6 +69,8 @@ Public Class Part004Tests
         Assert.Equal({"MW1201201101430", "20120112WGLB1SW8260LB-1SW8260A", "20120112WGMS1SW8260MS-1"}, samples.Rows.Cast(Of DataRow).Select(Function(r) r("sys_sample_code").ToString))
         Assert.Equal({"", "LB1", "MS1"}, samples.Rows.Cast(Of DataRow).Select(Function(r) r("sample_type_code").ToString))
         Assert.Equal("MW1201201101430", samples.Rows(2)("parent_sample_code"))
+        host.Efd.Tables("EDFTEST").Rows(2)("LABSAMPID") = "MS-9"
+        Assert.StartsWith("GetTestSysSampleCode => 20120112WGMS1SW8260MS-9 ", host.Map("EDFTEST", "GetTestSysSampleCode", "dt_test").Last)
     End Sub
 
     <Fact>
@@ -104,7 +115,7 @@ Public Class Part004Tests
         Dim handler As GeotrackerEDFHandler = CType(host.Handler, GeotrackerEDFHandler)
         Assert.Equal({"N", "NA", "No", "TRG", "N"}, {handler.GetTotalOrDissolved(blank), handler.GetBasis(blank), handler.GetReportableResult(blank), handler.GetResultType(blank), handler.GetDetectFlag(blank)})
         Assert.Equal({"GetSampleDate => 01/10/2012 14:30:00", "GetSampleDate => 01/01/0001 09:00:00"}, host.Map("EDFSAMP", "GetSampleDate"))
-        Assert.Equal("GetRECDATE => 01/11/2012 00:00:00  [chain_of_custody=COC-1]", host.Map("EDFSAMP", "GetRECDATE", "dt_sample").First)
+        Assert.Equal({"GetRECDATE => 01/11/2012 00:00:00  [chain_of_custody=COC-1]", "GetRECDATE => 01/01/0001 00:00:00"}, host.Map("EDFSAMP", "GetRECDATE", "dt_sample"))
         Assert.Equal({"DepthUnit => FT", "DepthUnit => "}, host.Map("GEO_WELL", "DepthUnit"))
         Assert.Equal({"ScreenEndDepth => 30  [depth_unit=FT]", "ScreenEndDepth => "}, host.Map("GEO_WELL", "ScreenEndDepth", "dt_well"))
         Assert.Equal({"GetSurveyorCode => ACME SURVEYI" & Date.Now.ToString("yyyyMMdd"), "GetSurveyorCode => ACME"}, host.Map("GEO_XY", "GetSurveyorCode"))

@@ -605,7 +605,7 @@ Public Class GeotrackerEDFHandler
             Dim selectStatement As String = String.Format("LABQCID='{0}'", labsampid)
             Dim rows As DataRow() = _EDFQC.Select(selectStatement)
 
-            Dim referenceID As Object = rows(0)("LABREFID")
+            Dim referenceID As Object = If(rows.Length > 0, rows(0)("LABREFID"), DBNull.Value)
             Dim parentSysSampleCode As String = Nothing
             If Not referenceID Is DBNull.Value AndAlso referenceID.ToString.Length > 0 Then
                 selectStatement = String.Format("LABSAMPID='{0}'", referenceID)
@@ -1230,6 +1230,7 @@ Public Class GeotrackerEDFHandler
         selectStatement = String.Format("SAMPID='{0}'", eddRow("SAMPID"))
 
         Dim rows As DataRow() = eddRow.Table.DataSet.Tables("EDFTEST").Select(selectStatement)
+        If rows.Length = 0 Then Return sdate
 
         '' assign data from EDFTEST
         targetRow("chain_of_custody") = rows(0)("COCNUM")
@@ -1441,8 +1442,8 @@ Public Class GeotrackerEDFHandler
     End Function
 
     ''' <summary>
-    ''' Reads every worksheet into a DataTable named after the sheet. Errors are shown, and whatever
-    ''' sheets were read before the error are returned.
+    ''' Reads every worksheet into a DataTable named after the sheet. An error is passed on to the
+    ''' caller, so no partial set of sheets is returned.
     ''' </summary>
     Private Function LoadExcelFileOledb(ByVal fileName As String) As DataSet
 
@@ -1494,7 +1495,7 @@ Public Class GeotrackerEDFHandler
             Next
 
         Catch ex As Exception
-            EarthSoft.Common.Message.Show(ex)
+            Throw
         Finally
             Cn.Close()
             Cn.Dispose()
@@ -1557,7 +1558,7 @@ Public Class GeotrackerEDFHandler
                     Dim EDFCLFile As String = Unzip(zipFile, zipEntry)
                     filesToDelete.Add(EDFCLFile)
                     If EarthSoft.EDP.IO.FixedFile.IsFixedFile(EDFCLFile, efd.Tables("EDFCL")) Then
-                        If Not EarthSoft.EDP.IO.FixedFile.LoadFile(EDFCLFile, efd.Tables("EDFCL")) Then Return False
+                        If Not EarthSoft.EDP.IO.FixedFile.LoadFile(EDFCLFile, efd.Tables("EDFCL")) Then efd.LoadMode = aMode : Return False
                     Else
                         Select Case System.IO.Path.GetExtension(zipEntry.Name).ToLower
                             Case ".xls", ".xlsx" : result = result And LoadExcelFile(EDFCLFile, efd)
@@ -1588,7 +1589,7 @@ Public Class GeotrackerEDFHandler
                             'naming will match the EDF parts
                             Dim current As EddTable = efdTable
                             If EarthSoft.EDP.IO.FixedFile.IsFixedFile(thisTable, current) Then
-                                If Not EarthSoft.EDP.IO.FixedFile.LoadFile(thisTable, current) Then Return False
+                                If Not EarthSoft.EDP.IO.FixedFile.LoadFile(thisTable, current) Then efd.LoadMode = aMode : Return False
                             Else
                                 Select Case System.IO.Path.GetExtension(zipEntry.Name).ToLower
                                     Case ".xls", ".xlsx" : result = result And LoadExcelFile(thisTable, efd)
@@ -1628,13 +1629,15 @@ Public Class GeotrackerEDFHandler
     End Function
 
     ''' <summary>
-    ''' The temp file takes the entry name as its extension, so the entry's own extension still
+    ''' The temp file takes the entry's file name as its extension, so the entry's own extension still
     ''' drives the loader choice. The entry is copied in chunks of up to 1024 bytes until Read
     ''' returns 0.
     ''' </summary>
     Public Shared Function Unzip(ByVal zipFile As Object, ByVal zipEntry As Object) As String
         '' Create new temp file for each zip entry. Temp files will be deleted later.
-        Dim unzippedFilename As String = System.IO.Path.ChangeExtension(System.IO.Path.GetTempFileName, CStr(zipEntry.Name))
+        Dim tempFilename As String = System.IO.Path.GetTempFileName
+        Dim unzippedFilename As String = System.IO.Path.ChangeExtension(tempFilename, System.IO.Path.GetFileName(CStr(zipEntry.Name)))
+        System.IO.File.Delete(tempFilename)
 
         Dim inputStream As System.IO.Stream = zipFile.GetInputStream(zipEntry)
         Dim outputStream As New BinaryWriter(System.IO.File.OpenWrite(unzippedFilename))
@@ -1742,31 +1745,30 @@ Public Class GeotrackerEDFHandler
     ''' </summary>
     Public Shared Function LoadDatabase(ByVal fileName As String, ByVal efd As EddFormatDefinition) As Boolean
 
-        Dim cn As New System.Data.OleDb.OleDbConnection
+        Using cn As New System.Data.OleDb.OleDbConnection
 
-        cn.ConnectionString = EarthSoft.EDP.IO.MdbFile.GetOleDbConnectionString(fileName)
-        cn.Open()
+            cn.ConnectionString = EarthSoft.EDP.IO.MdbFile.GetOleDbConnectionString(fileName)
+            cn.Open()
 
-        Dim schema As DataTable = cn.GetOleDbSchemaTable(System.Data.OleDb.OleDbSchemaGuid.Tables, _
-            New Object() {Nothing, Nothing, Nothing, "TABLE"})
+            Dim schema As DataTable = cn.GetOleDbSchemaTable(System.Data.OleDb.OleDbSchemaGuid.Tables, _
+                New Object() {Nothing, Nothing, Nothing, "TABLE"})
 
-        ' be sure to load the EDFCL first
-        If efd.GetTable("EDFCL").Rows.Count <= 0 Then
-            If Not LoadTables(cn, efd.GetTable("EDFCL"), schema) Then Return (False)
-        End If
+            ' be sure to load the EDFCL first
+            If efd.GetTable("EDFCL").Rows.Count <= 0 Then
+                If Not LoadTables(cn, efd.GetTable("EDFCL"), schema) Then Return (False)
+            End If
 
-        For Each tableDefinition As DataTable In efd.Tables
-            If tableDefinition.TableName <> "EDFCL" Then
-                If tableDefinition.Rows.Count <= 0 Then
-                    If Not LoadTables(cn, efd.GetTable(tableDefinition.TableName), schema) Then
-                        Return (False)
+            For Each tableDefinition As DataTable In efd.Tables
+                If tableDefinition.TableName <> "EDFCL" Then
+                    If tableDefinition.Rows.Count <= 0 Then
+                        If Not LoadTables(cn, efd.GetTable(tableDefinition.TableName), schema) Then
+                            Return (False)
+                        End If
                     End If
                 End If
-            End If
-        Next
+            Next
 
-        cn.Close()
-        cn.Dispose()
+        End Using
         Return True
     End Function
 
