@@ -83,6 +83,11 @@ Public Class Part001Tests
         Assert.Equal({"26", "28", "23"}, host.Map("SPT", "CalculateMain").Select(Function(l) l.Split(" "c).Last))
         Assert.Equal({"0", "48", "23"}, host.Map("SPT", "CalculateSPTN").Select(Function(l) l.Split(" "c).Last))
         Assert.Equal({"nope", "(48)", "23"}, host.Map("SPT", "CalculateReportN").Select(Function(l) l.Split(" "c).Last))
+        Dim spt As DataTable = host.Efd.Tables("SPT")
+        spt.Rows(1)("PEN3") = "150" : spt.Rows(1)("PEN4") = "150"
+        spt.Rows(2)("N") = DBNull.Value : spt.Rows(2)("INC1") = "7" : spt.Rows(2)("PEN1") = "0"
+        Assert.Equal({"0", "28", "50"}, host.Map("SPT", "CalculateSPTN").Select(Function(l) l.Split(" "c).Last))
+        Assert.Equal({"nope", "28", ">50"}, host.Map("SPT", "CalculateReportN").Select(Function(l) l.Split(" "c).Last))
     End Sub
 
     <Fact>
@@ -91,6 +96,8 @@ Public Class Part001Tests
         Dim first As Func(Of String, String) = Function(f) host.Map("PSD", f).First.Substring(f.Length + 4)
         Assert.Equal({"0.02", "0.48", "0.86", "4", "20", "24", "66", "10", ""},
             {"CalculateD10", "CalculateD50", "CalculateD60", "CalculatePercentClay", "CalculatePercentSilt", "CalculatePercentFines", "CalculatePercentSand", "CalculatePercentGravel", "CalculatePermeability"}.Select(first))
+        host.Efd.Tables("PSD").Rows(7)("percent_finer") = "0"
+        Assert.Equal("CalculatePercentFines => ", host.Map("PSD", "CalculatePercentFines").Last)
     End Sub
 
     <Fact>

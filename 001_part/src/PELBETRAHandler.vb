@@ -462,7 +462,7 @@ Public Class PELBETRAHandler
             ElseIf MPEN = 300 Then
                 If main < 50 Then
                     'main<50 = N
-                    CalculateSPTN = .Item("N")
+                    CalculateSPTN = If(.IsNull("N"), main, .Item("N"))
                 ElseIf main = 50 Then
                     '..... N = 50
                     CalculateSPTN = 50
@@ -484,8 +484,8 @@ Public Class PELBETRAHandler
 
     ''' <summary>
     ''' Follows the same three cases as CalculateSPTN but returns report text. Scaled values are
-    ''' shown in brackets, an exact N is shown as is, exactly 50 gives "50" and anything higher
-    ''' gives "&gt;50". When no case applies the result stays "nope".
+    ''' shown in brackets, an exact N (the summed blows when N is blank) is shown as is, exactly 50
+    ''' gives "50" and anything higher gives "&gt;50". When no case applies the result stays "nope".
     ''' </summary>
     Public Function CalculateReportN(ByVal eddRow As DataRow) As String
         Dim hole_id As String = eddRow("si_report_bh_no")
@@ -499,8 +499,9 @@ Public Class PELBETRAHandler
             Dim pen1_dbl As Double
             If eddRow("inc1") IsNot DBNull.Value AndAlso eddRow("pen1") IsNot DBNull.Value AndAlso eddRow("inc3") Is DBNull.Value AndAlso eddRow("inc4") Is DBNull.Value AndAlso Double.TryParse(.Item("INC1").ToString, inc1_dbl) AndAlso Double.TryParse(.Item("pen1").ToString, pen1_dbl) Then
                 'main -> N = [main / inc1]*300
-                number = (inc1_dbl / pen1_dbl) * 300
-                If number <= 50 Then
+                Dim n_dbl As Double = (inc1_dbl / pen1_dbl) * 300
+                If n_dbl <= 50 Then
+                    number = n_dbl
                     ReportN = "(" & number & ")"
                 Else
                     ReportN = ">50"
@@ -508,7 +509,7 @@ Public Class PELBETRAHandler
             ElseIf MPEN = 300 Then
                 If main < 50 Then
                     'main<50 = N
-                    ReportN = .Item("N").ToString
+                    ReportN = If(.IsNull("N"), main, .Item("N")).ToString
                 ElseIf main = 50 Then
                     '..... N = 50
                     ReportN = "50"
@@ -682,8 +683,8 @@ Public Class PELBETRAHandler
     ''' <summary>
     ''' Returns percent finer at particleBoundary from the sample's curve, where x is sieve size and
     ''' y is percent finer. Only rows with y above 0 are used, sorted by x. The result is -1 when no
-    ''' case applies, for example when the boundary is above the largest sieve or the first sieve
-    ''' lies beyond extrapolationBoundary.
+    ''' case applies, for example when the boundary is above the largest sieve, the first sieve
+    ''' lies beyond extrapolationBoundary, or a single sieve gives no line to extrapolate.
     ''' </summary>
     Public Function CalculatePercentSize(ByVal eddRow As DataRow, ByVal particleBoundary As Double, ByVal extrapolationBoundary As Double) As Double
 
@@ -726,8 +727,8 @@ Public Class PELBETRAHandler
                     End If
                 End If
             Next
-        ElseIf drows.Length > 0 AndAlso drows(0)("x") >= particleBoundary AndAlso drows(0)("x") <= extrapolationBoundary Then
-            'the onlly psd value is between boundary bondary and boundary plus extrapolation distance
+        ElseIf drows.Length > 1 AndAlso drows(0)("x") >= particleBoundary AndAlso drows(0)("x") <= extrapolationBoundary Then
+            'the first psd value is between boundary and extrapolation boundary: the line through the first two values is extrapolated
             y1 = drows(0)("y")
             y2 = drows(1)("y")
             x1 = drows(0)("x")
