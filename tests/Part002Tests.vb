@@ -17,8 +17,8 @@ Public Class Part002Tests
         Assert.Equal({"sample_date _011", "sys_loc_code _021", "start_depth _012"}, Repo.Codes(host, Sample, 1))
         Assert.Equal({"parent_sample_code _010", "end_depth _013"}, Repo.Codes(host, Sample, 2))
         Assert.Equal({"lab_sample_id _015", "percent_moisture _001"}, Repo.Codes(host, "VELBEVIK_TST_v1", 1))
-        Assert.Equal({"detection_limit_unit _017", "lab_qualifiers EDDLookupViolationError", "test_batch_id _066", "detect_flag _006"}, Repo.Codes(host, Result, 1))
-        Assert.Equal({"test_batch_type _066", "detect_flag _006"}, Repo.Codes(host, Result, 2))
+        Assert.Equal({"detect_flag _006", "detection_limit_unit _017", "lab_qualifiers EDDLookupViolationError", "test_batch_id _066"}, Repo.Codes(host, Result, 1))
+        Assert.Equal({"detect_flag _006", "test_batch_type _066"}, Repo.Codes(host, Result, 2))
         Assert.Equal({"depth_unit _066"}, Repo.Codes(host, "VELBEVIK_FieldResults_v1", 1))
         Assert.Equal({"K_unit _066", "density_unit _066", "organic_carbon_unit _066"}, Repo.Codes(host, "VELBEVIK_StaticProps_v1", 1))
         Assert.Equal({"capped_pressure_unit _066", "temperature_unit _066"}, Repo.Codes(host, "VELBEVIK_WaterTable_v1", 1))
@@ -35,6 +35,17 @@ Public Class Part002Tests
         host.Edit(Result, 2, "detect_flag", "N")
         Assert.Equal({"test_batch_id _066"}, Repo.Codes(host, Result, 1))
         Assert.Equal({"test_batch_type _066", "detect_flag _005"}, Repo.Codes(host, Result, 2))
+        host.Edit(Result, 2, "result_type_code", "SUR")
+        Assert.Equal({"test_batch_type _066"}, Repo.Codes(host, Result, 2))
+        host.Edit(Result, 2, "result_type_code", "TRG")
+        host.Edit(Result, 2, "quantitation_limit", "1")
+        Assert.Equal({"test_batch_type _066"}, Repo.Codes(host, Result, 2))
+        Dim handler As JALLABEX4Handler = CType(host.Handler, JALLABEX4Handler)
+        handler.ERR20(Nothing, New DataRowChangeEventArgs(host.Efd.Tables(Sample).Rows(1), DataRowAction.Change))
+        Assert.DoesNotContain(host.Errors, Function(e) e.Contains("_004"))
+        host.Efd.Tables(Result).Clear()
+        handler.ERR20(Nothing, New DataRowChangeEventArgs(host.Efd.Tables(Sample).Rows(1), DataRowAction.Change))
+        Assert.Contains("VELBEVIK_FSample_v1 row 2 (row) _004: Sample must have related test/result. (20)", host.Errors)
     End Sub
 
     <Fact>
@@ -42,6 +53,7 @@ Public Class Part002Tests
         Dim host As Host = Loaded()
         host.Edit(Sample, 1, "sample_matrix_code", "WG")
         Assert.Equal({"sample_date _011", "sys_loc_code _021"}, Repo.Codes(host, Sample, 1))
+        Assert.Equal({"lab_sample_id _015"}, Repo.Codes(host, "VELBEVIK_TST_v1", 1))
         host.Edit(Sample, 1, "sample_type_code", "MS")
         Assert.Equal({"parent_sample_code _010"}, Repo.Codes(host, Sample, 1))
         host.Edit(Sample, 2, "start_depth", "")
@@ -72,6 +84,8 @@ Public Class Part002Tests
     <Fact>
     Public Sub MapsConditionsAndAnalyteDetails()
         Dim host As Host = Loaded()
+        host.Efd.Tables(Result).Rows(1)("lnapl_cas_rn") = "71-43-2"
+        host.Efd.Tables(Result).Rows(1)("dnapl_cas_rn") = "108-88-3"
         Assert.Equal({"Populate_dt_coordinate => True", "Populate_dt_coordinate => False"}, host.Map("VELBEVIK_Location_v1", "Populate_dt_coordinate"))
         Assert.Equal({"IsData_ProviderPopulated => True", "IsData_ProviderPopulated => False"}, host.Map("VELBEVIK_Location_v1", "IsData_ProviderPopulated"))
         Assert.Equal({"HasSiteTaskCode => True", "HasSiteTaskCode => False"}, host.Map(Result, "HasSiteTaskCode"))

@@ -255,12 +255,14 @@ Public Class JALLABEX4Handler
         Select Case e.Column.ColumnName.ToLower
             Case "result_value", "cas_rn"
                 ERR22(e)
-            Case "detect_flag"
+            Case "detect_flag", "result_type_code"
                 ERR22(e)
                 ERR23(e)
             Case "reporting_detection_limit"
                 ERR23(e)
                 ERR30(e)
+            Case "quantitation_limit"
+                ERR23(e)
             Case "detection_limit_unit"
                 ERR30(e)
             Case "lab_qualifiers"
@@ -424,15 +426,15 @@ Public Class JALLABEX4Handler
 #Region "ERR20"
     ''' <summary>
     ''' Decides on the result table's total row count alone. With 0 rows the row-level _004 flag is
-    ''' removed, and with any rows it is added. Any exception is swallowed and leaves the flag as it
+    ''' added, and with any rows it is removed. Any exception is swallowed and leaves the flag as it
     ''' was.
     ''' </summary>
     Public Sub ERR20(ByVal sender As Object, ByVal e As DataRowChangeEventArgs)
         Try
             If Me.EFW2LabRES.Rows.Count = 0 Then
-                Me.RemoveError(e.Row, EddErrors._004)
-            Else
                 Me.AddError(e.Row, EddErrors._004)
+            Else
+                Me.RemoveError(e.Row, EddErrors._004)
             End If
         Catch ex As Exception
         End Try
@@ -819,13 +821,19 @@ Public Class JALLABEX4Handler
 #Region " DQM01 "
 
     ''' <summary>
-    ''' Rule 1 on the test row. The parent sample is taken from the cached sampleRow when the
-    ''' sys_sample_code still matches, otherwise from the relation. With no parent the method exits
-    ''' and leaves flags untouched. A parent with matrix "so" and type FD plus an empty
-    ''' percent_moisture gets flagged.
+    ''' Rule 1 on the test row; a sample row runs it on each of its test rows. The parent sample is
+    ''' taken from the cached sampleRow when the sys_sample_code still matches, otherwise from the
+    ''' relation. With no parent the method exits and leaves flags untouched. A parent with matrix
+    ''' "so" and type FD plus an empty percent_moisture gets flagged.
     ''' </summary>
     Private Sub DQM01(ByVal e As DataColumnChangeEventArgs, ByVal relation As EddRelation)
         If FSample.Rows.Count <= 0 Then Exit Sub
+        If e.Row.Table Is FSample Then
+            For Each tst As DataRow In relation.GetChildRows(e.Row)
+                DQM01(New DataColumnChangeEventArgs(tst, tst.Table.Columns("percent_moisture"), tst("percent_moisture")), relation)
+            Next
+            Exit Sub
+        End If
         With e.Row
             Try
                 ' String.Equals(Object) is true only when the edited row's value is a String with
@@ -840,6 +848,7 @@ Public Class JALLABEX4Handler
                     RemoveError(e.Row, e.Row.Table.Columns("percent_moisture"), EddErrors._001)
                 End If
             Catch ex As Exception
+                sampleRow = Nothing
             End Try
         End With
 
@@ -1006,9 +1015,8 @@ Public Class JALLABEX4Handler
             'Use the patter for field qc sample as follows.
             Return String.Format("{0}{1}{2:MMddyyyyHHmmss}", eddRow.Item("task_code"), eddRow.Item("sample_name"), CType(eddRow.Item("result_date"), Date))
         Catch ex As Exception
-            ' On failure it returns the first min(length − 1, 40) characters of the exception
-            ' message, so a 10-character message yields 9 characters.
-            Return ex.Message.Substring(0, Math.Min(ex.Message.Length - 1, 40))
+            ' On failure, such as a blank result_date, there is no sample code.
+            Return DBNull.Value
         End Try
     End Function
 
@@ -1248,11 +1256,14 @@ Public Class JALLABEX4Handler
 #Region "Populate dt_analyte_detail's analyte_cas_rn based on lnapl_cas_rn"
     ''' <summary>
     ''' Adds a row to rt_analyte_detail with the LNAPL CAS number first, three nulls and "R" last.
-    ''' The values map by position, so the table's column order must match. Each call adds one row.
+    ''' The values map by position, so the table's column order must match. A number already in the
+    ''' table adds no row.
     ''' </summary>
     Public Function Populate_lnapl_analyte_detail(ByVal eddRow As System.Data.DataRow, ByVal targetRow As System.Data.DataRow) As String
         Dim rowCollection As DataRowCollection = targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows
-        rowCollection.Add(New Object() {eddRow.Item("lnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R"})
+        If targetRow.Table.DataSet.Tables("rt_analyte_detail").Select("analyte_cas_rn = '" & eddRow.Item("lnapl_cas_rn").ToString.Replace("'", "''") & "'").Length = 0 Then
+            rowCollection.Add(New Object() {eddRow.Item("lnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R"})
+        End If
 
         'Return lnapl_cas_rn value which will be assigned to lnapl_analyte_cas_rn of the table results.
         Return eddRow.Item("lnapl_cas_rn")
@@ -1266,7 +1277,9 @@ Public Class JALLABEX4Handler
     ''' </summary>
     Public Function Populate_dnapl_analyte_detail(ByVal eddRow As System.Data.DataRow, ByVal targetRow As System.Data.DataRow) As String
         Dim rowCollection As DataRowCollection = targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows
-        rowCollection.Add(New Object() {eddRow.Item("dnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R"})
+        If targetRow.Table.DataSet.Tables("rt_analyte_detail").Select("analyte_cas_rn = '" & eddRow.Item("dnapl_cas_rn").ToString.Replace("'", "''") & "'").Length = 0 Then
+            rowCollection.Add(New Object() {eddRow.Item("dnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R"})
+        End If
         'Return dnapl_cas_rn value which will be assagined to dnapl_analyte_cas_rn of the table results.
         Return eddRow.Item("dnapl_cas_rn")
     End Function
