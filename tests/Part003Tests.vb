@@ -15,7 +15,7 @@ Public Class Part003Tests
         Assert.Equal({"sys_loc_code ERR08"}, Repo.Codes(host, "FieldSample_v1", 2))
         Assert.Equal({"parent_sample_code ERR10"}, Repo.Codes(host, "FieldSample_v1", 3))
         Assert.Equal({"(row) ERR04"}, Repo.Codes(host, "FieldSample_v1", 4))
-        Assert.Equal({"analysis_date ERR9", "detect_flag ERR06", "reportable_result ERR02", "qc_level ERR66", "interpreted_qualifiers ERR66"}, Repo.Codes(host, Result, 1))
+        Assert.Equal({"analysis_date ERR9", "detect_flag ERR06", "reportable_result ERR02", "interpreted_qualifiers ERR66", "qc_level ERR66"}, Repo.Codes(host, Result, 1))
         Assert.Equal({"detect_flag ERR05"}, Repo.Codes(host, Result, 2))
         Assert.Empty(Repo.Codes(host, "TestResultsQC_v1", 1))
         Assert.Empty(Repo.Codes(host, "TestBatch_v1", 1))
@@ -48,6 +48,10 @@ Public Class Part003Tests
         Assert.Empty(Repo.Codes(host, "WELVORAResults_v1", 1))
         host.Edit(Result, 1, "analysis_location", "FI")
         Assert.Equal({"analysis_date ERR9", "detect_flag ERR06", "reportable_result ERR02", "interpreted_qualifiers ERR66"}, Repo.Codes(host, Result, 1))
+        host.Edit(Result, 2, "lab_qualifiers", "J")
+        Assert.Equal({"detect_flag ERR05", "interpreted_qualifiers ERR66"}, Repo.Codes(host, Result, 2))
+        host.Edit("WELVORAResults_v1", 3, "cas_rn", "")
+        Assert.Equal({"cas_rn ERR66"}, Repo.Codes(host, "WELVORAResults_v1", 3))
     End Sub
 
     <Fact>
@@ -78,6 +82,6 @@ Public Class Part003Tests
     <Fact>
     Public Sub CoordinateConversionStopsAtTheLicence()
         Dim host As Host = Loaded()
-        Assert.Equal("ConvertCoord => threw GpsToolsNET is not licensed: no licence key was accepted.", host.Map("Location_v1", "ConvertCoord", "dt_coordinate").First)
+        Assert.Equal({"ConvertCoord => threw GpsToolsNET is not licensed: no licence key was accepted.", "ConvertCoord => "}, host.Map("Location_v1", "ConvertCoord", "dt_coordinate"))
     End Sub
 End Class

@@ -209,7 +209,7 @@ Public Class WELVORAHandler
     End Sub
 
     ''' <summary>
-    ''' All three columns rerun ERR32, because its outcome depends on result_value, result_unit,
+    ''' All four columns rerun ERR32, because its outcome depends on result_value, result_unit,
     ''' screen_result and cas_rn together.
     ''' </summary>
     Private Sub CheckWELVORAResults_v1(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
@@ -221,13 +221,15 @@ Public Class WELVORAHandler
             Case "result_unit"
 
                 ERR32(e)
+            Case "cas_rn"
+                ERR32(e)
         End Select
     End Sub
 
     ''' <summary>
     ''' Dates go to ERR08_09_10 with the lab result relation, and the lab field list goes to ERR25.
-    ''' Select Case runs only the first matching branch, so a change to lab_qualifiers runs ERR02
-    ''' here and not the later ERR30 branch.
+    ''' Select Case runs only the first matching branch, so a change to lab_qualifiers runs ERR30
+    ''' in its own branch, before the later ERR30 branch.
     ''' </summary>
     Private Sub CheckTestResults_v1(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
         Select Case e.Column.ColumnName.ToLower()
@@ -235,6 +237,7 @@ Public Class WELVORAHandler
                 ERR02(e)
             Case "lab_qualifiers"
                 ERR02(e)
+                ERR30(e)
             Case "organic_yn"
             Case "analysis_date"
                 ERR08_09_10(e, e.Column.ColumnName, Smp_Trs)
@@ -266,6 +269,7 @@ Public Class WELVORAHandler
                 ERR02(e)
             Case "lab_qualifiers"
                 ERR02(e)
+                ERR30(e)
             Case "organic_yn"
             Case "analysis_date"
                 ERR08_09_10(e, e.Column.ColumnName, Smp_TrsQc)
@@ -360,6 +364,7 @@ Public Class WELVORAHandler
                 ERR02(e)
             Case "lab_qualifiers"
                 ERR02(e)
+                ERR30(e)
             Case "organic_yn"
             Case "analysis_date"
                 ERR08ForHistChem(e)
@@ -1048,7 +1053,8 @@ Public Class WELVORAHandler
     ''' <summary>
     ''' Puts x_coord and y_coord into the shared Position object as easting and northing for the
     ''' zone of the row's coordinate type. It then writes the latitude into the target row's y_coord
-    ''' and returns the longitude. Each call overwrites the inputs the previous call set.
+    ''' and returns the longitude. Each call overwrites the inputs the previous call set; a row whose
+    ''' inputs cannot be set returns DBNull and writes nothing.
     ''' </summary>
     Public Function ConvertCoord(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As Object
         Try
@@ -1057,6 +1063,7 @@ Public Class WELVORAHandler
             _Position.Northing = eddRow("y_coord")
             _Position.Easting = eddRow("x_coord")
         Catch ex As Exception
+            Return DBNull.Value
         End Try
         targetRow("y_coord") = _Position.Latitude
         Return _Position.Longitude
