@@ -53,6 +53,10 @@ Public Class Part005Tests
         Dim host As Host = Loaded()
         host.Edit(Lab, 2, "result_type_code", "TRG")
         Assert.DoesNotContain(host.Errors, Function(e) e.StartsWith(Lab & " row 2") AndAlso e.Contains("ERR06"))
+        host.Edit(Lab, 4, "qc_dup_original_conc", "")
+        host.Edit("WELVIMEX-Field_EDD_v1", 4, "sample_type_code", "N")
+        host.Edit(Lab, 4, "qc_dup_original_conc", "")
+        Assert.DoesNotContain(host.Errors, Function(e) e.StartsWith(Lab & " row 4 qc_dup_original_conc"))
         host.Edit("WELVIMEX-Field_EDD_v1", 3, "start_depth", "")
         Assert.DoesNotContain(host.Errors, Function(e) e.Contains("ERR03") OrElse e.Contains("ERR04"))
     End Sub

@@ -149,6 +149,9 @@ Public Class MIMEVEXHandler : Inherits EarthSoft.EDP.EddCustomHandler
                 Case "sample_type_code"
                     ERR19(e)
                     ERR21(e)
+                    ' The lab rows read the new sample type at their next check.
+                    _Row = Nothing
+                    sampleRow = Nothing
                     With e.Row
                         If Not .IsNull(e.Column.Ordinal) Then
                             ' The comparison ignores case, so "tb" also sets the flag. Nothing
@@ -366,13 +369,12 @@ Public Class MIMEVEXHandler : Inherits EarthSoft.EDP.EddCustomHandler
         End With
     End Sub
     ''' <summary>
-    ''' Uses the cached strings, not the cell values. It adds the three ordinal comparisons and
-    ''' tests their sum for zero. When result_type_code is TRG, detect_yn is Y and reportable_result
-    ''' is YES, each part is 0, so an empty result_value gets ERR5.
+    ''' Uses the cached strings, not the cell values. When result_type_code is TRG, detect_yn is Y
+    ''' and reportable_result is YES, an empty result_value gets ERR5.
     ''' </summary>
     Private Sub ERR22(ByVal e As DataColumnChangeEventArgs) '5,11Y
         With e.Row
-            If result_value.Length = 0 AndAlso String.CompareOrdinal(result_type_code, TRG) + String.CompareOrdinal(detect_yn, "Y") + String.CompareOrdinal(reportable_result, "YES") = 0 Then
+            If result_value.Length = 0 AndAlso String.CompareOrdinal(result_type_code, TRG) = 0 AndAlso String.CompareOrdinal(detect_yn, "Y") = 0 AndAlso String.CompareOrdinal(reportable_result, "YES") = 0 Then
                 AddError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR5)
             Else
                 RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR5)
@@ -482,6 +484,7 @@ Public Class MIMEVEXHandler : Inherits EarthSoft.EDP.EddCustomHandler
                         ' depth_unit.
                         Select Case e.Cell.Column.Key.ToLower
                             Case "sample_type_code"
+                                edp.AfterCellUpdate(sender, e.Cell.Row.cells.Item("sys_loc_code"))
                                 edp.AfterCellUpdate(sender, e.Cell.Row.cells.Item("parent_sample_code"))
                                 edp.AfterCellUpdate(sender, e.Cell.Row.cells.Item("qc_sys_sample_code"))
                                 Exit Select
