@@ -13,7 +13,7 @@ Public Class Part006Tests
     Public Sub ValidatesSamplesResultsAndBatchesAsTheEddLoads()
         Dim host As Host = Chemistry()
         Assert.Equal({"sys_loc_code ERR19", "start_depth ERR25", "sample_delivery_group ERR40", "sample_receipt_date ERR46", "sample_delivery_group ERR37_or_ERR38"}, Repo.Codes(host, Sample, 1))
-        Assert.Equal({"parent_sample_code ERR21", "sample_date ERR24", "depth_unit ERR34", "end_depth ERR12_or_ERR13"}, Repo.Codes(host, Sample, 2))
+        Assert.Equal({"parent_sample_code ERR21", "sample_date ERR24", "sample_time ERR39", "depth_unit ERR34", "end_depth ERR12_or_ERR13"}, Repo.Codes(host, Sample, 2))
         Assert.Equal({"end_depth ERR12_or_ERR13", "(row) ERR20"}, Repo.Codes(host, Sample, 3))
         Assert.Equal({"analysis_date ERR09_or_ERR10", "result_value ERR48", "qc_spike_measured EDDInvalidRangeError", "lab_name_code ERR27", "lab_sample_id ERR28", "detect_flag ERR22"}, Repo.Codes(host, Result, 1))
         Assert.Equal({"result_unit ERR29", "detection_limit_unit ERR30"}, Repo.Codes(host, Result, 2))
@@ -26,7 +26,7 @@ Public Class Part006Tests
         Dim host As Host = Chemistry()
         host.Edit(Sample, 1, "sample_source", "Lab")
         Assert.DoesNotContain("sample_delivery_group ERR40", Repo.Codes(host, Sample, 1))
-        host.Edit(Sample, 2, "sample_source", "Field")
+        host.Edit(Sample, 2, "sample_source", "FIELD")
         Assert.Equal({"sample_delivery_group ERR40", "sample_date ERR41", "sample_time ERR42", "sent_to_lab_date ERR43", "sample_receipt_date ERR44"}, Repo.Codes(host, Sample, 2).Where(Function(c) c.Contains("ERR4")))
     End Sub
 

@@ -101,12 +101,14 @@ Public Class JALSALIAChemistryHandler
                 ERR19(e)
                 ERR21(e)
                 ERR24(e)
+                ERR39(e)
             Case "parent_sample_code"
                 ERR21(e)
             Case "sample_date"
                 ERR24(e)
                 ERR41(e)
             Case "sample_time"
+                ERR39(e)
                 ERR42(e)
             Case "sample_matrix_code"
                 ERR25(e)
@@ -491,9 +493,9 @@ Public Class JALSALIAChemistryHandler
     ' ERR40: If sample_source = 'Field', sample_delivery_group is required
     Public Sub ERR40(ByVal e As DataColumnChangeEventArgs)
         ' ERR40 to ERR44 share one pattern: a Field sample needs the named column, and the flag
-        ' sits on that same column.
+        ' sits on that same column. The source is compared upper-cased, as in ERR37_38_40.
         Dim row As DataRow = e.Row
-        If row("sample_source").ToString = "Field" AndAlso row("sample_delivery_group") Is DBNull.Value Then
+        If Utilities.String.ToUpper(row("sample_source")) = "FIELD" AndAlso row("sample_delivery_group") Is DBNull.Value Then
             AddError(e.Row, e.Row.Table.Columns("sample_delivery_group"), EddErrors.ERR40)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("sample_delivery_group"), EddErrors.ERR40)
@@ -504,7 +506,7 @@ Public Class JALSALIAChemistryHandler
     ' ERR41: If sample_source = 'Field', sample_date is required
     Public Sub ERR41(ByVal e As DataColumnChangeEventArgs)
         Dim row As DataRow = e.Row
-        If row("sample_source").ToString = "Field" AndAlso row("sample_date") Is DBNull.Value Then
+        If Utilities.String.ToUpper(row("sample_source")) = "FIELD" AndAlso row("sample_date") Is DBNull.Value Then
             AddError(e.Row, e.Row.Table.Columns("sample_date"), EddErrors.ERR41)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("sample_date"), EddErrors.ERR41)
@@ -515,7 +517,7 @@ Public Class JALSALIAChemistryHandler
     ' ERR42: If sample_source = 'Field', sample_time is required
     Public Sub ERR42(ByVal e As DataColumnChangeEventArgs)
         Dim row As DataRow = e.Row
-        If row("sample_source").ToString = "Field" AndAlso row("sample_time") Is DBNull.Value Then
+        If Utilities.String.ToUpper(row("sample_source")) = "FIELD" AndAlso row("sample_time") Is DBNull.Value Then
             AddError(e.Row, e.Row.Table.Columns("sample_time"), EddErrors.ERR42)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("sample_time"), EddErrors.ERR42)
@@ -526,7 +528,7 @@ Public Class JALSALIAChemistryHandler
     ' ERR43: If sample_source = 'Field', sent_to_lab_date is required
     Public Sub ERR43(ByVal e As DataColumnChangeEventArgs)
         Dim row As DataRow = e.Row
-        If row("sample_source").ToString = "Field" AndAlso row("sent_to_lab_date") Is DBNull.Value Then
+        If Utilities.String.ToUpper(row("sample_source")) = "FIELD" AndAlso row("sent_to_lab_date") Is DBNull.Value Then
             AddError(e.Row, e.Row.Table.Columns("sent_to_lab_date"), EddErrors.ERR43)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("sent_to_lab_date"), EddErrors.ERR43)
@@ -537,7 +539,7 @@ Public Class JALSALIAChemistryHandler
     ' ERR44: If sample_source = 'Field', sample_receipt_date is required
     Public Sub ERR44(ByVal e As DataColumnChangeEventArgs)
         Dim row As DataRow = e.Row
-        If row("sample_source").ToString = "Field" AndAlso row("sample_receipt_date") Is DBNull.Value Then
+        If Utilities.String.ToUpper(row("sample_source")) = "FIELD" AndAlso row("sample_receipt_date") Is DBNull.Value Then
             AddError(e.Row, e.Row.Table.Columns("sample_receipt_date"), EddErrors.ERR44)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("sample_receipt_date"), EddErrors.ERR44)
@@ -548,7 +550,7 @@ Public Class JALSALIAChemistryHandler
     ' ERR45: sample_matrix_code check on start_depth
     Public Sub ERR45(ByVal e As DataColumnChangeEventArgs)
         Dim row As DataRow = e.Row
-        If Utilities.String.ToUpper(row("sample_matrix_code")) <> "SE" OrElse Utilities.String.ToUpper(row("sample_matrix_code")) <> "SO" Then
+        If Utilities.String.ToUpper(row("sample_matrix_code")) <> "SE" AndAlso Utilities.String.ToUpper(row("sample_matrix_code")) <> "SO" Then
             AddError(e.Row, e.Row.Table.Columns("start_depth"), EddErrors.ERR45)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("start_depth"), EddErrors.ERR45)
