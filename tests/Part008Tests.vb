@@ -16,7 +16,7 @@ Public Class Part008Tests
         Assert.Equal({"parent_sample_code ERR10"}, Repo.Codes(host, "Sample_v1", 2))
         Assert.Equal({"(row) ERR04"}, Repo.Codes(host, "Sample_v1", 3))
         Assert.Equal({"analysis_date ERR9", "detect_flag ERR06", "reportable_result ERR02", "interpreted_qualifiers ERR01"}, Repo.Codes(host, Result, 1))
-        Assert.Equal({"cas_rn ERR11", "result_value ERR11", "detect_flag ERR05", "reporting_detection_limit ERR05", "interpreted_qualifiers ERR01", "result_unit ERR07"}, Repo.Codes(host, Result, 2))
+        Assert.Equal({"cas_rn ERR11", "result_value ERR11", "result_unit ERR07", "detect_flag ERR05", "reporting_detection_limit ERR05", "interpreted_qualifiers ERR01"}, Repo.Codes(host, Result, 2))
         Assert.Empty(Repo.Codes(host, Result, 3))
         Assert.Equal({"datum_start_date ERR66", "depth_to_top_of_screen ERR66"}, Repo.Codes(host, "Location_v1", 1))
         Assert.Equal({"datum_start_date ERR66"}, Repo.Codes(host, "Well_v1", 1))
@@ -34,6 +34,15 @@ Public Class Part008Tests
         host.Edit(Result, 1, "interpreted_qualifiers", "J")
         Assert.Equal({"lab_qualifiers", "validator_qualifiers"}, host.Rechecked)
         Assert.Equal({"analysis_date ERR9", "detect_flag ERR06"}, Repo.Codes(host, Result, 1))
+        For Each table As String In {Result, "HistoricalChemistry_v1"}
+            host.Edit(table, 1, "interpreted_qualifiers", "")
+            host.Edit(table, 1, "lab_qualifiers", "J")
+            host.Edit(table, 1, "result_unit", "")
+            host.Edit(table, 1, "result_value", "3")
+            Assert.Equal({"interpreted_qualifiers ERR01", "result_unit ERR07"}, Repo.Codes(host, table, 1).Where(Function(c) c.StartsWith("interpreted") OrElse c.StartsWith("result_unit")))
+        Next
+        host.Edit("HistoricalChemistry_v1", 2, "parent_sample_code", "")
+        Assert.DoesNotContain("parent_sample_code ERR65", Repo.Codes(host, "HistoricalChemistry_v1", 2))
     End Sub
 
     <Fact>

@@ -200,6 +200,7 @@ Public Class SolrevelHandler
                 Me.ERR02(e)
             Case "lab_qualifiers"
                 Me.ERR02(e)
+                Me.ERR30(e)
             Case "analysis_date"
                 ' The column name is passed in its original case, and the date check uses it to
                 ' read the value and to choose the cell that gets ERR09.
@@ -211,6 +212,7 @@ Public Class SolrevelHandler
             Case "result_value"
                 Me.ERR22(e)
                 Me.ERR34(e)
+                Me.ERR31(e)
             Case "detect_flag"
                 Me.ERR22(e)
                 Me.ERR23(e)
@@ -271,6 +273,7 @@ Public Class SolrevelHandler
                 Me.ERR02(e)
             Case "lab_qualifiers"
                 Me.ERR02(e)
+                Me.ERR30(e)
             Case "organic_yn"
 
             Case "analysis_date"
@@ -290,6 +293,7 @@ Public Class SolrevelHandler
             Case "result_value"
                 Me.ERR22(e)
                 Me.ERR34(e)
+                Me.ERR31(e)
             Case "detect_flag"
                 Me.ERR22(e)
                 Me.ERR23(e)
@@ -591,7 +595,7 @@ Public Class SolrevelHandler
     ''' <summary>
     ''' Checks that a non-blank parent_sample_code names some sys_sample_code in
     ''' HistoricalChemistry_v1, flagging ERR65 on parent_sample_code when none matches. A null or
-    ''' blank parent skips both branches.
+    ''' blank parent clears the flag.
     ''' </summary>
     Friend Sub ERR24(ByVal e As System.Data.DataColumnChangeEventArgs)
         If e.Row.Item("parent_sample_code").ToString <> "" Then
@@ -602,6 +606,8 @@ Public Class SolrevelHandler
             Else
                 RemoveError(e.Row, e.Row.Table.Columns("parent_sample_code"), EarthSoft.EDP.EddErrors.ERR65)
             End If
+        Else
+            RemoveError(e.Row, e.Row.Table.Columns("parent_sample_code"), EarthSoft.EDP.EddErrors.ERR65)
         End If
     End Sub
 
