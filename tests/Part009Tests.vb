@@ -40,6 +40,21 @@ Public Class Part009Tests
         Dim host As Host = Loaded()
         host.Edit(Result, 2, "lab_qualifiers", "")
         Assert.Equal({"result_unit ERR39", "detect_flag ERR05", "detect_flag ERR32", "lab_qualifiers ERR32"}, Repo.Codes(host, Result, 2))
+        host.Edit(Result, 2, "result_type_code", "SUR")
+        Assert.Equal({"result_unit ERR39"}, Repo.Codes(host, Result, 2))
+    End Sub
+
+    <Fact>
+    Public Sub SampleChecksFollowTheirResults()
+        Dim host As Host = Loaded()
+        host.Edit(Result, 1, "analysis_date", "2012-01-11")
+        host.Efd.Tables("DeltaLSMP_v1").Rows(0).Delete()
+        host.Edit(Result, 3, "analysis_date", "2012-01-09")
+        Assert.Contains("analysis_date ERR9", Repo.Codes(host, Result, 3))
+        host.Efd.Tables(Result).Rows.Add("S3")
+        Assert.Empty(Repo.Codes(host, "DeltaLSMP_v1", 2))
+        host.Efd.Tables(Result).Rows(2).Delete()
+        Assert.Contains("(row) ERR04", Repo.Codes(host, "DeltaLSMP_v1", 1))
     End Sub
 
     <Fact>

@@ -204,8 +204,10 @@ Public Class DeltaHandler
         AddHandler Efd.Tables("DeltaBAT_v1").RowChanged, AddressOf CheckDeltaBAT_v1
 
         ' The row-level check that every sample has at least one result runs whenever a
-        ' DeltaLSMP_v1 row changes.
+        ' DeltaLSMP_v1 row changes, and for its sample when a result row changes or is deleted.
         AddHandler DeltaLSMP_v1.RowChanged, AddressOf ERR20
+        AddHandler DeltaTRS_v1.RowChanged, AddressOf CheckResultSample
+        AddHandler DeltaTRS_v1.RowDeleting, AddressOf CheckResultSample
 
         ' The relation is fetched through the EddTable view of DeltaTRS_v1 by its constraint name,
         ' so the name must match the foreign key defined in the format.
@@ -293,9 +295,9 @@ Public Class DeltaHandler
 
     ''' <summary>
     ''' Routes DeltaTRS_v1 lab-result edits. The three date columns are each checked against the
-    ''' parent sample's sample_date. detect_flag feeds four rules because each of them reads it. Any
-    ''' of the six lab-detail columns re-runs the lab-field rule, which covers all five lab-detail
-    ''' fields as one set.
+    ''' parent sample's sample_date. detect_flag and result_type_code feed four rules because each
+    ''' of them reads both. Any of the six lab-detail columns re-runs the lab-field rule, which
+    ''' covers all five lab-detail fields as one set.
     ''' </summary>
     Private Sub CheckDeltaTRS_v1(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
         Select Case e.Column.ColumnName.ToLower()
@@ -315,7 +317,7 @@ Public Class DeltaHandler
             Case "result_value"
                 ERR22(e)
                 ERR39(e)
-            Case "detect_flag"
+            Case "detect_flag", "result_type_code"
                 ERR22(e)
                 ERR23(e)
                 ERR32(e)
@@ -436,10 +438,10 @@ Public Class DeltaHandler
         End If
         With e.Row
             Try
-                ' The cached parent is reused only while its sys_sample_code text equals this
-                ' row's sys_sample_code; otherwise the parent is looked up again through the
-                ' relation passed in.
-                If sampleRow Is Nothing OrElse Not sampleRow("sys_sample_code").ToString().Equals(.Item("sys_sample_code")) Then
+                ' The cached parent is reused only while it is still in its table and its
+                ' sys_sample_code text equals this row's sys_sample_code; otherwise the parent is
+                ' looked up again through the relation passed in.
+                If sampleRow Is Nothing OrElse sampleRow.RowState = DataRowState.Deleted OrElse sampleRow.RowState = DataRowState.Detached OrElse Not sampleRow("sys_sample_code").ToString().Equals(.Item("sys_sample_code")) Then
                     sampleRow = relation.GetParentRow(e.Row)
 
                     If sampleRow Is Nothing Then
@@ -508,6 +510,20 @@ Public Class DeltaHandler
 
             RemoveError(e.Row, e.Row.Table.Columns("sys_loc_code"), EddErrors.ERR08)
         End With
+    End Sub
+
+    ''' <summary>
+    ''' Runs ERR20 again on the sample of a result row that is added, changed or about to be
+    ''' deleted, so ERR04 follows the sample's results. A result being deleted no longer counts.
+    ''' </summary>
+    Private Sub CheckResultSample(ByVal sender As Object, ByVal e As DataRowChangeEventArgs)
+        Dim sample As DataRow = Smp_Trs.GetParentRow(e.Row)
+        If sample Is Nothing Then Exit Sub
+        If e.Action = DataRowAction.Delete AndAlso DeltaTRS_v1.Rows.Count > 1 AndAlso Smp_Trs.GetChildRows(sample).Length = 1 Then
+            AddError(sample, EddErrors.ERR04)
+        Else
+            ERR20(sender, New DataRowChangeEventArgs(sample, e.Action))
+        End If
     End Sub
 
     ''' <summary>
