@@ -79,6 +79,9 @@ Public Class Part010Tests
         Assert.Equal(36.1, location("latitude"))
         host.Edit("JALLABEX5LOC_v2", 1, "coord_type_code", "STATE PLANE")
         Assert.True(location.IsNull("latitude") AndAlso location.IsNull("longitude"))
+        host.Efd.package = Nothing
+        host.Edit("JALLABEX5LOC_v2", 2, "x_coord", "1")
+        Assert.DoesNotContain("x_coord ERR33", Repo.Codes(host, "JALLABEX5LOC_v2", 2))
     End Sub
 
     <Fact>
@@ -98,6 +101,8 @@ Public Class Part010Tests
         Next
         Assert.Empty(Repo.Codes(host, "JALLABEX5EIW_v2", 1))
         Assert.Equal({"result_value ERR34"}, Repo.Codes(host, "JALLABEX5TRSQC_v2", 1))
+        host.Edit("EVRATIA_BasicCHEM_v2", 2, "parent_sample_code", "")
+        Assert.Equal({"reporting_detection_limit EDDError", "parent_sample_code ERR21"}, Repo.Codes(host, "EVRATIA_BasicCHEM_v2", 2))
     End Sub
 
     <Fact>

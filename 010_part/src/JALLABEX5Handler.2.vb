@@ -67,7 +67,7 @@ Partial Public Class JALLABEX5Handler
     'check: Parent Sample Code can only exist if a sample has previously been reported with that value on the BasicCHEM table.
     Friend Sub ERR24(ByVal e As System.Data.DataColumnChangeEventArgs)
         ' A null parent_sample_code converts to an empty string here, so null and blank values
-        ' both skip the lookup.
+        ' both skip the lookup and clear the error.
         If e.Row.Item("parent_sample_code").ToString <> "" Then
             ' Single quotes are doubled for the DataTable filter syntax, so a code such as A'1 is
             ' searched as 'A''1'. The match is on sys_sample_code in the BasicCHEM table, and rows
@@ -78,6 +78,8 @@ Partial Public Class JALLABEX5Handler
             Else
                 RemoveError(e.Row, e.Row.Table.Columns("parent_sample_code"), EddErrors.EDDValueNotDefined)
             End If
+        Else
+            RemoveError(e.Row, e.Row.Table.Columns("parent_sample_code"), EddErrors.EDDValueNotDefined)
         End If
     End Sub
     'Check:Required if NOT performed by the Field.
@@ -218,9 +220,10 @@ Partial Public Class JALLABEX5Handler
         Else
             facilityCode = e.Row.Item("facility_code").ToString
         End If
-        ' Quotes are doubled for the filter expression. An unknown facility code returns an empty
-        ' array, and the final Else then clears the error.
-        Dim facData As DataRow() = DirectCast(Efd.package, DataSet).Tables("dt_facility").Select(String.Format("facility_code = '{0}'", facilityCode.Replace("'", "''")))
+        ' Quotes are doubled for the filter expression. An unknown facility code, or no package,
+        ' leaves no facility row, and the final Else then clears the error.
+        Dim facData As DataRow() = Nothing
+        If Efd IsNot Nothing AndAlso Efd.package IsNot Nothing Then facData = DirectCast(Efd.package, DataSet).Tables("dt_facility").Select(String.Format("facility_code = '{0}'", facilityCode.Replace("'", "''")))
         ' ProposedValue is the incoming value for the column being changed, which the row does not
         ' hold yet. A null or empty proposal clears the error.
         If facData IsNot Nothing AndAlso facData.Length() > 0 AndAlso (e.ProposedValue IsNot System.DBNull.Value AndAlso Not String.IsNullOrEmpty(e.ProposedValue.ToString())) Then

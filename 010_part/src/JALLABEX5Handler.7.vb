@@ -70,6 +70,9 @@ Partial Public Class JALLABEX5Handler
                         ' characters, so a 300-byte file is stored as 400 characters.
                         .Item("content").value = Convert.ToBase64String(bBuffer)
                     Catch Ex As Exception
+                        ' An unreadable file leaves no content rather than the earlier file's.
+                        .Item("content").value = DBNull.Value
+                        EarthSoft.Common.Message.Show(Ex)
 
                     Finally
                         ' Runs whether or not the read succeeds, so the file handle is always

@@ -198,6 +198,7 @@ Public Class SignSubmit
         Catch ex As Exception
             Message.Show(ex.Message)
         Finally
+            SaveFileDialog.Dispose()
             Cursor.Current = Cursors.Default
             statusText.Text = ""
         End Try
