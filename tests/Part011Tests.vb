@@ -64,6 +64,10 @@ Public Class Part011Tests
         host.Edit("FieldSample_v1", 2, "sys_loc_code", "MW2")
         Assert.Equal({"sys_sample_code"}, host.Rechecked)
         Assert.Empty(Repo.Codes(host, "FieldSample_v1", 2))
+        host.Edit("TestResults_v1", 1, "analysis_date", "2012-01-11")
+        host.Efd.Tables("LabSample_v1").Rows(0).Delete()
+        host.Edit("TestResultsQC_v1", 1, "analysis_date", "2012-01-09")
+        Assert.Equal({"analysis_date ERR9"}, Repo.Codes(host, "TestResultsQC_v1", 1))
     End Sub
 
     <Fact>
@@ -76,6 +80,8 @@ Public Class Part011Tests
             Dim configured As Host = Loaded()
             Assert.Equal("FIELD PARAM", CType(configured.Handler, EQEDDHandler).GetAnalyticMethod(Nothing))
             Assert.Equal({"GetLiquidLimit => 35  [sample_id=1]"}, configured.Map("Lithology_v1", "GetLiquidLimit", "dt_geo_test"))
+            configured.Efd.Tables("Lithology_v1").Rows(0)("liquid_limit") = DBNull.Value
+            Assert.StartsWith("GetLiquidLimit => Nothing ", configured.Map("Lithology_v1", "GetLiquidLimit", "dt_geo_test").First)
         End Using
     End Sub
 

@@ -231,10 +231,10 @@ Public Class EQEDDHandler
                 If objSchema.SchemaLocation.ToLower.Contains("-enum") Then
                     'Action levels enumeration.
                     For Each action_levels As XmlSchemaObject In objSchema.Schema.Items
-                        ' Each item of the included schema is cast to XmlSchemaSimpleType. The
-                        ' content of the type named action_levels is taken as a restriction, and
-                        ' its facets are walked.
-                        If CType(action_levels, XmlSchemaSimpleType).Name = "action_levels" Then
+                        ' Only simple types of the included schema are looked at. The content of
+                        ' the type named action_levels is taken as a restriction, and its facets
+                        ' are walked.
+                        If TypeOf action_levels Is XmlSchemaSimpleType AndAlso CType(action_levels, XmlSchemaSimpleType).Name = "action_levels" Then
                             For Each levels As XmlSchemaObject In CType(CType(action_levels, XmlSchemaSimpleType).Content, XmlSchemaSimpleTypeRestriction).Facets
                                 ' Only enumeration facets count, and values that trim to empty are
                                 ' skipped, so blank codes never reach actionLevelsList.
@@ -537,8 +537,12 @@ Public Class EQEDDHandler
         ' ItemArray becomes the format arguments, so column position decides each placeholder. A
         ' row of S1, M1, D1, T, X, INITIAL gives "sys_sample_code = 'S1' AND lab_anl_method_name =
         ' 'M1' AND analysis_date = 'D1' AND total_or_dissolved = 'T' AND test_type = 'INITIAL'".
-        ' The fifth value is never used, and null cells format as empty text.
-        Dim criteria As String = String.Format(TEST_CRITERIA, e.Row.ItemArray)
+        ' The fifth value is never used, null cells format as empty text, and quotes are doubled.
+        Dim values As Object() = e.Row.ItemArray
+        For i As Integer = 0 To values.Length - 1
+            If values(i) IsNot Nothing Then values(i) = values(i).ToString().Replace("'", "''")
+        Next
+        Dim criteria As String = String.Format(TEST_CRITERIA, values)
 
         'If we get a string like this one, it means there are TEST_ALTERNATE_KEY_SEPARATORs in
         'the search string and we should bail out here.  Typically, this function is triggered
@@ -644,7 +648,7 @@ Public Class EQEDDHandler
                                     .Item("sys_loc_code"), _
                                     samp_date.ToString("yyyyMMddHHmm"))
             ElseIf IsEdge AndAlso Not .IsNull("sys_sample_code") AndAlso Not .IsNull("sys_loc_code") AndAlso Not .IsNull("sample_date") _
-                AndAlso Efd.Tables.Contains("SampleSPM_v1") AndAlso Efd.Tables("SampleSPM_v1").Select(String.Format("sys_sample_code='{0}'", .Item("sys_sample_code").ToString())).Length = 0 _
+                AndAlso Efd.Tables.Contains("SampleSPM_v1") AndAlso Efd.Tables("SampleSPM_v1").Select(String.Format("sys_sample_code='{0}'", .Item("sys_sample_code").ToString().Replace("'", "''"))).Length = 0 _
                 AndAlso Date.TryParse(.Item("sample_date").ToString, samp_date) Then
                 .Item("sys_sample_code") = String.Format("{0}_{1}", _
                                     .Item("sys_loc_code"), _
@@ -667,9 +671,9 @@ Public Class EQEDDHandler
         Dim dr As DataRow = e.Row
         Try
 
-            ' The parent row is looked up again only when there is no cached row or its
-            ' sys_sample_code differs from the edited row's.
-            If (sampleRow Is Nothing OrElse Not sampleRow.Item("sys_sample_code").ToString.Equals(dr.Item("sys_sample_code"))) Then
+            ' The parent row is looked up again when there is no cached row, it has left its
+            ' table, or its sys_sample_code differs from the edited row's.
+            If (sampleRow Is Nothing OrElse sampleRow.RowState = DataRowState.Deleted OrElse sampleRow.RowState = DataRowState.Detached OrElse Not sampleRow.Item("sys_sample_code").ToString.Equals(dr.Item("sys_sample_code"))) Then
                 sampleRow = relation.GetParentRow(e.Row)
                 If sampleRow Is Nothing Then Exit Sub
             End If
@@ -905,7 +909,7 @@ Public Class EQEDDHandler
                     If location_exists Then
                         If location_code <> String.Empty Then
                             For Each level As ActionLevel In actionLevelsList
-                                If level.Location.ToUpper() = location_code.ToUpper() Then
+                                If level.Location IsNot Nothing AndAlso level.Location.ToUpper() = location_code.ToUpper() Then
                                     action_level_code = level.Code
                                     Exit For
                                 End If
@@ -1312,7 +1316,7 @@ Public Class EQEDDHandler
         ElseIf (targetRow.Table.Columns.Contains("sys_sample_code")) Then
             targetRow("sys_sample_code") = eddRow("geo_sample_code")
         End If
-        Return eddRow.Item("liquid_limit")
+        Return If(eddRow.IsNull("liquid_limit"), Nothing, eddRow.Item("liquid_limit").ToString)
     End Function
 
     ''' <summary>
