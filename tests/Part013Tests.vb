@@ -116,8 +116,10 @@ Public Class Part013Tests
         host.Map("LabData", "CreateParentRecordLnapl")
         Assert.Equal({"71-43-2", "8006-61-9"}, host.Efd.package.Tables("rt_analyte").Rows.Cast(Of DataRow).Select(Function(r) r("cas_rn").ToString))
         Assert.Equal("R", host.Efd.package.Tables("rt_analyte").Rows(1)("status_flag"))
+        host.Efd.Tables("LabData").Rows(2)("lnapl_cas_rn") = "71-43-2"
         Assert.Equal("Populate_lnapl_analyte_detail => 71-43-2", host.Map("LabData", "Populate_lnapl_analyte_detail", "dt_result").First.Substring(0, 40))
         Assert.Equal("R", host.Efd.package.Tables("rt_analyte_detail").Rows(0)("detail_type"))
+        Assert.Equal({"71-43-2", "8006-61-9"}, host.Efd.package.Tables("rt_analyte_detail").Rows.Cast(Of DataRow).Where(Function(r) Not r.IsNull(0)).Select(Function(r) r(0).ToString))
     End Sub
 
     <Fact>
@@ -131,13 +133,18 @@ Public Class Part013Tests
             db.Insert("dt_task", "facility_id", 1, "task_code", "T1", "task_desc", "Quarterly")
             db.Insert("dt_location", "facility_id", 1, "sys_loc_code", "BH1")
             db.Insert("dt_lithology", "facility_id", 1, "sys_loc_code", "BH1", "start_depth", 0, "end_depth", 2, "material", "CL")
+            db.Insert("dt_facility", "facility_id", 2, "facility_code", "F99", "facility_name", "Another facility")
+            db.Insert("dt_location", "facility_id", 2, "sys_loc_code", "BH1")
+            db.Insert("dt_lithology", "facility_id", 2, "sys_loc_code", "BH1", "start_depth", 5, "end_depth", 6, "material", "SA")
             Dim field As List(Of String) = Repo.Loaded("013_part/src/UK_EQEDD.xsd", "").PreSample("T1", "field")
             Assert.Equal("T1_field.F13.UK_EQEDD", field(0))
             Assert.Contains(field, Function(l) l.StartsWith("FieldSample: PS-1,S1,SO,N,,Field,BH1,"))
             Assert.Contains(field, Function(l) l.StartsWith("FieldResult: 1,T1,BH1,PS-1,") AndAlso l.EndsWith(",SO,7440-43-9,Cadmium,ACME,"))
             Assert.Contains("Task: 1,T1,Quarterly", field)
-            Assert.Contains(field, Function(l) l.StartsWith("Location: BH1,"))
-            Assert.Contains(field, Function(l) l.StartsWith("Lithology: BH1,0,2,CL,"))
+            Assert.Single(field, Function(l) l.StartsWith("Location: BH1,"))
+            Assert.Single(field, Function(l) l.StartsWith("Well: BH1"))
+            Assert.Single(field, Function(l) l.StartsWith("Lithology: BH1,0,2,CL,"))
+            Assert.DoesNotContain(field, Function(l) l.StartsWith("Lithology: BH1,5,"))
             Assert.Contains("Facility: F13,Test facility F13,", field)
             Dim lab As List(Of String) = Repo.Loaded("013_part/src/UK_EQEDD.xsd", "").PreSample("T1", "lab")
             Assert.Equal("T1_lab.F13.UK_EQEDD", lab(0))

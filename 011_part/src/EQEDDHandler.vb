@@ -1426,9 +1426,9 @@ Public Class EQEDDHandler
                 tbl.InitializeLoad()
                 Pkg.Connection.Fill(Efd, tbl.TableName, String.Format("select distinct(l.sys_loc_code), l.*, f.coord_type_code, w.top_casing_elev " & _
                     "from vw_location l " & _
-                    "inner join dt_well w on l.sys_loc_code = w.sys_loc_code " & _
+                    "inner join dt_well w on l.sys_loc_code = w.sys_loc_code and w.facility_id = l.facility_id " & _
                     "inner join dt_facility f on l.facility_id = f.facility_id " & _
-                    "where l.sys_loc_code in (select ps.sys_loc_code from dt_planned_sample ps " & _
+                    "where l.facility_id = {0} and l.sys_loc_code in (select ps.sys_loc_code from dt_planned_sample ps " & _
                     "where ps.facility_id = {0} and ps.task_code = '{1}') order by l.sys_loc_code", _
                     Pkg.Connection.FacilityId, _
                     TaskCode.Replace("'", "''")))
@@ -1439,7 +1439,7 @@ Public Class EQEDDHandler
                 tbl.InitializeLoad()
                 Pkg.Connection.Fill(Efd, tbl.TableName, String.Format("select distinct(l.sys_loc_code), w.top_casing_elev " & _
                     "from dt_location l " & _
-                    "inner join dt_well w on w.sys_loc_code = l.sys_loc_code where l.sys_loc_code in (select ps.sys_loc_code from dt_planned_sample ps " & _
+                    "inner join dt_well w on w.sys_loc_code = l.sys_loc_code and w.facility_id = l.facility_id where l.facility_id = {0} and l.sys_loc_code in (select ps.sys_loc_code from dt_planned_sample ps " & _
                     "where ps.facility_id = {0} and ps.task_code = '{1}') order by l.sys_loc_code", _
                     Pkg.Connection.FacilityId, _
                     TaskCode.Replace("'", "''")))
@@ -1447,10 +1447,10 @@ Public Class EQEDDHandler
 
                 'Select Lithology
                 tbl = Efd.Tables.Item("Lithology_v1")
-                ' Pulls lithology for every location named in the task's planned samples.
+                ' Pulls the facility's lithology for every location named in the task's planned samples.
                 tbl.InitializeLoad()
                 Pkg.Connection.Fill(Efd, tbl.TableName, _
-                    String.Format("select * from dt_lithology where sys_loc_code in " & _
+                    String.Format("select * from dt_lithology where facility_id = {0} and sys_loc_code in " & _
                                   "(select sys_loc_code from dt_planned_sample where facility_id = {0} and task_code = '{1}')", _
                                   Pkg.Connection.FacilityId, TaskCode.Replace("'", "''")))
                 tbl.FinalizeLoad()

@@ -1159,22 +1159,22 @@ Public Class UK_EQEDDHandler
                 'Load Location tables
                 table = Efd.Tables("Location")
                 table.InitializeLoad()
-                ' Only locations referenced by the task's planned samples are loaded. The
-                ' facility's coord_type_code is added to each row.
-                Pkg.Connection.Fill(Efd, table.TableName, String.Format("select l.*, f.coord_type_code from vw_location l inner join dt_facility f on l.facility_id = f.facility_id where sys_loc_code in (select sys_loc_code from dt_planned_sample where facility_id = {0} and task_code = '{1}')", Pkg.Connection.FacilityId, TaskCode.Replace("'", "''")))
+                ' Only the facility's locations referenced by the task's planned samples are
+                ' loaded. The facility's coord_type_code is added to each row.
+                Pkg.Connection.Fill(Efd, table.TableName, String.Format("select l.*, f.coord_type_code from vw_location l inner join dt_facility f on l.facility_id = f.facility_id where l.facility_id = {0} and sys_loc_code in (select sys_loc_code from dt_planned_sample where facility_id = {0} and task_code = '{1}')", Pkg.Connection.FacilityId, TaskCode.Replace("'", "''")))
                 table.FinalizeLoad()
 
                 'Load Well Table
                 table = Efd.Tables("Well")
                 table.InitializeLoad()
                 ' Only sys_loc_code is selected, so Well rows carry no construction details.
-                Pkg.Connection.Fill(Efd, table.TableName, String.Format("select sys_loc_code from dt_location where sys_loc_code in (select sys_loc_code from dt_planned_sample where facility_id = {0} and task_code = '{1}')", Pkg.Connection.FacilityId, TaskCode.Replace("'", "''")))
+                Pkg.Connection.Fill(Efd, table.TableName, String.Format("select sys_loc_code from dt_location where facility_id = {0} and sys_loc_code in (select sys_loc_code from dt_planned_sample where facility_id = {0} and task_code = '{1}')", Pkg.Connection.FacilityId, TaskCode.Replace("'", "''")))
                 table.FinalizeLoad()
 
                 'Load Lithology table
                 table = Efd.Tables("Lithology")
                 table.InitializeLoad()
-                Pkg.Connection.Fill(Efd, table.TableName, String.Format("select * from dt_lithology where sys_loc_code in (select sys_loc_code from dt_planned_sample where facility_id = {0} and task_code = '{1}')", Pkg.Connection.FacilityId, TaskCode.Replace("'", "''")))
+                Pkg.Connection.Fill(Efd, table.TableName, String.Format("select * from dt_lithology where facility_id = {0} and sys_loc_code in (select sys_loc_code from dt_planned_sample where facility_id = {0} and task_code = '{1}')", Pkg.Connection.FacilityId, TaskCode.Replace("'", "''")))
                 table.FinalizeLoad()
 
             Case "lab"
@@ -1227,16 +1227,21 @@ Public Class UK_EQEDDHandler
     'for the analyte of the edd row.
     Public Function Populate_lnapl_analyte_detail(ByVal eddRow As System.Data.DataRow, ByVal targetRow As System.Data.DataRow) As String
         ' The values are positional, so they must follow rt_analyte_detail's column order. A row
-        ' is added on every call, and the cas_rn is returned as the mapped value.
-        With targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows
-            .Add(New Object() {eddRow.Item("lnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R"})
+        ' is added unless the cas_rn is already there, and the cas_rn is returned as the mapped
+        ' value.
+        With targetRow.Table.DataSet.Tables("rt_analyte_detail")
+            If .Select("analyte_cas_rn = '" & eddRow.Item("lnapl_cas_rn").ToString.Replace("'", "''") & "'").Length = 0 Then
+                .Rows.Add(New Object() {eddRow.Item("lnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R"})
+            End If
         End With
         Return eddRow.Item("lnapl_cas_rn")
     End Function
 
     Public Function Populate_dnapl_analyte_detail(ByVal eddRow As System.Data.DataRow, ByVal targetRow As System.Data.DataRow) As String
-        With targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows
-            .Add(New Object() {eddRow.Item("dnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R"})
+        With targetRow.Table.DataSet.Tables("rt_analyte_detail")
+            If .Select("analyte_cas_rn = '" & eddRow.Item("dnapl_cas_rn").ToString.Replace("'", "''") & "'").Length = 0 Then
+                .Rows.Add(New Object() {eddRow.Item("dnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R"})
+            End If
         End With
         Return eddRow.Item("dnapl_cas_rn")
     End Function
