@@ -74,9 +74,11 @@ Public Class Part012Tests
     End Sub
 
     <Fact>
-    Public Sub DetectFlagOfZeroConcentrationIsNo()
+    Public Sub DetectFlagOfZeroOrNullConcentrationIsNo()
         Dim host As Host = Loaded()
         host.Efd.Tables("HZRESULT").Rows(0)("CONC") = "0"
+        Assert.Equal("hzGetDetectFlag => N", host.Map("HZRESULT", "hzGetDetectFlag").First)
+        host.Efd.Tables("HZRESULT").Rows(0)("CONC") = DBNull.Value
         Assert.Equal("hzGetDetectFlag => N", host.Map("HZRESULT", "hzGetDetectFlag").First)
     End Sub
 

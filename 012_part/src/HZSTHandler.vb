@@ -450,8 +450,8 @@ Public Class HZSTHandler
 
 
     ''' <summary>
-    ''' Non-numeric CONC gives "N", and numeric CONC equal to zero also gives "N". For example,
-    ''' "1.2" gives "Y" while "0" and "ND" give "N". Any exception returns Int32.MinValue as text.
+    ''' Non-numeric or null CONC gives "N", and numeric CONC equal to zero also gives "N". For
+    ''' example, "1.2" gives "Y" while "0" and "ND" give "N". Any exception returns Int32.MinValue as text.
     ''' </summary>
     Public Function hzGetDetectFlag(ByVal eddRow As DataRow) As String
         Dim dblConc As Double
@@ -459,7 +459,7 @@ Public Class HZSTHandler
 
         Try
 
-            If Not IsNumeric(eddRow("CONC")) Then
+            If Not IsNumeric(eddRow("CONC").ToString) Then
                 Return "N"
             Else
                 Double.TryParse(eddRow("CONC"), NumberStyles.Any, myculture, dblConc)
