@@ -16,7 +16,7 @@ Public Class Part007Tests
         Assert.Equal({"parent_sample_code QC_V10_ParentSampleCodeRequired", "sample_date QC_V11_SampleDateRequired", "(row) QA_V20_ResultReqd"}, Repo.Codes(host, "ZALNERIOLabSMP", 2))
         Assert.Equal({"analysis_date QA_V09_CollectDtGte", "detect_flag QC_V06_SampleResultType", "detection_limit_unit QC_V17_DetectLimitUnitRequired"}, Repo.Codes(host, Result, 1))
         Assert.Equal({"qc_spike_lcl QL_V21_SpikeVerify", "qc_spike_ucl QL_V21_SpikeVerify", "detect_flag QC_V05_ReportDetecLimitValueRequired"}, Repo.Codes(host, Result, 2))
-        Assert.Equal({"lab_sample_id QC_V15_LabSampleIdRequired", "percent_moisture QC_V01_PercentMoisRequired", "subsample_amount QV_V08_SubsampleAmountExists"}, Repo.Codes(host, Test, 1))
+        Assert.Equal({"prep_date QA_V09_CollectDtGte", "lab_sample_id QC_V15_LabSampleIdRequired", "percent_moisture QC_V01_PercentMoisRequired", "subsample_amount QV_V08_SubsampleAmountExists"}, Repo.Codes(host, Test, 1))
         Assert.Equal({"subsample_amount_unit QV_V08_SubsampleAmountExists"}, Repo.Codes(host, Test, 2))
         Assert.Contains("ZALNERIOLabSMP row 2 parent_sample_code QC_V10_ParentSampleCodeRequired: Parent_sample_code is required where sample_type_code= FD,SD (10)", host.Errors)
     End Sub

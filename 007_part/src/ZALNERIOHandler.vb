@@ -426,14 +426,18 @@ Public Class ZALNERIOHandler
     End Sub
 
     ''' <summary>
-    ''' The prep_date check always passes the field sample relation. With the lab sample section in
-    ''' use, ERR08_09 returns at its first guard because AECOMFSample has no rows.
+    ''' The prep_date check passes the relation of the sample section in use, as the moisture and
+    ''' subsample rules do.
     ''' </summary>
     Private Sub Check_ZALNERIOLabTST(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
         Dim fieldLower As String = e.Column.ColumnName.ToLower
         Select Case fieldLower
             Case "prep_date"
-                ERR08_09(e, e.Column.ColumnName, FSample_Tst)
+                If usesFSample Then
+                    ERR08_09(e, e.Column.ColumnName, FSample_Tst)
+                Else
+                    ERR08_09(e, e.Column.ColumnName, LabSMP_Tst)
+                End If
                 DVA02(e)
             Case "prep_time"
                 DVA02(e)
@@ -1003,7 +1007,7 @@ Public Class ZALNERIOHandler
 
         End Try
 
-        sample = ZALNERIOLabBCH.Select("test_batch_id = '" & e.Row("test_batch_id") & "'")
+        sample = ZALNERIOLabBCH.Select("test_batch_id = '" & FixQuote(e.Row("test_batch_id").ToString) & "'")
         ' A batch with only this row cannot contain another sample, so a provisionally added error
         ' stays.
         If sample.Length <= 1 Then
