@@ -90,7 +90,9 @@ Public Class Part011Tests
         Dim host As Host = Loaded()
         Assert.Equal({"GetResultValue => 9.5  [result_numeric=9.5]", "GetResultValue => 800  [result_numeric=800]", "GetResultValue => ", "GetResultValue => "}, host.Map("FieldResults_v1", "GetResultValue", "dt_result"))
         Assert.Equal({"dt_equipment_size => PVC cap  [EQUIP_SIZE=2in]"}, host.Map("Well_v1", "dt_equipment_size", "dt_equipment"))
+        host.Efd.Tables("FieldResults_v1").Rows(1)("lnapl_cas_rn") = "8006-61-9"
         Assert.Equal("Populate_lnapl_analyte_detail => 8006-61-9", host.Map("FieldResults_v1", "Populate_lnapl_analyte_detail", "dt_result").First)
+        Assert.Single(host.Efd.package.Tables("rt_analyte_detail").Rows.Cast(Of DataRow), Function(r) r(0).ToString = "8006-61-9")
         Assert.Equal({"True", "False", "False"}, host.Map("LabSample_v1", "HasTaskCode").Select(Function(l) l.Split(" "c).Last))
         Assert.Equal({"True", "False", "False"}, host.Map("LabSample_v1", "HasChainOfCustody").Select(Function(l) l.Split(" "c).Last))
         Assert.Equal({"True", "False", "False"}, host.Map("LabSample_v1", "HasSampleDeliveryGroup").Select(Function(l) l.Split(" "c).Last))

@@ -1548,23 +1548,26 @@ Public Class EQEDDHandler
 
     ''' <summary>
     ''' Adds an rt_analyte_detail row by position: the cas_rn, three nulls and R. The table's first
-    ''' five columns must follow that order, and it returns the same cas_rn. If that table has a
-    ''' primary key on the first column, adding a cas_rn already present raises a constraint
-    ''' exception.
+    ''' five columns must follow that order, and it returns the same cas_rn. A cas_rn already in
+    ''' the table adds no row.
     ''' </summary>
     Public Function Populate_lnapl_analyte_detail(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As String
 
         Dim LnaplAnalyteDetail As DataRowCollection = targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows
-        LnaplAnalyteDetail.Add(New Object() {eddRow.Item("lnapl_cas_rn"), DBNull.Value, _
-                                             DBNull.Value, DBNull.Value, "R"})
+        If targetRow.Table.DataSet.Tables("rt_analyte_detail").Select("analyte_cas_rn = '" & eddRow.Item("lnapl_cas_rn").ToString.Replace("'", "''") & "'").Length = 0 Then
+            LnaplAnalyteDetail.Add(New Object() {eddRow.Item("lnapl_cas_rn"), DBNull.Value, _
+                                                 DBNull.Value, DBNull.Value, "R"})
+        End If
         Return eddRow.Item("lnapl_cas_rn")
 
     End Function
     Public Function Populate_dnapl_analyte_detail(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As String
 
         Dim DnaplAnalyteDetail As DataRowCollection = targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows
-        DnaplAnalyteDetail.Add(New Object() {eddRow.Item("dnapl_cas_rn"), DBNull.Value, _
-                                             DBNull.Value, DBNull.Value, "R"})
+        If targetRow.Table.DataSet.Tables("rt_analyte_detail").Select("analyte_cas_rn = '" & eddRow.Item("dnapl_cas_rn").ToString.Replace("'", "''") & "'").Length = 0 Then
+            DnaplAnalyteDetail.Add(New Object() {eddRow.Item("dnapl_cas_rn"), DBNull.Value, _
+                                                 DBNull.Value, DBNull.Value, "R"})
+        End If
         Return eddRow.Item("dnapl_cas_rn")
 
     End Function
