@@ -728,7 +728,7 @@ Public Class PELBETRAHandler
                 End If
             Next
         ElseIf drows.Length > 1 AndAlso drows(0)("x") >= particleBoundary AndAlso drows(0)("x") <= extrapolationBoundary Then
-            'the first psd value is between boundary and extrapolation boundary: the line through the first two values is extrapolated
+            'the first psd value lies between the boundaries: the line through the first two is extrapolated
             y1 = drows(0)("y")
             y2 = drows(1)("y")
             x1 = drows(0)("x")

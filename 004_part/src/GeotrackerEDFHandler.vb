@@ -1629,9 +1629,9 @@ Public Class GeotrackerEDFHandler
     End Function
 
     ''' <summary>
-    ''' The temp file takes the entry's file name as its extension, so the entry's own extension still
-    ''' drives the loader choice. The entry is copied in chunks of up to 1024 bytes until Read
-    ''' returns 0.
+    ''' The temp file takes the entry's file name, without its folders, as its extension, so the
+    ''' entry's own extension still drives the loader choice and the file stays in the temp folder.
+    ''' The entry is copied in chunks of up to 1024 bytes until Read returns 0.
     ''' </summary>
     Public Shared Function Unzip(ByVal zipFile As Object, ByVal zipEntry As Object) As String
         '' Create new temp file for each zip entry. Temp files will be deleted later.

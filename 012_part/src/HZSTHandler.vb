@@ -451,7 +451,8 @@ Public Class HZSTHandler
 
     ''' <summary>
     ''' Non-numeric or null CONC gives "N", and numeric CONC equal to zero also gives "N". For
-    ''' example, "1.2" gives "Y" while "0" and "ND" give "N". Any exception returns Int32.MinValue as text.
+    ''' example, "1.2" gives "Y" while "0" and "ND" give "N". Any exception returns Int32.MinValue
+    ''' as text.
     ''' </summary>
     Public Function hzGetDetectFlag(ByVal eddRow As DataRow) As String
         Dim dblConc As Double
