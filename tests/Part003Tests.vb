@@ -39,6 +39,8 @@ Public Class Part003Tests
     <Fact>
     Public Sub GridEditsRecheckTheirPartners()
         Dim host As Host = Loaded()
+        host.Edit("WellConstruction_v1", 1, "material_type_code", "")
+        Assert.Empty(Repo.Codes(host, "WellConstruction_v1", 1))
         host.Edit("WellConstruction_v1", 1, "material_type_code", "PVC")
         Assert.Equal({"segment_type", "material_type_code"}, host.Rechecked)
         Assert.Empty(Repo.Codes(host, "WellConstruction_v1", 1))

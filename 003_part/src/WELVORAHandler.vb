@@ -471,8 +471,8 @@ Public Class WELVORAHandler
 
     ''' <summary>
     ''' Flags both segment_type and material_type_code with ERR69 when the pair is not a row of
-    ''' rt_well_segment_type. It runs only when both are filled; two values that are each valid
-    ''' alone but not listed together get both cells flagged.
+    ''' rt_well_segment_type. It checks only when both are filled, and clears both otherwise; two
+    ''' values that are each valid alone but not listed together get both cells flagged.
     ''' </summary>
     Friend Sub ERR18(ByVal e As DataColumnChangeEventArgs)
         Dim row As DataRow = e.Row
@@ -486,6 +486,9 @@ Public Class WELVORAHandler
                 RemoveError(e.Row, e.Row.Table.Columns("segment_type"), EddErrors.ERR69)
                 RemoveError(e.Row, e.Row.Table.Columns("material_type_code"), EddErrors.ERR69)
             End If
+        Else
+            RemoveError(e.Row, e.Row.Table.Columns("segment_type"), EddErrors.ERR69)
+            RemoveError(e.Row, e.Row.Table.Columns("material_type_code"), EddErrors.ERR69)
         End If
 
     End Sub
