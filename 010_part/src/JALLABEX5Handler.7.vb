@@ -31,7 +31,7 @@ Partial Public Class JALLABEX5Handler
 
     ''' <summary>
     ''' Fills the file_type, file_date and content cells on the same grid row as the clicked cell. A
-    ''' path that no longer exists clears all three to DBNull.
+    ''' path that no longer exists, or a file that cannot be read, clears all three to DBNull.
     ''' </summary>
     Private Sub PopulateFileFields(ByVal e As Object, ByVal filename As String)
         If _ButtonClicked Then
@@ -60,8 +60,9 @@ Partial Public Class JALLABEX5Handler
                     .Item("file_date").value = File.GetCreationTime(filename)
                     '-----------------------------------
                     'File_Content
-                    Dim fs As FileStream = New FileStream(filename, FileMode.Open, FileAccess.Read)
+                    Dim fs As FileStream = Nothing
                     Try
+                        fs = New FileStream(filename, FileMode.Open, FileAccess.Read)
                         ' The buffer is sized to the whole file, so a zero-length file gives an
                         ' empty array and an empty Base64 string.
                         Dim bBuffer(CInt(fs.Length) - 1) As Byte
@@ -70,14 +71,16 @@ Partial Public Class JALLABEX5Handler
                         ' characters, so a 300-byte file is stored as 400 characters.
                         .Item("content").value = Convert.ToBase64String(bBuffer)
                     Catch Ex As Exception
-                        ' An unreadable file leaves no content rather than the earlier file's.
+                        ' A file that cannot be opened or read is cleared as a bad path is.
+                        .Item("file_type").value = DBNull.Value
+                        .Item("file_date").value = DBNull.Value
                         .Item("content").value = DBNull.Value
                         EarthSoft.Common.Message.Show(Ex)
 
                     Finally
                         ' Runs whether or not the read succeeds, so the file handle is always
                         ' released.
-                        fs.Close()
+                        If fs IsNot Nothing Then fs.Close()
                     End Try
                     '-----------------------------------
                 Else
