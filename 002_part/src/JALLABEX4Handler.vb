@@ -822,9 +822,9 @@ Public Class JALLABEX4Handler
 
     ''' <summary>
     ''' Rule 1 on the test row; a sample row runs it on each of its test rows. The parent sample is
-    ''' taken from the cached sampleRow when the sys_sample_code still matches, otherwise from the
-    ''' relation. With no parent the method exits and leaves flags untouched. A parent with matrix
-    ''' "so" and type FD plus an empty percent_moisture gets flagged.
+    ''' taken from the cached sampleRow while it is still in its table and its sys_sample_code
+    ''' matches, otherwise from the relation. With no parent the method exits and leaves flags
+    ''' untouched. A parent with matrix "so" and type FD plus an empty percent_moisture gets flagged.
     ''' </summary>
     Private Sub DQM01(ByVal e As DataColumnChangeEventArgs, ByVal relation As EddRelation)
         If FSample.Rows.Count <= 0 Then Exit Sub
@@ -838,7 +838,7 @@ Public Class JALLABEX4Handler
             Try
                 ' String.Equals(Object) is true only when the edited row's value is a String with
                 ' the same text, so a DBNull code forces a fresh parent lookup.
-                If (sampleRow Is Nothing OrElse Not sampleRow.Item("sys_sample_code").ToString.Equals(.Item("sys_sample_code"))) Then
+                If (sampleRow Is Nothing OrElse sampleRow.RowState = DataRowState.Deleted OrElse sampleRow.RowState = DataRowState.Detached OrElse Not sampleRow.Item("sys_sample_code").ToString.Equals(.Item("sys_sample_code"))) Then
                     sampleRow = relation.GetParentRow(e.Row)
                     If (sampleRow Is Nothing) Then Exit Sub
                 End If
