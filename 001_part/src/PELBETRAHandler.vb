@@ -247,13 +247,11 @@ Public Class PELBETRAHandler
     ''' 25.4 and 3.1 give about 22.3.
     ''' </summary>
     Public Function Populate_water_elev(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As String
-        Dim circum_dbl As Double
-        Dim diam_dbl As Double
-        Dim area As Double
-        Double.TryParse(eddRow("HOLE_GL").ToString, circum_dbl)
-        Double.TryParse(eddRow("HOLE_GWL").ToString, diam_dbl)
-        area = circum_dbl - (diam_dbl)
-        Return area
+        Dim groundLevel_dbl As Double
+        Dim waterLevel_dbl As Double
+        Double.TryParse(eddRow("HOLE_GL").ToString, groundLevel_dbl)
+        Double.TryParse(eddRow("HOLE_GWL").ToString, waterLevel_dbl)
+        Return groundLevel_dbl - waterLevel_dbl
     End Function
 #End Region
 
@@ -429,7 +427,7 @@ Public Class PELBETRAHandler
         ElseIf eddRow("inc3") IsNot DBNull.Value AndAlso Integer.TryParse(eddRow("inc3").ToString, inc3_int) AndAlso inc3_int > 150 Then
             'inc3>150 = main ......N
             main = inc3_int
-        ElseIf (eddRow("inc3") IsNot DBNull.Value Or eddRow("inc3") IsNot DBNull.Value) AndAlso Integer.TryParse(eddRow("inc3").ToString, inc3_int) AndAlso Integer.TryParse(eddRow("inc4").ToString, inc4_int) Then
+        ElseIf (eddRow("inc3") IsNot DBNull.Value Or eddRow("inc4") IsNot DBNull.Value) AndAlso Integer.TryParse(eddRow("inc3").ToString, inc3_int) AndAlso Integer.TryParse(eddRow("inc4").ToString, inc4_int) Then
             main = inc3_int + inc4_int
         End If
         Return main
@@ -536,57 +534,39 @@ Public Class PELBETRAHandler
     ''' CalculateDiameter; the result is "" when the PSD curve never brackets that value.
     ''' </summary>
     Public Function CalculateD5(ByVal eddRow As DataRow) As String
-        Dim y As Double
-        y = 5
-        Return CalculateDiameter(eddRow, y)
+        Return CalculateDiameter(eddRow, 5)
     End Function
 
     Public Function CalculateD10(ByVal eddRow As DataRow) As String
-        Dim y As Double
-        y = 10
-        Return CalculateDiameter(eddRow, y)
+        Return CalculateDiameter(eddRow, 10)
     End Function
 
     Public Function CalculateD15(ByVal eddRow As DataRow) As String
-        Dim y As Double
-        y = 15
-        Return CalculateDiameter(eddRow, y)
+        Return CalculateDiameter(eddRow, 15)
     End Function
 
     Public Function CalculateD20(ByVal eddRow As DataRow) As String
-        Dim y As Double
-        y = 20
-        Return CalculateDiameter(eddRow, y)
+        Return CalculateDiameter(eddRow, 20)
     End Function
 
     Public Function CalculateD30(ByVal eddRow As DataRow) As String
-        Dim y As Double
-        y = 30
-        Return CalculateDiameter(eddRow, y)
+        Return CalculateDiameter(eddRow, 30)
     End Function
 
     Public Function CalculateD50(ByVal eddRow As DataRow) As String
-        Dim y As Double
-        y = 50
-        Return CalculateDiameter(eddRow, y)
+        Return CalculateDiameter(eddRow, 50)
     End Function
 
     Public Function CalculateD60(ByVal eddRow As DataRow) As String
-        Dim y As Double
-        y = 60
-        Return CalculateDiameter(eddRow, y)
+        Return CalculateDiameter(eddRow, 60)
     End Function
 
     Public Function CalculateD80(ByVal eddRow As DataRow) As String
-        Dim y As Double
-        y = 80
-        Return CalculateDiameter(eddRow, y)
+        Return CalculateDiameter(eddRow, 80)
     End Function
 
     Public Function CalculateD85(ByVal eddRow As DataRow) As String
-        Dim y As Double
-        y = 85
-        Return CalculateDiameter(eddRow, y)
+        Return CalculateDiameter(eddRow, 85)
     End Function
 
     ''' <summary>
@@ -1400,10 +1380,9 @@ Public Class PELBETRAHandler
                 RemoveError(e.Row, e.Row.Table.Columns("start_date"), EarthSoft.EDP.EddErrors.CustomError1)
             End If
 
-        Catch notheingthlpyet As Exception
+        Catch
             ' Any exception, such as start_date text that CDate cannot convert, is swallowed, and
             ' the column's earlier error state for this code stays as it was.
-            Dim notgoinghere As Exception = notheingthlpyet
         End Try
         eddrow = Nothing
     End Sub
@@ -1413,12 +1392,12 @@ Public Class PELBETRAHandler
     ''' either clears the error. Example: a row from 3.0 to 2.5 is flagged.
     ''' </summary>
     Friend Sub ERR2(ByVal e As DataColumnChangeEventArgs)
-        Dim start_depch_dbl As Double
-        Dim end_depch_dbl As Double
+        Dim start_depth_dbl As Double
+        Dim end_depth_dbl As Double
         Dim eddrow As DataRow = e.Row
-        Double.TryParse(eddrow("start_depth").ToString, start_depch_dbl)
-        Double.TryParse(eddrow("end_depth").ToString, end_depch_dbl)
-        If eddrow("start_depth") IsNot DBNull.Value AndAlso eddrow("end_depth") IsNot DBNull.Value AndAlso start_depch_dbl > end_depch_dbl Then
+        Double.TryParse(eddrow("start_depth").ToString, start_depth_dbl)
+        Double.TryParse(eddrow("end_depth").ToString, end_depth_dbl)
+        If eddrow("start_depth") IsNot DBNull.Value AndAlso eddrow("end_depth") IsNot DBNull.Value AndAlso start_depth_dbl > end_depth_dbl Then
             AddError(e.Row, e.Row.Table.Columns("end_depth"), EarthSoft.EDP.EddErrors.CustomError2)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("end_depth"), EarthSoft.EDP.EddErrors.CustomError2)
@@ -1439,22 +1418,21 @@ Public Class PELBETRAHandler
         Dim sel As String = "si_report_bh_no = '" & holeid_txt & "' AND si_report_no = '" & reportid_txt & "'"
 
         eddrow_ary = eddLithology.Select(sel)
-        Dim lithostartdepth_dblary() As Double
-        ' The spare zero slot makes the last element after sorting the largest end depth; despite
-        ' the name, the array is filled with end_depth values.
-        ReDim lithostartdepth_dblary(0 To eddrow_ary.Length)
+        Dim lithoenddepth_dblary() As Double
+        ' The spare zero slot makes the last element after sorting the largest end depth.
+        ReDim lithoenddepth_dblary(0 To eddrow_ary.Length)
         Dim largestlithoenddepth_dbl As Double
-        Dim rownumlithostartdepth_int As Integer
-        For rownumlithostartdepth_int = 0 To eddrow_ary.Length - 1
-            Double.TryParse(eddrow_ary(rownumlithostartdepth_int).Item("end_depth").ToString, lithostartdepth_dblary(rownumlithostartdepth_int))
+        Dim rownumlithoenddepth_int As Integer
+        For rownumlithoenddepth_int = 0 To eddrow_ary.Length - 1
+            Double.TryParse(eddrow_ary(rownumlithoenddepth_int).Item("end_depth").ToString, lithoenddepth_dblary(rownumlithoenddepth_int))
         Next
-        Array.Sort(lithostartdepth_dblary)
-        largestlithoenddepth_dbl = lithostartdepth_dblary(eddrow_ary.Length)
+        Array.Sort(lithoenddepth_dblary)
+        largestlithoenddepth_dbl = lithoenddepth_dblary(eddrow_ary.Length)
 
         'Add or clear the Error.
-        Dim start_depch_dbl As Double
+        Dim start_depth_dbl As Double
         With e.Row
-            If largestlithoenddepth_dbl > 0 AndAlso Double.TryParse(.Item("start_depth").ToString, start_depch_dbl) AndAlso start_depch_dbl > largestlithoenddepth_dbl Then
+            If largestlithoenddepth_dbl > 0 AndAlso Double.TryParse(.Item("start_depth").ToString, start_depth_dbl) AndAlso start_depth_dbl > largestlithoenddepth_dbl Then
                 AddError(e.Row, .Table.Columns("start_depth"), EarthSoft.EDP.EddErrors.CustomError3)
             Else
                 RemoveError(e.Row, e.Row.Table.Columns("start_depth"), EarthSoft.EDP.EddErrors.CustomError3)
@@ -1520,9 +1498,9 @@ Public Class PELBETRAHandler
         largestlithoenddepth_dbl = lithoenddepth_dblary(eddrow_ary.Length)
 
         'Add or clear the Error.
-        Dim end_depch_dbl As Double
+        Dim end_depth_dbl As Double
         With e.Row
-            If largestlithoenddepth_dbl > 0 AndAlso Double.TryParse(.Item("end_depth").ToString, end_depch_dbl) AndAlso end_depch_dbl > largestlithoenddepth_dbl Then
+            If largestlithoenddepth_dbl > 0 AndAlso Double.TryParse(.Item("end_depth").ToString, end_depth_dbl) AndAlso end_depth_dbl > largestlithoenddepth_dbl Then
                 AddError(e.Row, .Table.Columns("end_depth"), EarthSoft.EDP.EddErrors.CustomError6)
             Else
                 RemoveError(e.Row, .Table.Columns("end_depth"), EarthSoft.EDP.EddErrors.CustomError6)
