@@ -190,7 +190,6 @@ Public Class JALLABEX4Handler
     ''' </summary>
     Public Overloads Overrides Function ErrorMessage(ByVal err As EddErrors) As String
         Select Case err
-            'case #1
             Case EarthSoft.EDP.EddErrors._001
                 Return "Percent_moisture cannot be null when sample matrix = SO or SE and sample type = N, FD, FR, FS, LR, MS, SD or MSD. (1)"
             Case EarthSoft.EDP.EddErrors._002
@@ -199,7 +198,6 @@ Public Class JALLABEX4Handler
                 Return "Datum_unit cannot be null if datum_value is not null. (3)"
             Case EarthSoft.EDP.EddErrors._004
                 Return "Sample must have related test/result. (20)"
-            'case ##5 
             Case EarthSoft.EDP.EddErrors._005
                 Return "Quantitation_limit cannot be null when detect_flag=N. (5)"
             Case EarthSoft.EDP.EddErrors._006
@@ -563,13 +561,13 @@ Public Class JALLABEX4Handler
     Friend Sub ERR26(ByVal e As DataColumnChangeEventArgs)
         With e.Row
             Dim end_depth As Double
-            Dim enddepth_provider As System.IFormatProvider
+            Dim provider As System.IFormatProvider
             Dim start_depth As Double
             If .Item("end_depth") IsNot System.DBNull.Value Then
-                Double.TryParse(.Item("end_depth"), System.Globalization.NumberStyles.Any, enddepth_provider, end_depth)
+                Double.TryParse(.Item("end_depth"), System.Globalization.NumberStyles.Any, provider, end_depth)
             End If
             If .Item("start_depth") IsNot System.DBNull.Value Then
-                Double.TryParse(.Item("start_depth"), System.Globalization.NumberStyles.Any, enddepth_provider, start_depth)
+                Double.TryParse(.Item("start_depth"), System.Globalization.NumberStyles.Any, provider, start_depth)
             End If
 
             If ((.Item("end_depth") Is System.DBNull.Value) AndAlso (.Item("start_depth") IsNot System.DBNull.Value)) OrElse ((.Item("start_depth") IsNot System.DBNull.Value) AndAlso (.Item("end_depth") IsNot System.DBNull.Value) AndAlso (end_depth < start_depth)) Then
