@@ -1002,7 +1002,7 @@ Public Class WELVORAHandler
             ' Parts left at their default (a default date or an empty string) are left out of the
             ' filter and so match any value; an WELVORA key, for example, adds no column_number
             ' condition. The date goes between # delimiters as yyyy-MM-dd HH:mm:ss.
-            If newTestAlternateKey.analysis_date.Equals(CDate(Nothing)) = False Then filter.Append(" AND analysis_date = #" & newTestAlternateKey.analysis_date.ToString("yyyy-MM-dd HH:mm:ss") & "# ")
+            If newTestAlternateKey.analysis_date.Equals(Date.MinValue) = False Then filter.Append(" AND analysis_date = #" & newTestAlternateKey.analysis_date.ToString("yyyy-MM-dd HH:mm:ss") & "# ")
             If newTestAlternateKey.fraction.Length > 0 Then filter.Append(" AND fraction = '" & newTestAlternateKey.fraction.Replace("'", "''") & "' ")
             If newTestAlternateKey.column_number.Length > 0 Then filter.Append(" AND column_number = '" & newTestAlternateKey.column_number.Replace("'", "''") & "' ")
             If newTestAlternateKey.test_type.Length > 0 Then filter.Append(" AND test_type = '" & newTestAlternateKey.test_type.Replace("'", "''") & "' ")
