@@ -13,7 +13,7 @@ Imports EarthSoft.Common.Forms
 ''' or clear error markers on individual cells. Grid_AfterCellUpdate then re-runs updates on
 ''' dependent cells so that errors placed on other columns refresh in the grid. Open loads EDFCL
 ''' before every other table, because EDF01 and the lab sample codes search EDFCL rows. During
-''' mapping, cached lookups resolve sample and test IDs in dt_sample and dt_test, and _HashTable
+''' mapping, cached lookups resolve sample and test IDs in dt_sample and dt_test, and _TestIds
 ''' carries the test IDs issued for EDFTEST rows over to the EDFRES rows mapped later.
 ''' </summary>
 Public Class GeotrackerEDFHandler
@@ -24,7 +24,7 @@ Public Class GeotrackerEDFHandler
     Private _Assembly As System.Reflection.Assembly
 
     'test ids of result records, by result key
-    Private _HashTable As New System.Collections.Hashtable
+    Private _TestIds As New System.Collections.Hashtable
     ''' <summary>
     ''' Assigned in AddDataHandlers and not read by any method in this class.
     ''' </summary>
@@ -58,9 +58,7 @@ Public Class GeotrackerEDFHandler
             ' wording. Any other load failure passes silently and only turns off zip loading.
             If ex.Message = "Could not load file or assembly 'ICSharpCode.SharpZipLib' or one of its dependencies. The system cannot find the file specified." Then
                 'if missing show error
-                Dim Msg As String
-                Msg = "The file ICSharpCode.SharpZipLib.dll could not be found."
-                CustomMsgBox.Show(Msg & " Zipped EDDs cannot be loaded.", "Geotracker", CustomMsgBoxButtons.OK, CustomMsgBoxIcons.Error)
+                CustomMsgBox.Show("The file ICSharpCode.SharpZipLib.dll could not be found. Zipped EDDs cannot be loaded.", "Geotracker", CustomMsgBoxButtons.OK, CustomMsgBoxIcons.Error)
             End If
         End Try
     End Sub
@@ -525,7 +523,7 @@ Public Class GeotrackerEDFHandler
 
         If eddRow.Table.TableName.ToUpper = "EDFTEST" Then
             ' Has to run before the sample lookup. The EDFRES rows of this test get their test_id
-            ' in _HashTable here, and GetTestSurrogateKey reads it later.
+            ' in _TestIds here, and GetTestSurrogateKey reads it later.
             SaveTestId(eddRow, CInt(targetRow("test_id")))
             sysSampleCode = GetTestSysSampleCode(eddRow, targetRow)
         ElseIf Not eddRow.IsNull("SAMPID") AndAlso eddRow("SAMPID").ToString.Length > 0 Then
@@ -826,10 +824,10 @@ Public Class GeotrackerEDFHandler
                                      .Item("PARLABEL"), .Item("PARVAL"))
 
                 ' A repeated key is overwritten, so the most recently saved test id wins.
-                If _HashTable.ContainsKey(key) Then
-                    _HashTable.Item(key) = TestId
+                If _TestIds.ContainsKey(key) Then
+                    _TestIds.Item(key) = TestId
                 Else
-                    _HashTable.Add(key, TestId)
+                    _TestIds.Add(key, TestId)
                 End If
             End With
         Next
@@ -882,16 +880,16 @@ Public Class GeotrackerEDFHandler
     ''' </summary>
     Public Function GetREP_DATE(ByVal eddRow As DataRow) As DateTime
         'set default value 
-        Dim strREP_DATE As DateTime
+        Dim sdate As DateTime
         Dim provider As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CurrentCulture
 
         Try
-            strREP_DATE = Date.ParseExact(CStr(eddRow("REP_DATE")), "yyyyMMdd", provider.DateTimeFormat)
+            sdate = Date.ParseExact(CStr(eddRow("REP_DATE")), "yyyyMMdd", provider.DateTimeFormat)
         Catch ex As Exception
         End Try
 
 
-        Return strREP_DATE
+        Return sdate
     End Function
 
 #End Region
@@ -911,8 +909,8 @@ Public Class GeotrackerEDFHandler
                                      .Item("QCCODE"), .Item("ANMCODE"), .Item("EXMCODE"), .Item("ANADATE"), .Item("RUN_NUMBER"), _
                                      .Item("PARLABEL"), .Item("PARVAL"))
             End With
-            If _HashTable.Contains(key) Then
-                newTestId = CInt(_HashTable.Item(key))
+            If _TestIds.Contains(key) Then
+                newTestId = CInt(_TestIds.Item(key))
             Else
                 Return -1
             End If
@@ -990,8 +988,6 @@ Public Class GeotrackerEDFHandler
     ''' </summary>
     Public Function GetResultAndLimits(ByVal eddrow As DataRow, ByVal targetRow As DataRow) As String
 
-        Dim DestRow As DataRow = targetRow
-
         'set value of EDFRES to dt_result_qc
         Dim qcRow As DataRow = targetRow.Table.DataSet.Tables("dt_result_qc").NewRow
         'qc_spike_recovery  
@@ -1013,10 +1009,10 @@ Public Class GeotrackerEDFHandler
                     qcRow("qc_spike_measured") = eddrow("PARVAL")
                     qcRow("qc_spike_added") = GetEXPECTED(eddrow)
                 Case "CS", "DU"
-                    SetResultValue(DestRow, eddrow("PARVAL"))
+                    SetResultValue(targetRow, eddrow("PARVAL"))
                 Case "LB", "LR", "RS"
                     ' set the result value on the result row
-                    SetResultValue(DestRow, eddrow("PARVAL"))
+                    SetResultValue(targetRow, eddrow("PARVAL"))
                     ' now here we are assigning the qc_original_conc value
                     qcRow("qc_original_conc") = GetEXPECTED(eddrow)
                 ' NC rows set no QC or result values.
@@ -1030,7 +1026,7 @@ Public Class GeotrackerEDFHandler
 
         Dim lower As String = Nothing
         Dim upper As String = Nothing
-        Dim model As String = "NONE"
+        Dim precision As String = "NONE"
 
 
         ' Control-limit rows must match method, extraction, matrix, lab, revision date and
@@ -1050,7 +1046,7 @@ Public Class GeotrackerEDFHandler
                 lower = row("LOWERCL").ToString
                 upper = row("UPPERCL").ToString
             ElseIf CLCode = "P" Then
-                model = row("UPPERCL").ToString
+                precision = row("UPPERCL").ToString
             End If
         Next
 
@@ -1060,16 +1056,16 @@ Public Class GeotrackerEDFHandler
         qcRow("qc_spike_ucl") = upper
 
         ' set the precision from the P limits
-        DestRow("custom_field_3") = "Precision (upper) = " & model
+        targetRow("custom_field_3") = "Precision (upper) = " & precision
 
         ' Parent keys are copied only for rows that will be added, so a rejected qcRow is simply
         ' dropped.
         If HasQc(qcRow) Then
             ' set up parent keys
-            qcRow("facility_id") = DestRow("facility_id")
-            qcRow("test_id") = DestRow("test_id")
-            qcRow("cas_rn") = DestRow("cas_rn")
-            qcRow("ebatch") = DestRow("ebatch")
+            qcRow("facility_id") = targetRow("facility_id")
+            qcRow("test_id") = targetRow("test_id")
+            qcRow("cas_rn") = targetRow("cas_rn")
+            qcRow("ebatch") = targetRow("ebatch")
             ' add to table
             targetRow.Table.DataSet.Tables("dt_result_qc").Rows.Add(qcRow)
         End If
@@ -1292,11 +1288,11 @@ Public Class GeotrackerEDFHandler
             ' loaded, the EDFCL file first and then the files of the other tables.
 
             ''Note: Framework only allows single file selection for edd.
-            Dim FilePath As New System.IO.DirectoryInfo(System.IO.Path.GetDirectoryName(filename))
+            Dim folder As New System.IO.DirectoryInfo(System.IO.Path.GetDirectoryName(filename))
             Dim edt As EddTable = Nothing
 
             ''get all files here.
-            For Each aFile As FileInfo In FilePath.GetFiles()
+            For Each aFile As FileInfo In folder.GetFiles()
                 ' File names match tables by case-insensitive substring, so "site_EDFCL.txt" feeds
                 ' EDFCL.
                 If aFile.Name.ToUpper.IndexOf("EDFCL") >= 0 Then
@@ -1339,7 +1335,7 @@ Public Class GeotrackerEDFHandler
             For Each edt In Efd.Tables
                 If edt.TableName.ToUpper <> "EDFCL" Then
 
-                    For Each aFile As FileInfo In FilePath.GetFiles()
+                    For Each aFile As FileInfo In folder.GetFiles()
 
                         If aFile.Name.ToUpper.IndexOf(edt.TableName.ToUpper) >= 0 Then
 
@@ -1581,21 +1577,20 @@ Public Class GeotrackerEDFHandler
                         ' use the table name's exact case.
                         If zipEntry.name.ToString.Contains(efdTable.TableName) Then
                             'naming will match the zip parts
-                            Dim thisTable As String
-                            thisTable = Unzip(zipFile, zipEntry)
+                            Dim tableFile As String
+                            tableFile = Unzip(zipFile, zipEntry)
 
 
-                            filesToDelete.Add(thisTable)
+                            filesToDelete.Add(tableFile)
                             'naming will match the EDF parts
-                            Dim current As EddTable = efdTable
-                            If EarthSoft.EDP.IO.FixedFile.IsFixedFile(thisTable, current) Then
-                                If Not EarthSoft.EDP.IO.FixedFile.LoadFile(thisTable, current) Then efd.LoadMode = aMode : Return False
+                            If EarthSoft.EDP.IO.FixedFile.IsFixedFile(tableFile, efdTable) Then
+                                If Not EarthSoft.EDP.IO.FixedFile.LoadFile(tableFile, efdTable) Then efd.LoadMode = aMode : Return False
                             Else
                                 Select Case System.IO.Path.GetExtension(zipEntry.Name).ToLower
-                                    Case ".xls", ".xlsx" : result = result And LoadExcelFile(thisTable, efd)
-                                    Case ".mdb", ".accdb" : result = result And LoadDatabase(thisTable, efd)
-                                    Case ".xml" : result = result And LoadXmlFile(thisTable, efd)
-                                    Case Else : EarthSoft.EDP.IO.TextFile.LoadFile(thisTable, current)
+                                    Case ".xls", ".xlsx" : result = result And LoadExcelFile(tableFile, efd)
+                                    Case ".mdb", ".accdb" : result = result And LoadDatabase(tableFile, efd)
+                                    Case ".xml" : result = result And LoadXmlFile(tableFile, efd)
+                                    Case Else : EarthSoft.EDP.IO.TextFile.LoadFile(tableFile, efdTable)
                                 End Select
                                 'none fixed files with naming that matches the EDF parts
                                 ' Note...will be overwritten by secondary files as expected (like EDFTEST, EDFTEST2)
