@@ -14,7 +14,7 @@ Public Class MIMEVEXHandler : Inherits EarthSoft.EDP.EddCustomHandler
 #Region "Variables"
     ''' <summary>
     ''' The values are column ordinals in the field table. Members without an explicit value get 0,
-    ''' 1 and 2, so sample_type_code is ordinal 2, the index read at sampleRow(2).
+    ''' 1 and 2, so sample_type_code is ordinal 2.
     ''' </summary>
     Private Enum WELVIMEXField
         sys_sample_code
@@ -230,7 +230,7 @@ Public Class MIMEVEXHandler : Inherits EarthSoft.EDP.EddCustomHandler
             If sampleRow Is Nothing OrElse Not sampleRow(0).ToString.Equals(e.Row(0)) Then
                 sampleRow = Field_Sample.GetParentRow(e.Row)
                 If Not sampleRow Is Nothing Then
-                    value = sampleRow(2)
+                    value = sampleRow(WELVIMEXField.sample_type_code)
                     If value Is DBNull.Value Then
                         sample_type_code = String.Empty
                     Else
@@ -508,20 +508,20 @@ Public Class MIMEVEXHandler : Inherits EarthSoft.EDP.EddCustomHandler
                                 Dim _table As DataTable = CType(sender.DataSource.Table, DataTable)
                                 Dim editedRow As DataRow = CType(e.Cell.Row.ListObject.Row, DataRow)
                                 _Row = Nothing
-                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(25), editedRow(25)))
-                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(26), editedRow(26)))
-                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(27), editedRow(27)))
-                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(28), editedRow(28)))
-                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(34), editedRow(34)))
-                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(35), editedRow(35)))
-                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(19), editedRow(19)))
-                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(20), editedRow(20)))
-                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(24), editedRow(24)))
-                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(29), editedRow(29)))
-                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(30), editedRow(30)))
-                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(31), editedRow(31)))
-                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(32), editedRow(32)))
-                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(33), editedRow(33)))
+                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(MIMEVEX.qc_original_conc), editedRow(MIMEVEX.qc_original_conc)))
+                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(MIMEVEX.qc_spike_added), editedRow(MIMEVEX.qc_spike_added)))
+                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(MIMEVEX.qc_spike_measured), editedRow(MIMEVEX.qc_spike_measured)))
+                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(MIMEVEX.qc_spike_recovery), editedRow(MIMEVEX.qc_spike_recovery)))
+                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(MIMEVEX.qc_spike_lcl), editedRow(MIMEVEX.qc_spike_lcl)))
+                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(MIMEVEX.qc_spike_ucl), editedRow(MIMEVEX.qc_spike_ucl)))
+                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(MIMEVEX.method_detection_limit), editedRow(MIMEVEX.method_detection_limit)))
+                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(MIMEVEX.reporting_detection_limit), editedRow(MIMEVEX.reporting_detection_limit)))
+                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(MIMEVEX.dilution_factor), editedRow(MIMEVEX.dilution_factor)))
+                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(MIMEVEX.qc_dup_original_conc), editedRow(MIMEVEX.qc_dup_original_conc)))
+                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(MIMEVEX.qc_dup_spike_added), editedRow(MIMEVEX.qc_dup_spike_added)))
+                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(MIMEVEX.qc_dup_spike_measured), editedRow(MIMEVEX.qc_dup_spike_measured)))
+                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(MIMEVEX.qc_dup_spike_recovery), editedRow(MIMEVEX.qc_dup_spike_recovery)))
+                                Check_MIMEVEX(_table, New DataColumnChangeEventArgs(editedRow, editedRow.Table.Columns(MIMEVEX.qc_rpd), editedRow(MIMEVEX.qc_rpd)))
                                 ' After the direct checks, each dependent cell is passed back to
                                 ' the EDP so the grid reflects the updated errors.
                                 edp.AfterCellUpdate(sender, e.Cell.Row.cells.Item("result_value"))
