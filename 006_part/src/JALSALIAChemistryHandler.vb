@@ -352,7 +352,6 @@ Public Class JALSALIAChemistryHandler
         Dim endDepth = e.Row("end_depth")
 
         Try
-            Dim row As DataRow = e.Row
             ' Both depths must be present; if either is missing, the flag is cleared. For example,
             ' start 5 and end 3 flags end_depth, while 3 and 3 pass because only a strictly
             ' smaller end counts. Text such as "abc" makes Double.Parse throw FormatException, and
@@ -362,7 +361,6 @@ Public Class JALSALIAChemistryHandler
             Else
                 RemoveError(e.Row, e.Row.Table.Columns("end_depth"), EddErrors.ERR12_or_ERR13)
             End If
-            row = Nothing
         Catch ex As FormatException
             ' If start_depth or end_depth cannot be converted into doubles it'll throw an exception. Throw ERR12_or_ERR13
             AddError(e.Row, e.Row.Table.Columns("end_depth"), EddErrors.ERR12_or_ERR13)
@@ -589,20 +587,20 @@ Public Class JALSALIAChemistryHandler
     ' ERR48: If 'result_type_code' = TRG, TIC or Tent Result, result_value must be present
     Public Sub ERR48(ByVal e As DataColumnChangeEventArgs)
         Dim row As DataRow = e.Row
-        ' Result types TRG, TIC and TR map typeRow to 1, and anything else to 0. The flag goes on
+        ' Result types TRG, TIC and TR need a value, and anything else does not. The flag goes on
         ' result_value when such a type has no value. The check reruns on edits to result_value
         ' and result_type_code.
         Dim type As String = Utilities.String.ToUpper(row("result_type_code"))
-        Dim typeRow As Integer
+        Dim needsValue As Boolean
         If type = "TRG" OrElse _
         type = "TIC" OrElse _
         type = "TR" Then
-            typeRow = 1
+            needsValue = True
         Else
-            typeRow = 0
+            needsValue = False
         End If
 
-        If Utilities.String.ToUpper(CBool(typeRow)) AndAlso row("result_value") Is DBNull.Value Then
+        If needsValue AndAlso row("result_value") Is DBNull.Value Then
             AddError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR48)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR48)
@@ -615,14 +613,14 @@ Public Class JALSALIAChemistryHandler
     ''' Always returns True, whatever row is passed.
     ''' </summary>
     Public Function GetInterpretAsHit(ByVal EddRow As System.Data.DataRow) As Boolean
-        Return Convert.ToBoolean(-1)
+        Return True
     End Function
 
     ''' <summary>
     ''' Always returns False, whatever row is passed.
     ''' </summary>
     Public Function GetInterpretAsReject(ByVal EddRow As System.Data.DataRow) As Boolean
-        Return Convert.ToBoolean(0)
+        Return False
     End Function
     ''' <summary>
     ''' Any row that is not a lab sample counts as a field sample, including one with no
