@@ -507,9 +507,9 @@ Public Class ZALNERIOHandler
     ''' </summary>
     Function GetSDG(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As String
         Try
-            Dim sampleRow() As DataRow = targetRow.Table.DataSet.Tables("dt_sample").Select("sys_sample_code = '" & FixQuote(eddRow("sys_sample_code")) & "'")
-            Dim fieldsampleRow() As DataRow = targetRow.Table.DataSet.Tables("dt_field_sample").Select("sample_id = '" & sampleRow(0)("sample_id") & "'")
-            Return fieldsampleRow(0)("field_sdg")
+            Dim sampleRows() As DataRow = targetRow.Table.DataSet.Tables("dt_sample").Select("sys_sample_code = '" & FixQuote(eddRow("sys_sample_code")) & "'")
+            Dim fieldSampleRows() As DataRow = targetRow.Table.DataSet.Tables("dt_field_sample").Select("sample_id = '" & sampleRows(0)("sample_id") & "'")
+            Return fieldSampleRows(0)("field_sdg")
         Catch ex As Exception
             Return Nothing
         End Try
@@ -981,7 +981,7 @@ Public Class ZALNERIOHandler
     ''' </summary>
     Friend Sub DVA03(ByVal e As DataColumnChangeEventArgs, ByVal relation As EarthSoft.EDP.EddRelation)
         Dim eddRow As DataRow = e.Row
-        Dim row(), sample() As DataRow
+        Dim row(), sample(), batchRows() As DataRow
         Dim batchRow As DataRow
 
         ' This cache lookup sits outside the Try, so a failure here is not swallowed.
@@ -1007,18 +1007,16 @@ Public Class ZALNERIOHandler
 
         End Try
 
-        sample = ZALNERIOLabBCH.Select("test_batch_id = '" & FixQuote(e.Row("test_batch_id").ToString) & "'")
+        batchRows = ZALNERIOLabBCH.Select("test_batch_id = '" & FixQuote(e.Row("test_batch_id").ToString) & "'")
         ' A batch with only this row cannot contain another sample, so a provisionally added error
         ' stays.
-        If sample.Length <= 1 Then
+        If batchRows.Length <= 1 Then
             Return
         End If
 
         Try
-            ' For Each captures the batch array once, so reassigning sample inside the loop does
-            ' not change which rows are visited. The first row whose sample or type is not found
-            ' returns and keeps the error.
-            For Each batchRow In sample
+            ' The first row whose sample or type is not found returns and keeps the error.
+            For Each batchRow In batchRows
                 sample = relation.ParentTable.Select("sys_sample_code = '" & FixQuote(batchRow("sys_sample_code")) & "'")
                 If sample.Length = 0 Then
                     Return
