@@ -516,7 +516,7 @@ Public Class SolrevelHandler
             ' upper-cased type is in the list. Every other combination clears it.
             If .Item("parent_sample_code") Is DBNull.Value AndAlso _
                 Not .Item("sample_type_code") Is DBNull.Value AndAlso _
-                Me.sampleTypeCode_for_ERR21.Contains(CType(.Item("sample_type_code").ToUpper(), String)) Then
+                Me.sampleTypeCode_for_ERR21.Contains(.Item("sample_type_code").ToUpper()) Then
 
                 AddError(e.Row, e.Row.Table.Columns("parent_sample_code"), EddErrors.ERR10)
 
@@ -706,16 +706,16 @@ Public Class SolrevelHandler
         ' 34 If result_value <0, then cas_rn = 'ORP/TEMP'
         ' 14(n).2.  Business Rule #55
 
-        Dim initial_qualifier As String = "|" + EarthSoft.Common.Utilities.String.ToUpper(e.Row("Cas_rn")) + "|"
+        Dim cas_rn_token As String = "|" + EarthSoft.Common.Utilities.String.ToUpper(e.Row("Cas_rn")) + "|"
         ' Pipes on both sides make the lookup match whole tokens: cas_rn "temp" gives "|TEMP|" and
         ' is found, while "OR" gives "|OR|" and is not.
-        Dim qualifiers As String = "|ORP|TEMP|"
+        Dim exempt_cas_rns As String = "|ORP|TEMP|"
 
         With e.Row
             ' result_value is compared late-bound with zero. Example: -0.5 with cas_rn TEMP
             ' passes, -0.5 with any other cas_rn adds both flags, and zero always passes.
             If Not .Item("result_value") Is DBNull.Value AndAlso _
-                qualifiers.IndexOf(initial_qualifier) < 0 AndAlso _
+                exempt_cas_rns.IndexOf(cas_rn_token) < 0 AndAlso _
                 .Item("result_value") < 0 Then
 
                 Me.AddError(e.Row, e.Row.Table.Columns("cas_rn"), EddErrors.ERR11)
