@@ -211,10 +211,7 @@ Public Class DeltaHandler
 
         ' The relation is fetched through the EddTable view of DeltaTRS_v1 by its constraint name,
         ' so the name must match the foreign key defined in the format.
-        Dim TU As EddTable
-        TU = DeltaTRS_v1
-
-        Smp_Trs = TU.ParentRelations("FK_DeltaTRS_v1_DeltaLSMP_v1")
+        Smp_Trs = CType(DeltaTRS_v1, EddTable).ParentRelations("FK_DeltaTRS_v1_DeltaLSMP_v1")
     End Sub
 
     ''' <summary>
@@ -407,10 +404,10 @@ Public Class DeltaHandler
     ''' contiguous part of "EGPR".
     ''' </summary>
     Private Sub ERR02(ByVal e As DataColumnChangeEventArgs)
-        Dim X As String = "EGPR"
+        Dim qualifiers As String = "EGPR"
         With e.Row
             If .Item("lab_qualifiers") IsNot DBNull.Value Then
-                If X.IndexOf(.Item("lab_qualifiers").ToUpper()) >= 0 Then
+                If qualifiers.IndexOf(.Item("lab_qualifiers").ToUpper()) >= 0 Then
                     If .Item("reportable_result") IsNot DBNull.Value Then
                         If .Item("reportable_result").ToUpper() = "YES" Then
                             ' Err2 - Sample with reportable_result = Y cannot have lab_qualifier = two types (EGPR)
@@ -1246,25 +1243,25 @@ MyExit:
     ''' as characters 1 to 20. Shorter values, and empty values, are returned as they are.
     ''' </summary>
     Function HandleSubcontractorLongNames(ByVal eddRow As DataRow) As Object
-        Dim symbol As String
+        Dim fieldName As String
         Try
             ' This change makes samplemanager to save at least some subcontractor data.
             Select Case eddRow.Table.TableName.ToUpper
-                Case "DELTALOC_V1" : symbol = "subcontractor_name_code"
-                Case "DELTATRS_V1", "JALLABEX5TRSQC_V2" : symbol = "lab_name_code"
-                Case "JALLABEX5WEL_V2" : symbol = "construct_contractor"
+                Case "DELTALOC_V1" : fieldName = "subcontractor_name_code"
+                Case "DELTATRS_V1", "JALLABEX5TRSQC_V2" : fieldName = "lab_name_code"
+                Case "JALLABEX5WEL_V2" : fieldName = "construct_contractor"
             End Select
 
             ' The length test runs only on a non-empty value, so an empty value is passed through
             ' unchanged rather than cut.
-            If eddRow(symbol) IsNot DBNull.Value _
-                    AndAlso eddRow(symbol).length > 20 Then
+            If eddRow(fieldName) IsNot DBNull.Value _
+                    AndAlso eddRow(fieldName).length > 20 Then
 
-                Return CStr(eddRow(symbol)).Substring(0, 20)
+                Return CStr(eddRow(fieldName)).Substring(0, 20)
 
             Else
 
-                Return eddRow(symbol)
+                Return eddRow(fieldName)
 
             End If
         Catch ex As Exception
