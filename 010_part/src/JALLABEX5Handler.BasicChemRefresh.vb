@@ -25,70 +25,37 @@ Partial Public Class JALLABEX5Handler
         ' case or it will never match.
         Select Case e.Cell.Column.Key.ToLower
             Case "analysis_location"
-                If True Then
-                    ' have to use a scope because comma is confusing autoCompile
-                    edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("qc_level"))
-                End If
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("qc_level"))
             Case "detect_flag"
-                If True Then
-                    ' have to use a scope because comma is confusing autoCompile
-                    edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("reporting_detection_limit"))
-                End If
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("reporting_detection_limit"))
             Case "cas_rn"
-                If True Then
-                    ' have to use a scope because comma is confusing autoCompile
-                    edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("result_value"))
-                End If
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("result_value"))
             ' Two separate calls, so reportable_result is re-checked first and
             ' interpreted_qualifiers second, both from the same qualifier edit.
             Case "lab_qualifiers"
-                If True Then
-                    ' have to use a scope because comma is confusing autoCompile
-                    edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("reportable_result"))
-                End If
-                If True Then
-                    ' have to use a scope because comma is confusing autoCompile
-                    edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("interpreted_qualifiers"))
-                End If
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("reportable_result"))
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("interpreted_qualifiers"))
             ' The two cells are re-checked in this order: detect_flag is handled before
             ' reporting_detection_limit.
             Case "result_type_code"
-                If True Then
-                    ' have to use a scope because comma is confusing autoCompile
-                    edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("detect_flag"))
-                    edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("reporting_detection_limit"))
-                End If
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("detect_flag"))
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("reporting_detection_limit"))
 
             ' A new result_value re-checks only detect_flag, not the detection limit that a
             ' result_type_code edit also reaches.
             Case "result_value"
-                If True Then
-                    ' have to use a scope because comma is confusing autoCompile
-                    edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("detect_flag"))
-                End If
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("detect_flag"))
 
             Case "sample_date"
-                If True Then
-                    ' have to use a scope because comma is confusing autoCompile
-                    edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("analysis_date"))
-                End If
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("analysis_date"))
             ' One sample_type_code edit re-checks both sys_loc_code and parent_sample_code, in
             ' that order.
             Case "sample_type_code"
-                If True Then
-                    ' have to use a scope because comma is confusing autoCompile
-                    edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("sys_loc_code"))
-                End If
-                If True Then
-                    ' have to use a scope because comma is confusing autoCompile
-                    edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("parent_sample_code"))
-                End If
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("sys_loc_code"))
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("parent_sample_code"))
             ' Both validator_qualifiers and lab_qualifiers lead back to interpreted_qualifiers.
             Case "validator_qualifiers"
-                If True Then
-                    ' have to use a scope because comma is confusing autoCompile
-                    edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("interpreted_qualifiers"))
-                End If
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("interpreted_qualifiers"))
 
         End Select
 

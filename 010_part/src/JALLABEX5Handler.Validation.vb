@@ -247,17 +247,17 @@ Partial Public Class JALLABEX5Handler
                 End Select
 
                 If errorFound Then
-                    ' Numeric code 33 is cast to EddErrors, and the same code is used in every
-                    ' RemoveError so that adds and removes pair up.
-                    AddError(e.Row, e.Column, CType(33, EddErrors))
+                    ' The same code is used in every RemoveError so that adds and removes pair
+                    ' up.
+                    AddError(e.Row, e.Column, EddErrors.ERR33)
                 Else
-                    RemoveError(e.Row, e.Column, CType(33, EddErrors))
+                    RemoveError(e.Row, e.Column, EddErrors.ERR33)
                 End If
             Else
-                RemoveError(e.Row, e.Column, CType(33, EddErrors))
+                RemoveError(e.Row, e.Column, EddErrors.ERR33)
             End If
         Else
-            RemoveError(e.Row, e.Column, CType(33, EddErrors))
+            RemoveError(e.Row, e.Column, EddErrors.ERR33)
         End If
     End Sub
     ' Don't allow a value less than 0 for result values, unless cas_rn is ORP or TEMP.
@@ -271,9 +271,9 @@ Partial Public Class JALLABEX5Handler
             ' below 0 is flagged.
             If .Item("result_value") IsNot System.DBNull.Value AndAlso "|ORP|TEMP|".IndexOf(ignoreChecks) < 0 AndAlso _
             Double.TryParse(.Item("result_value").ToString, dblResultValue) AndAlso dblResultValue < 0 Then
-                AddError(e.Row, .Table.Columns("result_value"), CType(34, EddErrors))
+                AddError(e.Row, .Table.Columns("result_value"), EddErrors.ERR34)
             Else
-                RemoveError(e.Row, .Table.Columns("result_value"), CType(34, EddErrors))
+                RemoveError(e.Row, .Table.Columns("result_value"), EddErrors.ERR34)
             End If
         End With
     End Sub

@@ -358,12 +358,12 @@ Public Partial Class JALLABEX5Handler
             escaped(i) = String.Format("{0}", values(i)).Replace("'", "''")
         Next
 
-        Dim c As String = String.Format(TEST_CRITERIA, escaped)
+        Dim criteria As String = String.Format(TEST_CRITERIA, escaped)
         ' DataTable.Select reads # as a date delimiter. Any value containing # would make the
         ' filter invalid, so the row is left unchecked.
-        If c.IndexOf("#") >= 0 Then Return
+        If criteria.IndexOf("#") >= 0 Then Return
 
-        If JALLABEX5TRS_v2.Select(c).Length > 0 OrElse JALLABEX5TRSQC_v2.Select(c).Length > 0 Then
+        If JALLABEX5TRS_v2.Select(criteria).Length > 0 OrElse JALLABEX5TRSQC_v2.Select(criteria).Length > 0 Then
             RemoveError(e.Row, EddErrors.ERR65)
         Else
             AddError(e.Row, EddErrors.ERR65)

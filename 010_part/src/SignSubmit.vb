@@ -58,7 +58,7 @@ Public Class SignSubmit
     ''' status line on every exit, including the early Exit Sub paths.
     ''' </summary>
     Private Sub SignSubmitEdd(ByVal type As SignSubmitType)
-        Dim SaveFileDialog As New SaveFileDialog
+        Dim saveDialog As New SaveFileDialog
         Dim currentUser As CurrentUser = CurrentUser.GetCurrentUser()
         Dim eddName As String = m_EFD.Schema.Id
         Try
@@ -171,7 +171,7 @@ Public Class SignSubmit
                     If msgBoxResult = Forms.CustomMsgBoxButtons.No Then
                         Exit Sub ' exit the handler; allows the user to change the combobox.
                     End If
-                    With SaveFileDialog
+                    With saveDialog
                         .InitialDirectory = Settings.GetLocalWorkingFolder()
                         .AddExtension = True
                         .Title = "Save Data File As"
@@ -186,10 +186,10 @@ Public Class SignSubmit
                             .FileName = String.Empty
                         End If
                     End With
-                    If SaveFileDialog.FileName.Length > 0 Then
+                    If saveDialog.FileName.Length > 0 Then
                         ' When SignAndSave returns False, the dialog stays open and no message is
                         ' shown.
-                        If m_EFD.SignAndSave(SaveFileDialog.FileName, UserName, HashedPwd) Then
+                        If m_EFD.SignAndSave(saveDialog.FileName, UserName, HashedPwd) Then
                             Message.Show("EDD Signed and Saved")
                             Me.Close()
                         End If
@@ -198,7 +198,7 @@ Public Class SignSubmit
         Catch ex As Exception
             Message.Show(ex.Message)
         Finally
-            SaveFileDialog.Dispose()
+            saveDialog.Dispose()
             Cursor.Current = Cursors.Default
             statusText.Text = ""
         End Try
