@@ -220,17 +220,17 @@ Public Class EQEDDHandler
         ' IsEdge False and Edge_AnalyticMethod empty.
         Try
             'If standard EDP action level tables exist, parse them.
-            Dim objSchema As XmlSchemaInclude
+            Dim schemaInclude As XmlSchemaInclude
             ' Each include is cast to XmlSchemaInclude. Any other kind of include entry would
             ' throw into the Catch.
             For Each include As XmlSchemaObject In Efd.Schema.Includes
-                objSchema = CType(include, XmlSchemaInclude)
+                schemaInclude = CType(include, XmlSchemaInclude)
 
                 ' Only included schemas whose location contains "-enum", compared in lower case,
                 ' are searched for action levels.
-                If objSchema.SchemaLocation.ToLower.Contains("-enum") Then
+                If schemaInclude.SchemaLocation.ToLower.Contains("-enum") Then
                     'Action levels enumeration.
-                    For Each action_levels As XmlSchemaObject In objSchema.Schema.Items
+                    For Each action_levels As XmlSchemaObject In schemaInclude.Schema.Items
                         ' Only simple types of the included schema are looked at. The content of
                         ' the type named action_levels is taken as a restriction, and its facets
                         ' are walked.
@@ -561,7 +561,6 @@ Public Class EQEDDHandler
         End If
     End Sub
 #Region " Checks "
-    '#####TASK 1#####
     Private Sub ERR01(ByVal e As DataColumnChangeEventArgs)
         ' Adds the MissingValue warning to the edited column when it is null, and clears it
         ' otherwise. The Err setter keeps this warning enabled. Columns not yet edited are never
