@@ -319,9 +319,8 @@ Public Class HZSTHandler
     ''' "N/A" or an empty string gives False.
     ''' </summary>
     Public Shared Function IsNumeric(ByVal sText As String) As Boolean
-        Dim s As String = sText
-        Dim number As Double = 32
-        If Double.TryParse(s, number) Then
+        Dim number As Double
+        If Double.TryParse(sText, number) Then
             Return True
         End If
         Return False
@@ -455,15 +454,11 @@ Public Class HZSTHandler
     ''' as text.
     ''' </summary>
     Public Function hzGetDetectFlag(ByVal eddRow As DataRow) As String
-        Dim dblConc As Double
-        Dim myculture As IFormatProvider = Nothing
-
         Try
 
             If Not IsNumeric(eddRow("CONC").ToString) Then
                 Return "N"
             Else
-                Double.TryParse(eddRow("CONC"), NumberStyles.Any, myculture, dblConc)
                 If eddRow("CONC") = 0 Then
                     Return "N"
                 Else
