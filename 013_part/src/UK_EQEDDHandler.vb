@@ -267,9 +267,9 @@ Public Class UK_EQEDDHandler
     ''' contains '#', the method stops.
     ''' </summary>
     Private Sub CheckTestBatch(ByVal sender As Object, ByVal e As DataRowChangeEventArgs)
-        Dim critera As String = String.Format(TEST_CRITERIA, e.Row.ItemArray)
+        Dim criteria As String = String.Format(TEST_CRITERIA, e.Row.ItemArray)
 
-        If critera.IndexOf("#") >= 0 Then Exit Sub
+        If criteria.IndexOf("#") >= 0 Then Exit Sub
 
     End Sub
 
@@ -294,10 +294,10 @@ Public Class UK_EQEDDHandler
     ''' </summary>
     Private Sub ERR02(ByVal e As DataColumnChangeEventArgs)
 
-        Dim ERR_LIST As String = "EGPR"
+        Dim qualifiers As String = "EGPR"
         With e.Row
             If .Item("lab_qualifiers") IsNot DBNull.Value Then
-                If ERR_LIST.IndexOf(.Item("lab_qualifiers").ToUpper) >= 0 AndAlso _
+                If qualifiers.IndexOf(.Item("lab_qualifiers").ToUpper) >= 0 AndAlso _
                    .Item("reportable_result") IsNot DBNull.Value AndAlso _
                    .Item("reportable_result").ToUpper = "YES" Then
                     AddError(e.Row, e.Row.Table.Columns("reportable_result"), EddErrors.ERR02)
@@ -1328,17 +1328,17 @@ Public Class UK_EQEDDHandler
             'if the analyte is already in the package rt_analyte table, we
             'don't add redundant records
             If .IsNull("lnapl_cas_rn") = False AndAlso _
-               CType(_Efd.package, EddPackage).Tables.Contains("rt_analyte") Then
+               _Efd.package.Tables.Contains("rt_analyte") Then
 
-                If CType(_Efd.package, EddPackage).Tables("rt_analyte").Rows.Find(.Item("lnapl_cas_rn")) Is Nothing Then
+                If _Efd.package.Tables("rt_analyte").Rows.Find(.Item("lnapl_cas_rn")) Is Nothing Then
 
                     'The chemical is not currently in the package, so we will add a 
                     'valid analyte to rt_analyte to satisfy the RI constrait.
-                    Dim analyteRow As DataRow = CType(_Efd.package, EddPackage).Tables("rt_analyte").NewRow()
+                    Dim analyteRow As DataRow = _Efd.package.Tables("rt_analyte").NewRow()
                     analyteRow.Item("cas_rn") = .Item("lnapl_cas_rn")
                     analyteRow.Item("chemical_name") = .Item("lnapl_cas_rn")
                     analyteRow.Item("status_flag") = "R"
-                    CType(_Efd.package, EddPackage).Tables("rt_analyte").Rows.Add(analyteRow)
+                    _Efd.package.Tables("rt_analyte").Rows.Add(analyteRow)
                 End If
             End If
 
@@ -1355,17 +1355,17 @@ Public Class UK_EQEDDHandler
             'if the analyte is already in the package rt_analyte table, we
             'don't add redundant records
             If .IsNull("dnapl_cas_rn") = False AndAlso _
-               CType(_Efd.package, EddPackage).Tables.Contains("rt_analyte") Then
+               _Efd.package.Tables.Contains("rt_analyte") Then
 
-                If CType(_Efd.package, EddPackage).Tables("rt_analyte").Rows.Find(.Item("dnapl_cas_rn")) Is Nothing Then
+                If _Efd.package.Tables("rt_analyte").Rows.Find(.Item("dnapl_cas_rn")) Is Nothing Then
 
                     'The chemical is not currently in the package, so we will add a 
                     'valid analyte to rt_analyte to satisfy the RI constrait.
-                    Dim analyteRow As DataRow = CType(_Efd.package, EddPackage).Tables("rt_analyte").NewRow()
+                    Dim analyteRow As DataRow = _Efd.package.Tables("rt_analyte").NewRow()
                     analyteRow.Item("cas_rn") = .Item("dnapl_cas_rn")
                     analyteRow.Item("chemical_name") = .Item("dnapl_cas_rn")
                     analyteRow.Item("status_flag") = "R"
-                    CType(_Efd.package, EddPackage).Tables("rt_analyte").Rows.Add(analyteRow)
+                    _Efd.package.Tables("rt_analyte").Rows.Add(analyteRow)
                 End If
             End If
 
