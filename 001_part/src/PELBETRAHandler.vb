@@ -611,9 +611,9 @@ Public Class PELBETRAHandler
     ''' </summary>
     Public Function CalculatePercentFines(ByVal eddRow As DataRow) As String
         Dim percentFines As Double
-        Dim gravelBoundry As Double = 0.06
+        Dim finesBoundry As Double = 0.06
         Dim sandBoundry As Double = 0.1
-        percentFines = CalculatePercentSize(eddRow, gravelBoundry, sandBoundry)
+        percentFines = CalculatePercentSize(eddRow, finesBoundry, sandBoundry)
         If percentFines >= 0 Then
             Return percentFines
         Else
