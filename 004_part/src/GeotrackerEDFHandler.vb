@@ -728,7 +728,7 @@ Public Class GeotrackerEDFHandler
     ''' Sets depth_unit on the target row as a side effect. It is cleared first, so a row with no
     ''' screen depth is left unitless.
     ''' </summary>
-    Public Function ScreenEndDepth(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As [Object]
+    Public Function ScreenEndDepth(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As Object
         targetRow("depth_unit") = DBNull.Value
         If eddRow.IsNull("SCRE_DEPTH") OrElse eddRow.IsNull("SCREEN_LENGTH") Then Return System.DBNull.Value
         targetRow("depth_unit") = "FT"
@@ -1540,7 +1540,7 @@ Public Class GeotrackerEDFHandler
             Dim entryClass As Type = _Assembly.GetType("ICSharpCode.SharpZipLib.Zip.ZipEntry")
             Dim zipEntry As Object = Activator.CreateInstance(entryClass, New Object() {String.Empty})
 
-            Dim aMode As EddFormatDefinition.EddLoadModes = efd.LoadMode
+            Dim callerMode As EddFormatDefinition.EddLoadModes = efd.LoadMode
             ' MergeLoad lets each inner loader add to the tables instead of replacing earlier
             ' parts. The caller's mode is restored before the result is returned.
             efd.LoadMode = EddFormatDefinition.EddLoadModes.MergeLoad
@@ -1554,7 +1554,7 @@ Public Class GeotrackerEDFHandler
                     Dim EDFCLFile As String = Unzip(zipFile, zipEntry)
                     filesToDelete.Add(EDFCLFile)
                     If EarthSoft.EDP.IO.FixedFile.IsFixedFile(EDFCLFile, efd.Tables("EDFCL")) Then
-                        If Not EarthSoft.EDP.IO.FixedFile.LoadFile(EDFCLFile, efd.Tables("EDFCL")) Then efd.LoadMode = aMode : Return False
+                        If Not EarthSoft.EDP.IO.FixedFile.LoadFile(EDFCLFile, efd.Tables("EDFCL")) Then efd.LoadMode = callerMode : Return False
                     Else
                         Select Case System.IO.Path.GetExtension(zipEntry.Name).ToLower
                             Case ".xls", ".xlsx" : result = result And LoadExcelFile(EDFCLFile, efd)
@@ -1584,7 +1584,7 @@ Public Class GeotrackerEDFHandler
                             filesToDelete.Add(tableFile)
                             'naming will match the EDF parts
                             If EarthSoft.EDP.IO.FixedFile.IsFixedFile(tableFile, efdTable) Then
-                                If Not EarthSoft.EDP.IO.FixedFile.LoadFile(tableFile, efdTable) Then efd.LoadMode = aMode : Return False
+                                If Not EarthSoft.EDP.IO.FixedFile.LoadFile(tableFile, efdTable) Then efd.LoadMode = callerMode : Return False
                             Else
                                 Select Case System.IO.Path.GetExtension(zipEntry.Name).ToLower
                                     Case ".xls", ".xlsx" : result = result And LoadExcelFile(tableFile, efd)
@@ -1600,7 +1600,7 @@ Public Class GeotrackerEDFHandler
 
                 End If
             Next
-            efd.LoadMode = aMode
+            efd.LoadMode = callerMode
             Return result
 
         Catch ex As Exception
