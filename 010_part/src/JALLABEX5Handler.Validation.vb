@@ -264,12 +264,12 @@ Partial Public Class JALLABEX5Handler
     Friend Sub ERR34(ByVal e As System.Data.DataColumnChangeEventArgs)
         ' Wrapping cas_rn in pipes makes IndexOf match whole entries only. For example, "orp"
         ' becomes "|ORP|" and is exempt, while "OR" becomes "|OR|" and is not.
-        Dim ignoreChecks As String = ("|" + Utilities.String.ToUpper(e.Row.Item("Cas_rn")) + "|")
+        Dim casRnToken As String = ("|" + Utilities.String.ToUpper(e.Row.Item("Cas_rn")) + "|")
         With e.Row
             Dim dblResultValue As Double
             ' Non-numeric result text and zero are both accepted. Only a value that parses to
             ' below 0 is flagged.
-            If .Item("result_value") IsNot System.DBNull.Value AndAlso "|ORP|TEMP|".IndexOf(ignoreChecks) < 0 AndAlso _
+            If .Item("result_value") IsNot System.DBNull.Value AndAlso "|ORP|TEMP|".IndexOf(casRnToken) < 0 AndAlso _
             Double.TryParse(.Item("result_value").ToString, dblResultValue) AndAlso dblResultValue < 0 Then
                 AddError(e.Row, .Table.Columns("result_value"), EddErrors.ERR34)
             Else
